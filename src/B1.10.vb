@@ -105,6 +105,17 @@ Partial Public Module B1
         app = SboApp
         log("UI Connected")
 
+        ' The client's events reach the dispatcher and the ready-made forms.
+        AddHandler app.ItemEvent, Sub(formUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef bubbleEvent As Boolean) eventListener.handleItemEvent(pVal, bubbleEvent)
+        AddHandler app.ItemEvent, AddressOf simpleUDO.listenToItemEvents
+        AddHandler app.ItemEvent, AddressOf simpleQuery.listenToItemEvents
+        AddHandler app.ItemEvent, AddressOf excelImporter.listenToItemEvents
+        AddHandler app.ItemEvent, AddressOf documentLinesChainsClass.listenToItemEvents
+        AddHandler app.MenuEvent, AddressOf eventListener.handleMenuEvent
+        AddHandler app.MenuEvent, AddressOf eventListener.handleMenuEventForRightClicks
+        AddHandler app.FormDataEvent, AddressOf eventListener.handleDataEvent
+        AddHandler app.RightClickEvent, AddressOf eventListener.handleRightClickEvent
+
         ' Every form loaded through form_loadFromXML gets an ID made of this prefix plus a
         ' counter.
         formsUIDPrefix = addonNameSpace
@@ -523,7 +534,7 @@ Partial Public Module B1
     Public Sub releaseBusinessObject(ByVal businessObject As Object)
         If businessObject Is Nothing Then Exit Sub
 
-        Marshal.ReleaseComObject(businessObject)
+        If Marshal.IsComObject(businessObject) Then Marshal.ReleaseComObject(businessObject)
         businessObject = Nothing
 
         ' Forces a full collection on every call. In loops such as the bank import, that means one

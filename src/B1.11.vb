@@ -371,7 +371,7 @@ Partial Public Module B1
                     ' No OSPG rows for the card gives 0 before the item is loaded.
                     If rs.RecordCount = 0 Then Return 0
 
-                    Dim x_product_properties As ArrayList = get_item(ItemCode).getProperties
+                    Dim x_product_properties As ArrayList = item(ItemCode).getProperties
 
                     ' Any DscntRel other than L, H, A or S falls through to the final Return 0.
                     Select Case dispositionRelation
@@ -484,7 +484,7 @@ Partial Public Module B1
                 Case "52"
 
                     ' Only the single OSPG row for the item's group is read.
-                    Dim x_itemgroup As Integer = get_item(ItemCode).getGroupCode
+                    Dim x_itemgroup As Integer = item(ItemCode).getGroupCode
 
                     Dim sqlStr As String = String.Format("Select Discount From OSPG Where CardCode = N'{0}' and ObjType  = {1} and ObjKey   = {2} ", TSQL_Escape(CardCode), dispositionType, x_itemgroup)
                     RecSet_DoQuery_Extended(rs, sqlStr)
@@ -496,7 +496,7 @@ Partial Public Module B1
                 Case "43"
 
                     ' Only the single OSPG row for the item's manufacturer is read.
-                    Dim x_itemBrand As Integer = get_item(ItemCode).getManufacturer
+                    Dim x_itemBrand As Integer = item(ItemCode).getManufacturer
 
                     Dim sqlStr As String = String.Format("Select Discount From OSPG Where CardCode = N'{0}' and ObjType  = {1} and ObjKey   = {2} ", TSQL_Escape(CardCode), dispositionType, x_itemBrand)
                     RecSet_DoQuery_Extended(rs, sqlStr)
@@ -601,7 +601,7 @@ Partial Public Module B1
             Throw ex
         Finally
             If Not SP Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(SP)
+                releaseBusinessObject(SP)
                 System.GC.Collect()
                 SP = Nothing
             End If
@@ -652,7 +652,7 @@ Partial Public Module B1
             Throw ex
         Finally
             If Not Item Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Item)
+                releaseBusinessObject(Item)
                 System.GC.Collect()
                 Item = Nothing
             End If
@@ -748,7 +748,7 @@ Partial Public Module B1
             Throw ex
         Finally
             If Not BP Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(BP)
+                releaseBusinessObject(BP)
                 BP = Nothing
                 System.GC.Collect()
             End If

@@ -37,7 +37,7 @@ Partial Public Module B1
         Finally
             ' The COM object is released explicitly and a collection is forced so the DI API
             ' frees it right away instead of waiting for the finalizer.
-            If (Not (obj) Is Nothing) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(obj) : obj = Nothing : System.GC.Collect()
+            If (Not (obj) Is Nothing) Then releaseBusinessObject(obj) : obj = Nothing : System.GC.Collect()
         End Try
     End Function
 
@@ -147,7 +147,7 @@ Partial Public Module B1
 
         Finally
             If Not (sbobob Is Nothing) Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(sbobob)
+                releaseBusinessObject(sbobob)
                 sbobob = Nothing
                 GC.Collect()
             End If
@@ -353,7 +353,7 @@ Partial Public Module B1
         Catch ex As Exception
             Throw ex
         Finally
-            If Not (rs Is Nothing) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rs) : System.GC.Collect() : rs = Nothing
+            If Not (rs Is Nothing) Then releaseBusinessObject(rs) : System.GC.Collect() : rs = Nothing
         End Try
 
     End Function
@@ -370,7 +370,7 @@ Partial Public Module B1
         Catch ex As Exception
             Throw ex
         Finally
-            If Not (rs Is Nothing) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rs) : System.GC.Collect() : rs = Nothing
+            If Not (rs Is Nothing) Then releaseBusinessObject(rs) : System.GC.Collect() : rs = Nothing
         End Try
     End Sub
 
@@ -517,7 +517,7 @@ Partial Public Module B1
     Function Document_Get_Docnum(ByVal docEntry As Integer, ByVal documentType As sapbobsc.BoObjectTypes) As Integer
         ' The object type is mapped to its table through objects, then the table-name overload
         ' does the lookup.
-        Dim tableName = objects(documentType).tableName
+        Dim tableName = objects.item(documentType).tableName
         Return Document_Get_Docnum(docEntry, tableName)
     End Function
 

@@ -150,7 +150,7 @@ Partial Public Module B1
                 totalPrice = 0
 
                 currentCardCode = Create_Documents_GetMandatoryField(document, currentDocumentNode, "CardCode")
-                If Not get_card(currentCardCode).exists Then Throw New Exception(String.Format("Card {0} does not exist", currentCardCode))
+                If Not card(currentCardCode).exists Then Throw New Exception(String.Format("Card {0} does not exist", currentCardCode))
                 currentOrderType = Create_Documents_GetMandatoryField(document, currentDocumentNode, "DocType")
                 Dim currentTaxDate As String = Create_Documents_GetOptionalField(document, currentDocumentNode, "TaxDate")
                 currentDocumentDate = Create_Documents_GetOptionalField(document, currentDocumentNode, "DocDate")
@@ -200,7 +200,7 @@ Partial Public Module B1
                         currentRowNumber += 1
                         If currentRowNumber > 1 Then document.Lines.Add() ' When current line number is greater than one, start a new line in the SAP Object
                         Dim currentItemCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "ItemCode")
-                        If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" AndAlso Not get_item(currentItemCode).exists Then Throw New Exception(String.Format("Item {0} does not exist", currentItemCode))
+                        If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" AndAlso Not item(currentItemCode).exists Then Throw New Exception(String.Format("Item {0} does not exist", currentItemCode))
                         Dim currentQuantity As Double = Create_Documents_GetMandatoryField(document, currentLineNode, "Quantity")
                         Dim currentWarehouseCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "WarehouseCode")
                         If Not currentWarehouseCode Is Nothing AndAlso Not WareHouse_Exists(currentWarehouseCode) Then Throw New Exception(String.Format("Warehouse {0} does not exist", currentWarehouseCode))

@@ -93,7 +93,7 @@ Partial Public Module B1
         Finally
 
             If Not oDocument Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
+                releaseBusinessObject(oDocument)
                 oDocument = Nothing
                 ' FORCES A COLLECTION AFTER RELEASING THE COM OBJECT SO DI API RESOURCES ARE FREED
                 ' SOONER.

@@ -28,7 +28,7 @@ Partial Public Module B1
                     Case "N" : Return SAPbobsCOM.BoItemTreeTypes.iNotATree
                     Case "P" : Return SAPbobsCOM.BoItemTreeTypes.iProductionTree
                     Case "A" : Return SAPbobsCOM.BoItemTreeTypes.iAssemblyTree
-                    Case "I" : Return SAPbobsCOM.BoItemTreeTypes.iIngredients
+                    Case "I" : Return SAPbobsCOM.BoItemTreeTypes.iIngredient
                     Case "S" : Return SAPbobsCOM.BoItemTreeTypes.iSalesTree
                     Case "T" : Return SAPbobsCOM.BoItemTreeTypes.iTemplateTree
                 End Select
@@ -507,20 +507,20 @@ Partial Public Module B1
             Case BoFieldsType.ft_Date
                 ' Admin info is read on every call.
                 Select Case B1.com.GetCompanyService.GetAdminInfo.DateTemplate
-                    Case SAPbobsCOM.BoDateTemplate.dtt_CCYYMMDD
+                    Case SAPbobsCOM.BoDateTemplate.dt_CCYYMMDD
                         ' In a custom .NET format, "/" is replaced by the current culture's
                         ' date separator, so the output may show "." or "-" instead.
                         ret = Main.ISODate2Date(ret).ToString("yyyy/MM/dd")
-                    Case SAPbobsCOM.BoDateTemplate.dtt_DDMMCCYY
+                    Case SAPbobsCOM.BoDateTemplate.dt_DDMMCCYY
                         ret = Main.ISODate2Date(ret).ToString("dd/MM/yyyy")
-                    Case SAPbobsCOM.BoDateTemplate.dtt_DDMMYY
+                    Case SAPbobsCOM.BoDateTemplate.dt_DDMMYY
                         ret = Main.ISODate2Date(ret).ToString("dd/MM/yy")
-                    Case SAPbobsCOM.BoDateTemplate.dtt_DDMonthYYYY
+                    Case SAPbobsCOM.BoDateTemplate.dt_DDMonthYYYY
                         ' The month-name template is given the numeric-month pattern here.
                         ret = Main.ISODate2Date(ret).ToString("dd/MM/yyyy")
-                    Case SAPbobsCOM.BoDateTemplate.dtt_MMDDCCYY
+                    Case SAPbobsCOM.BoDateTemplate.dt_MMDDCCYY
                         ret = Main.ISODate2Date(ret).ToString("MM/dd/yyyy")
-                    Case SAPbobsCOM.BoDateTemplate.dtt_MMDDYY
+                    Case SAPbobsCOM.BoDateTemplate.dt_MMDDYY
                         ret = Main.ISODate2Date(ret).ToString("MM/dd/yy")
                 End Select
         End Select

@@ -9,19 +9,6 @@ Imports SAPbouiCOM
 Partial Public Module [B1]
 #Region "B1 - Manager"
     Partial Public Class eventListener
-        ' Menu handlers
-        Private Shared _handlersMenuBefore As MyHash ' <menuUID, delegate>
-        Private Shared _handlersMenuAfter As MyHash ' <menuUID, delegate>
-        Private Shared _handlersRightClickMenus As MyHash ' <menuUID, handler>
-        Private Shared _rightClickEvents As ArrayList ' <_rightClickEventInfo>
-
-        ' Item handlers
-        Private Shared _handlersItemAfter As MyHash    ' <BoEventTypes, <formType ~ key_value_pair(of itemuid, delegate)>
-        Private Shared _handlersItemBefore As MyHash    ' <BoEventTypes, <formType ~ key_value_pair(of itemuid, delegate)>
-
-        ' DataEvent handerls
-        Private Shared _handlersDataBefore As MyHash    ' <BoEventTypes, <formType ~ delegate>
-        Private Shared _handlersDataAfter As MyHash    ' <BoEventTypes, <formType ~ delegate>
 
         ''' <summary>
         ''' Filters SAP events

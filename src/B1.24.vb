@@ -62,16 +62,16 @@ Partial Public Module B1
                 Dim mat As SAPbouiCOM.Matrix = Nothing, grid As SAPbouiCOM.Grid = Nothing, dst As SAPbouiCOM.DBDataSource = Nothing
                 Dim datasourceColumnAlias As New Hashtable      '' Stores the column ID and the alias like <itm_code, oitm.U_code>
                 Select Case ei._defaultDestinationType
-                    Case DataDestinationType.dstDBDataSourceToMatrix
+                    Case DataDestinationType.matrixViaDBDataSource
                         mat = CType(f.Items.Item(ei.destinationUniqueID).Specific, SAPbouiCOM.Matrix)
                         ' The data source is taken from the table the first matrix column is bound
                         ' to.
                         dst = f.DataSources.DBDataSources.Item(mat.Columns.Item(0).DataBind.TableName)
-                    Case DataDestinationType.dstMatrix
+                    Case DataDestinationType.matrixViaCells
                         mat = CType(f.Items.Item(ei.destinationUniqueID).Specific, SAPbouiCOM.Matrix)
-                    Case DataDestinationType.dbUserDataSource
+                    Case DataDestinationType.matrixViaUserDataSources
                         mat = CType(f.Items.Item(ei.destinationUniqueID).Specific, SAPbouiCOM.Matrix)
-                    Case DataDestinationType.dstGrid
+                    Case DataDestinationType.grid
                         grid = CType(f.Items.Item(ei.destinationUniqueID).Specific, SAPbouiCOM.Grid)
                     Case DataDestinationType.tableInTheDataBase
 
@@ -143,11 +143,11 @@ nextIteration:
 
                     Dim startRowToInsert As Integer = 0     '' Excel file begins in row 1
                     Select Case ei._defaultDestinationType
-                        Case DataDestinationType.dbUserDataSource, DataDestinationType.dstMatrix
+                        Case DataDestinationType.matrixViaUserDataSources, DataDestinationType.matrixViaCells
                             startRowToInsert = mat.RowCount
-                        Case DataDestinationType.dstDBDataSourceToMatrix
+                        Case DataDestinationType.matrixViaDBDataSource
                             If dst.Size > 0 Then startRowToInsert = dst.Size - 1
-                        Case DataDestinationType.dstGrid
+                        Case DataDestinationType.grid
                             startRowToInsert = grid.DataTable.Rows.Count
                     End Select
 
@@ -156,12 +156,12 @@ nextIteration:
                     If startRowToInsert = 0 Then
 
                         Select Case ei._defaultDestinationType
-                            Case DataDestinationType.dstDBDataSourceToMatrix
+                            Case DataDestinationType.matrixViaDBDataSource
 
-                            Case DataDestinationType.dbUserDataSource, DataDestinationType.dstMatrix         '' If matrix has no data then import first row of data in the first row of the matrix
+                            Case DataDestinationType.matrixViaUserDataSources, DataDestinationType.matrixViaCells         '' If matrix has no data then import first row of data in the first row of the matrix
                                 mat.AddRow(1)
                                 startRowToInsert = mat.RowCount
-                            Case DataDestinationType.dstGrid
+                            Case DataDestinationType.grid
                                 grid.DataTable.Rows.Add(1)
                                 startRowToInsert = grid.DataTable.Rows.Count
                         End Select
@@ -169,15 +169,15 @@ nextIteration:
                         Dim keyData As String = ""
                         If Not ei.mainColumn Is Nothing Then    '' The main column, expected to contain data for all the rows, will be checked to prevent the import of empty rows.
                             Select Case ei._defaultDestinationType      '' The value of the key is stored into a variable, not much performant but will be cleaner to code
-                                Case DataDestinationType.dstMatrix    '' Matrix -> data source is bound to matrix
+                                Case DataDestinationType.matrixViaCells    '' Matrix -> data source is bound to matrix
                                     keyData = Matrix_Get_Cell_Value(mat, startRowToInsert, ei.mainColumn).Trim
-                                Case DataDestinationType.dstDBDataSourceToMatrix                  '' Data source is a database table, to set the value you must set the value in the matrix and call the method Matrix.FlushToDataSource(), to get the data to the screen Matrix.LoadFromDataSource()
+                                Case DataDestinationType.matrixViaDBDataSource                  '' Data source is a database table, to set the value you must set the value in the matrix and call the method Matrix.FlushToDataSource(), to get the data to the screen Matrix.LoadFromDataSource()
                                     ' For a data source bound to a matrix the check reads the data
                                     ' source directly, without flushing the matrix.
                                     keyData = dst.GetValue(ei.mainColumn, startRowToInsert).Trim
-                                Case DataDestinationType.dbUserDataSource           '' There is no datasource for the colum on this case, only the user data source associated with datasource could be used
+                                Case DataDestinationType.matrixViaUserDataSources           '' There is no datasource for the colum on this case, only the user data source associated with datasource could be used
                                     keyData = f.DataSources.UserDataSources.Item(mat.Columns.Item(ei.mainColumn).DataBind.Alias).ValueEx.Trim
-                                Case DataDestinationType.dstGrid
+                                Case DataDestinationType.grid
                                     keyData = CType(grid.DataTable.GetValue(ei.mainColumn, startRowToInsert), String).Trim
                             End Select
                         End If
@@ -186,13 +186,13 @@ nextIteration:
                         ' row is always written over.
                         If Not keyData = "" Then
                             Select Case ei._defaultDestinationType
-                                Case DataDestinationType.dstDBDataSourceToMatrix
+                                Case DataDestinationType.matrixViaDBDataSource
                                     dst.InsertRecord(dst.Size)
                                     startRowToInsert = dst.Size - 1
-                                Case DataDestinationType.dbUserDataSource, DataDestinationType.dstMatrix
+                                Case DataDestinationType.matrixViaUserDataSources, DataDestinationType.matrixViaCells
                                     mat.AddRow(1)
                                     startRowToInsert = mat.RowCount
-                                Case DataDestinationType.dstGrid
+                                Case DataDestinationType.grid
                                     grid.DataTable.Rows.Add(1)
                                     startRowToInsert = grid.DataTable.Rows.Count
                             End Select
@@ -280,7 +280,7 @@ nextIteration:
                             ' are both written, and the one later in the list's key order wins.
                             columnName = CType(columnName, String).Split(New String() {"::"}, StringSplitOptions.RemoveEmptyEntries)(1)
                             Select Case ei._defaultDestinationType
-                                Case DataDestinationType.dstMatrix
+                                Case DataDestinationType.matrixViaCells
                                     Select Case ei.availableColumns(columnName).dataType
                                         Case ColumnDataType.linkedButton
                                             Throw New Exception("Excel importer error 20100")
@@ -303,7 +303,7 @@ nextIteration:
                                         Case ColumnDataType.button
                                             Throw New Exception("Excel importer error 20101")
                                     End Select
-                                Case DataDestinationType.dstDBDataSourceToMatrix
+                                Case DataDestinationType.matrixViaDBDataSource
                                     Select Case ei.availableColumns(columnName).dataType
                                         Case ColumnDataType.linkedButton
                                             Throw New Exception("Excel importer error 20102")
@@ -322,7 +322,7 @@ nextIteration:
                                         Case ColumnDataType.button
                                             Throw New Exception("Excel importer error 20103")
                                     End Select
-                                Case DataDestinationType.dbUserDataSource
+                                Case DataDestinationType.matrixViaUserDataSources
                                     Select Case ei.availableColumns(columnName).dataType
                                         Case ColumnDataType.linkedButton
                                             Throw New Exception("Excel importer error 20104")
@@ -340,7 +340,7 @@ nextIteration:
                                         Case ColumnDataType.button
                                             Throw New Exception("Excel importer error 20105")
                                     End Select
-                                Case DataDestinationType.dstGrid
+                                Case DataDestinationType.grid
                                     Throw New Exception("Excel importer error 20106")
                                 Case DataDestinationType.tableInTheDataBase
                                     Throw New Exception("Excel importer error 20107")
@@ -363,7 +363,7 @@ nextIteration:
                                     ElseIf automatedColumn.automatedValue = automatedValueType.dbDataSourceCurrentSizePlusOne Then
                                         newValue = aux.Size + 1
                                     End If
-                                Case automatedValueType.rowNumber
+                                Case automatedValueType.currentMatrixRow
                                     newValue = startRowToInsert
                             End Select
                             ' Automated types other than the three handled above leave newValue as
@@ -371,27 +371,27 @@ nextIteration:
                             If newValue Is Nothing Then Continue For
 
                             Select Case automatedColumn.destinationType
-                                Case DataDestinationType.dstDBDataSourceToMatrix
+                                Case DataDestinationType.matrixViaDBDataSource
                                     mat.FlushToDataSource()
                                     Dim dtsTable As String = mat.Columns.Item(automatedColumn.identifier).DataBind.TableName
                                     Dim aux As SAPbouiCOM.DBDataSource = f.DataSources.DBDataSources.Item(dtsTable)
                                     aux.SetValue(automatedColumn.identifier, startRowToInsert - 1, newValue)
                                     mat.LoadFromDataSource()
 
-                                Case DataDestinationType.dstMatrix
+                                Case DataDestinationType.matrixViaCells
                                     Matrix_Set_Cell_Value(mat, automatedColumn.identifier, startRowToInsert, newValue)
                             End Select
                         Next
 
                         If xlFirstRow <= excelRows Then
                             Select Case ei._defaultDestinationType
-                                Case DataDestinationType.dstGrid
+                                Case DataDestinationType.grid
                                     grid.DataTable.Rows.Add(1)
-                                Case DataDestinationType.dstMatrix
+                                Case DataDestinationType.matrixViaCells
                                     mat.AddRow(1)
-                                Case DataDestinationType.dstDBDataSourceToMatrix
+                                Case DataDestinationType.matrixViaDBDataSource
                                     dst.InsertRecord(dst.Size)
-                                Case DataDestinationType.dbUserDataSource
+                                Case DataDestinationType.matrixViaUserDataSources
                                     ' SetLineData copies the current user data source values into
                                     ' the finished row. Clearing them afterwards lets the next
                                     ' added row start empty instead of inheriting the previous

@@ -21,7 +21,7 @@ Partial Public Module B1
         Public Class columnInfo
             Public identifier As String
             Public description As String
-            Public dataType As DataDestinationType
+            Public dataType As ColumnDataType
         End Class
         Public Class availableColumnsClass
             Private _availableColumns As SortedList
@@ -30,7 +30,7 @@ Partial Public Module B1
                 _availableColumns = New SortedList
 
             End Sub
-            Sub add(ByVal columnCode As String, ByVal columnDescription As String, ByVal destinationType As DataDestinationType)
+            Sub add(ByVal columnCode As String, ByVal columnDescription As String, ByVal destinationType As ColumnDataType)
                 Dim colInfo As New columnInfo
                 colInfo.identifier = columnCode
                 colInfo.description = columnDescription
@@ -356,7 +356,7 @@ Partial Public Module B1
                     grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_None
                 Case Is = selections.singleSelection
                     grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
-                Case Is = selections.multipleSelect
+                Case Is = selections.multipleSelection
                     grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Auto
             End Select
 

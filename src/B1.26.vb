@@ -188,6 +188,11 @@ Partial Public Module B1
         ''' type, link and valid values.
         ''' </summary>
         Public Class columnClass
+            Public Enum linkTypes
+                none = 0
+                predefined = 1
+                dynamic = 2
+            End Enum
 
             Friend _linkType As Integer = 0 ' 0 - no link, 1 - regular link, 2 - bind to column object type and DocEntry.
             Friend _linkObject As SAPbouiCOM.BoLinkedObject

@@ -223,17 +223,22 @@ Partial Public Module B1
         grid = 4
     End Enum
 
+    ''' <summary>Where an imported value of an excelImporter column is written.</summary>
+    Public Enum ColumnDataType
+        linkedButton = 0
+        dataColumn = 1
+        datasource = 2
+        userDataSource = 3
+        button = 4
+    End Enum
+
     Public Enum MatrixPreferenceKey
         MainColumn = 0
         ColumnToClickInNewRow = 1
     End Enum
 
     Public Delegate Function Grid_Sort_Delegate(ByVal FormUID As String, ByVal SortField As String) As Boolean
-    Public Delegate Sub Custom_Action_Delegate(ByVal FormUID As String, ByVal DSOffset As Integer)
-    Public Delegate Sub Simple_Custom_Action_Delegate(ByVal FormUID As String)
-    Public Delegate Function Verify_Before_Add_Delegate(ByVal FormUID As String) As String
     Public Delegate Function Verify_Before_Add_To_CFL_Delegate(ByVal FormUID As String, ByVal Value As String) As String
-    Public Delegate Function Verify_Before_Rem_Delegate(ByVal FormUID As String, ByRef DSOffset As ArrayList) As String
     Public Delegate Sub SuccessfulDocumentCreation_Delegate(ByVal DocumentXML As String, ByVal DocEntry As Integer)
     Public Delegate Sub FailedDocumentCreation_Delegate(ByVal DocumentXML As String, ByVal ErrorMessage As String)
 End Module

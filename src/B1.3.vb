@@ -422,7 +422,7 @@ Partial Public Module B1
             ' The COM Conditions object is released in Finally, so it is freed even when the query
             ' fails.
             If Cons IsNot Nothing Then
-                Marshal.ReleaseComObject(Cons)
+                releaseBusinessObject(Cons)
                 Cons = Nothing
                 GC.Collect()
             End If

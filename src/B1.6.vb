@@ -2,12 +2,6 @@ Imports SAPbouiCOM
 
 Partial Public Module [B1]
 
-    ''' <summary>
-    ''' This must be assigned before the menu, choose-from-list and form-UID label helpers are
-    ''' called, because they all use it.
-    ''' </summary>
-    Public app As SAPbouiCOM.Application
-
     '**********************************************************************************
     '   Function   :    Matrix_Get_Cell_as_Formatted_String()
     '   Descriptoin:    Returns the value of the Matrix as an Formatted String

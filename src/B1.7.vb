@@ -31,7 +31,7 @@ Partial Public Module B1
 
         Catch ex As System.Exception
             If ex.Message <> "" Then
-                StatusBarMessage(ex.Message, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                StatusBarMessage(ex.Message, SAPbouiCOM.BoStatusBarMessageType.smt_Error, SAPbouiCOM.BoMessageTime.bmt_Short)
             End If
             BubbleEvent = False
         End Try
@@ -121,7 +121,7 @@ Partial Public Module B1
                         ' The warning appears only when a user press triggered the call. Calls
                         ' from code stay silent.
                         If ItemEvent IsNot Nothing Then
-                            StatusBarMessage(My.Resources.Resources.exLastLineAlreadyEmpty, SAPbouiCOM.BoStatusBarMessageType.smt_Warning)
+                            StatusBarMessage(My.Resources.Resources.exLastLineAlreadyEmpty, SAPbouiCOM.BoStatusBarMessageType.smt_Warning, SAPbouiCOM.BoMessageTime.bmt_Short)
                         End If
                     End If
 
@@ -289,7 +289,7 @@ Partial Public Module B1
         Catch ex As System.Exception
             ' An empty message still cancels the event, just without a status bar entry.
             If ex.Message <> "" Then
-                StatusBarMessage(ex.Message, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                StatusBarMessage(ex.Message, SAPbouiCOM.BoStatusBarMessageType.smt_Error, SAPbouiCOM.BoMessageTime.bmt_Short)
             End If
             BubbleEvent = False
         End Try
@@ -422,7 +422,7 @@ Partial Public Module B1
 
         Catch ex As System.Exception
             If ex.Message <> "" Then
-                StatusBarMessage(ex.Message, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                StatusBarMessage(ex.Message, SAPbouiCOM.BoStatusBarMessageType.smt_Error, SAPbouiCOM.BoMessageTime.bmt_Short)
             End If
             BubbleEvent = False
         End Try
@@ -485,7 +485,7 @@ Partial Public Module B1
 
         Catch ex As System.Exception
             If ex.Message <> "" Then
-                StatusBarMessage(ex.Message, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                StatusBarMessage(ex.Message, SAPbouiCOM.BoStatusBarMessageType.smt_Error, SAPbouiCOM.BoMessageTime.bmt_Short)
             End If
             BubbleEvent = False
         End Try

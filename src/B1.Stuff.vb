@@ -427,8 +427,8 @@ Partial Public Module B1
             Dim grd As SAPbouiCOM.Grid = _form.Items.Item("grdData").Specific
             Select Case _selection
                 Case selections.noSelection : grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_None
-                Case selections.multi_row : grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Auto
-                Case selections.multi_TableRow : grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
+                Case selections.multipleSelection : grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Auto
+                Case selections.singleSelection : grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
             End Select
             _form.Items.Item("btnIncCol").Visible = _canChangeCollapseLevel
             _form.Items.Item("btnDecCol").Visible = _canChangeCollapseLevel

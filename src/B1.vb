@@ -11,9 +11,9 @@ Partial Public Module B1
     Private messageBoxHeader As String
     Private messageBoxErrorFooter As String
     Private applicationName As String
-    Private Matrices_Preferences As MyHash
-    Private Last5SQLQueries_ As ArrayList
-    Public SAP_Empty_Date As Date
+    Private Matrices_Preferences As New MyHash
+    Private Last5SQLQueries_ As New ArrayList
+    Public SAP_Empty_Date As Date = #12/30/1899#
 
     ' Keep reference to the disconnection preventer in order not to allow to recycle
     ' during the application execution

@@ -1,0 +1,15 @@
+' A short add-on: connects to the client (here its stand-in), prints the company and the user,
+' and listens to the "1" button of the sales order form.
+Module Program
+    Sub Main(args As String())
+        Dim app As SAPbouiCOM.Application = Nothing
+        IXLAREN.B1.connectToSboClient(app, "EX", If(args.Length > 0, args(0), Nothing))
+        Console.WriteLine("Company:  {0} on {1}", app.Company.DatabaseName, app.Company.ServerName)
+        Console.WriteLine("User:     {0}", app.Company.UserName)
+        Console.WriteLine("DI:       connected = {0}", IXLAREN.B1.com.Connected)
+
+        IXLAREN.B1.eventListener.addItemEventListenerAfter("139", "1", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED,
+            Sub(ByRef form As SAPbouiCOM.Form, ByRef itemEvent As SAPbouiCOM.ItemEvent) Console.WriteLine("Pressed {0} on {1}", itemEvent.ItemUID, form.UniqueID))
+        Console.WriteLine("Listening to button 1 of form type 139.")
+    End Sub
+End Module

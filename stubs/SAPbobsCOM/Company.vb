@@ -15,7 +15,6 @@ Namespace SAPbobsCOM
         Friend Const ErrLoginContext As Integer = -132
 
         Private _connected As Boolean
-        Private _inTransaction As Boolean
         Private _cookie As String
         Private _lastErrorCode As Integer
         Private _lastErrorDescription As String = ""
@@ -47,9 +46,7 @@ Namespace SAPbobsCOM
         End Property
 
         ''' <summary>
-        ''' The connected user's internal key (OUSR.USERID). Until the user is read from OUSR, a
-        ''' connected company reports 1, the key of the company's first (manager) user; 0 when not
-        ''' connected.
+        ''' The connected user's internal key (OUSR.USERID); 0 when not connected.
         ''' </summary>
         Public ReadOnly Property UserSignature As Integer
             Get
@@ -59,7 +56,7 @@ Namespace SAPbobsCOM
 
         ''' <summary>
         ''' Returns 0 and connects when CompanyDB and UserName name the stand-in's company database and
-        ''' user (SBO_COMPANYDB, SBO_USER; case-insensitive); otherwise returns the error code, which
+        ''' user (SBO_COMPANYDB; a user of OUSR named by SBO_USER; case-insensitive); otherwise returns the error code, which
         ''' GetLastErrorCode and GetLastErrorDescription then report.
         ''' </summary>
         Public Function Connect() As Integer
@@ -67,17 +64,21 @@ Namespace SAPbobsCOM
             If Not String.Equals(If(CompanyDB, ""), Settings.CompanyDB, StringComparison.OrdinalIgnoreCase) Then
                 Return SetError(ErrNoCompanyDB, String.Format("Connection to the company database failed: company database '{0}' does not exist on server '{1}'", CompanyDB, Server))
             End If
-            If Not String.Equals(If(UserName, ""), Settings.UserName, StringComparison.OrdinalIgnoreCase) Then
+            Dim userId As Object = Nothing
+            If String.Equals(If(UserName, ""), Settings.UserName, StringComparison.OrdinalIgnoreCase) Then
+                userId = Db.Scalar(Me, "Select USERID From OUSR Where USER_CODE = @user", "@user", UserName)
+            End If
+            If userId Is Nothing Then
                 Return SetError(ErrBadUser, "The username and the password do not match, or the username does not exist.")
             End If
             _connected = True
-            _userSignature = 1
+            _userSignature = CInt(userId)
             Return ClearError()
         End Function
 
         Public Sub Disconnect()
+            If InTransaction Then Engine.Instance.Rollback(Me)
             _connected = False
-            _inTransaction = False
             _userSignature = 0
         End Sub
 
@@ -118,16 +119,16 @@ Namespace SAPbobsCOM
 
         Public ReadOnly Property InTransaction As Boolean
             Get
-                Return _inTransaction
+                Return Engine.Instance.TransactionDepth(Me) > 0
             End Get
         End Property
 
         Public Sub StartTransaction()
-            _inTransaction = True
+            Engine.Instance.BeginTransaction(Me)
         End Sub
 
         Public Sub EndTransaction(endType As BoWfTransOpt)
-            _inTransaction = False
+            If endType = BoWfTransOpt.wf_Commit Then Engine.Instance.Commit(Me) Else Engine.Instance.Rollback(Me)
         End Sub
 
         ''' <summary>A new business object of the given type, as the SDK's GetBusinessObject.</summary>

@@ -18,8 +18,30 @@ Namespace SAPbobsCOM
             SetResult(New String() {}, New BoFieldTypes() {}, New List(Of Object()))
         End Sub
 
+        ''' <summary>
+        ''' Runs the statement on the company database and shows its first result set; a failure sets
+        ''' the company's last error and throws, as the DI API does.
+        ''' </summary>
         Public Sub DoQuery(QueryStr As String)
-            Throw Later("Recordset.DoQuery (queries on the company database)")
+            Dim result As SqlServerStandIn.ResultSet
+            Try
+                result = Db.Rows(Owner, QueryStr)
+            Catch ex As SqlServerStandIn.EngineException
+                Owner.SetError(-ex.Number, ex.Message)
+                Throw New Runtime.InteropServices.COMException(ex.Message, -ex.Number)
+            End Try
+            Owner.ClearError()
+            SetResult(result.Columns, result.Types.Select(AddressOf FieldType).ToList(), result.Rows)
+        End Sub
+
+        Public ReadOnly Property BoF As Boolean
+            Get
+                Return _position = 0
+            End Get
+        End Property
+
+        Public Sub MoveFirst()
+            _position = 0
         End Sub
 
         Public ReadOnly Property Fields As Fields

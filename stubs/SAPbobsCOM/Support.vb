@@ -1,7 +1,9 @@
 ' Stand-in (test double) for SAP Business One's DI API (SAPbobsCOM): internal helpers shared by the
-' business objects (not part of the SDK): empty date, "comes later" errors, and the row keeping of
-' child collections such as Document_Lines.
+' business objects (not part of the SDK): empty date, "comes later" errors, access to the company
+' database through the SQL Server stand-in's engine, and the row keeping of child collections such
+' as Document_Lines.
 Imports System.Reflection
+Imports SqlServerStandIn
 
 Namespace SAPbobsCOM
 
@@ -22,6 +24,42 @@ Namespace SAPbobsCOM
                 Case BoFieldTypes.db_Date : Return EmptyDate
                 Case Else : Return ""
             End Select
+        End Function
+    End Module
+
+    ''' <summary>
+    ''' The company database as the business objects reach it: statements with @name parameters
+    ''' (given as name, value pairs) run in the company's transaction.
+    ''' </summary>
+    Friend Module Db
+        Friend Function Run(company As Company, tsql As String, ParamArray nameValues() As Object) As EngineResult
+            Dim parameters As New Dictionary(Of String, Object)
+            For i As Integer = 0 To nameValues.Length - 2 Step 2
+                parameters(CStr(nameValues(i))) = If(nameValues(i + 1), DBNull.Value)
+            Next
+            Return Engine.Instance.Execute(tsql, parameters, company)
+        End Function
+
+        ''' <summary>The rows of the statement's first result set.</summary>
+        Friend Function Rows(company As Company, tsql As String, ParamArray nameValues() As Object) As ResultSet
+            Dim result = Run(company, tsql, nameValues)
+            If result.Sets.Count = 0 Then Return New ResultSet()
+            Return result.Sets(0)
+        End Function
+
+        ''' <summary>The first value of the first row; Nothing for no row or NULL.</summary>
+        Friend Function Scalar(company As Company, tsql As String, ParamArray nameValues() As Object) As Object
+            Dim value = Run(company, tsql, nameValues).Scalar
+            If TypeOf value Is DBNull Then Return Nothing
+            Return value
+        End Function
+
+        ''' <summary>The DI field type that shows values of this .NET type.</summary>
+        Friend Function FieldType(type As Type) As BoFieldTypes
+            If type Is GetType(Integer) OrElse type Is GetType(Long) Then Return BoFieldTypes.db_Numeric
+            If type Is GetType(Double) OrElse type Is GetType(Decimal) Then Return BoFieldTypes.db_Float
+            If type Is GetType(Date) Then Return BoFieldTypes.db_Date
+            Return BoFieldTypes.db_Alpha
         End Function
     End Module
 

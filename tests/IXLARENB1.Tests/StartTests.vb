@@ -44,4 +44,18 @@ Public Class StartTests
             "NOSUCHDB", SqlServerStandIn.Settings.UserName, "", SqlServerStandIn.Settings.SaPassword, Nothing, SAPbobsCOM.BoDataServerTypes.dst_MSSQL2012))
         Assert.Contains("-111", ex.Message)
     End Sub
+
+    <Fact>
+    Public Sub J02_company_connect_opens_the_company_and_its_sql_connection()
+        B1.Company_Connect(SqlServerStandIn.Settings.Server, False, "sa", SqlServerStandIn.Settings.SaPassword,
+            SqlServerStandIn.Settings.CompanyDB, SqlServerStandIn.Settings.UserName, "", SqlServerStandIn.Settings.SaPassword, Nothing, SAPbobsCOM.BoDataServerTypes.dst_MSSQL2012)
+        Assert.True(B1.com.Connected)
+        Assert.Equal(1, B1.com.UserSignature)
+        Assert.Equal(SqlServerStandIn.Settings.UserName, B1.sql.ExecuteScalarQuery("Select USER_CODE From OUSR Where USERID = 1", 60))
+
+        B1.Company_Disconnect()
+        Dim wrongUser = Assert.Throws(Of Exception)(Sub() B1.Company_Connect(SqlServerStandIn.Settings.Server, False, "sa", SqlServerStandIn.Settings.SaPassword,
+            SqlServerStandIn.Settings.CompanyDB, "nobody", "", SqlServerStandIn.Settings.SaPassword, Nothing, SAPbobsCOM.BoDataServerTypes.dst_MSSQL2012))
+        Assert.Contains("-8023", wrongUser.Message)
+    End Sub
 End Class

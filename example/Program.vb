@@ -1,5 +1,6 @@
 ' A short add-on: connects to the client (here its stand-in), prints the company and the user,
-' and listens to the "1" button of the sales order form.
+' listens to the "1" button of the sales order form, and lists the users through the DI API and
+' through a direct SQL connection.
 Module Program
     Sub Main(args As String())
         Dim app As SAPbouiCOM.Application = Nothing
@@ -11,5 +12,16 @@ Module Program
         IXLAREN.B1.eventListener.addItemEventListenerAfter("139", "1", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED,
             Sub(ByRef form As SAPbouiCOM.Form, ByRef itemEvent As SAPbouiCOM.ItemEvent) Console.WriteLine("Pressed {0} on {1}", itemEvent.ItemUID, form.UniqueID))
         Console.WriteLine("Listening to button 1 of form type 139.")
+
+        PrintUsers("DI")
+        IXLAREN.B1.initSqlConnection(False, "sa", SqlServerStandIn.Settings.SaPassword)
+        PrintUsers("SQL")
+    End Sub
+
+    Private Sub PrintUsers(path As String)
+        Dim users As New IXLAREN.B1.queryResults("Select USERID, USER_CODE From OUSR Order By USERID")
+        For row As Integer = 0 To users.totalRows - 1
+            Console.WriteLine("{0,-4} user {1}: {2}", path, users.value("USERID", row), users.value("USER_CODE", row))
+        Next
     End Sub
 End Module

@@ -791,7 +791,7 @@ Partial Public Module B1
             Case BoDateTemplate.dt_MMDDCCYY
                 Return "MM/dd/yyyy"
             Case BoDateTemplate.dt_MMDDYY
-                Return "MM/dd/YYYY"
+                Return "MM/dd/yy"
             Case Else
                 Return "dd/MM/yyyy" ' default
         End Select

@@ -383,7 +383,7 @@ Partial Public Module B1
             RecSet_DoQuery_Extended(rs, sqlquery)
 
             'Validate that there is a recordset
-            If rs.EoF Then Throw New Exception(String.Format(My.Resources.exNonexistentKey, UDO_Code))
+            If rs.EoF Then Throw New Exception(String.Format(My.Resources.exNonexistentKey, UDO_Code, "ONNM"))
             ' Reading AutoKey does not advance it. BusinessObject_Increase_AutoKey moves it
             ' separately, so the value returned here stays the same until that call runs.
             Return CType(rs.Fields.Item(0).Value.ToString, Integer)
@@ -395,8 +395,8 @@ Partial Public Module B1
 
     Function BusinessObject_Get_Next_DocEntry(ByVal UDO_Form As sapbouisc.Form) As Integer
         ' This takes the next number from the form's business object rather than from ONNM,
-        ' using the object's key field name.
-        Return UDO_Form.BusinessObject.GetNextSerialNumber("0", UDO_Form.BusinessObject.Key)
+        ' using the object's type.
+        Return UDO_Form.BusinessObject.GetNextSerialNumber("0", UDO_Form.BusinessObject.Type)
     End Function
 
 
@@ -444,7 +444,7 @@ Partial Public Module B1
     ''' <returns>Si el item no tiene ningún precio asignado retorna -1. Si existe retorna el código del precio.</returns>
     Function ProductTree_Get_PriceList(ByVal itemCode As String) As Integer
         Dim sqlQuery = String.Format("Select PriceList From OITT Where Code = N'{0}' ", TSQL_Escape(itemCode))
-        Return Run_Scalar_Query(sqlQuery)
+        Return If(Run_Scalar_Query(sqlQuery), -1)
     End Function
 
 

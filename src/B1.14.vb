@@ -27,7 +27,7 @@ Partial Public Module B1
     Public Sub Order_Tag_Line_As_Unsuccessful_Close(ByVal DocEntry As Integer, ByVal LineNum As Integer)
 
         ' BOTH DESTINATION COLUMNS GET -1, WHICH RECORDS THE LINE WITH NO TARGET DOCUMENT.
-        Dim oInsert As String = String.Format("Insert into [@ixlaren_tmp_orders] ( source_dn, source_de, source_ln, dest_dn, dest_de ) Values ( {0}, {1}, {2}, -1, -1 ) ", DocEntry, Document_Get_Docnum(DocEntry, SAPbobsCOM.BoObjectTypes.oOrders), LineNum)
+        Dim oInsert As String = String.Format("Insert into [@ixlaren_tmp_orders] ( source_dn, source_de, source_ln, dest_dn, dest_de ) Values ( {0}, {1}, {2}, -1, -1 ) ", Document_Get_Docnum(DocEntry, SAPbobsCOM.BoObjectTypes.oOrders), DocEntry, LineNum)
         Run_Query(oInsert, False)
 
     End Sub

@@ -298,7 +298,6 @@ Partial Public Module B1
 
             oUserFields = com.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFields.GetByKey(tableName, fieldId)
-            oUserFields.SaveXML("e:\userfield_to_remove.xml")
 
             If oUserFields.Remove() <> 0 Then
                 Throw New Exception(String.Format("Cannot remove field {0} from table {1}:{2}", name, tableName, CompanyLastErrorString))

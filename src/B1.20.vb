@@ -538,6 +538,7 @@ Partial Public Module [B1]
             det.itemUID = itemUID
             det.formType = formType
             det.menuUID = uid
+            det.handler = handler
             _rightClickEvents.Add(det)
 
             _addMenuEventListenerForRightClickAfter(det.menuUID, handler)

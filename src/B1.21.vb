@@ -465,7 +465,7 @@ Public Class accountClass
     ''' and an empty bound is open-ended.
     ''' </summary>
     Public Function isActive(ByVal valueDate As DateTime) As Boolean
-        If Not (exists()) Then Throw New Exception(String.Format(My.Resources.Resources.exItemCodeNotFound, _accountCode))
+        If Not (exists()) Then Throw New Exception(String.Format(My.Resources.Resources.exNonexistentAccount, _accountCode))
         ' The date is passed as yyyyMMdd text, which SQL Server reads the same way under any
         ' language setting.
         Dim sql As String = String.Format("" _

@@ -358,7 +358,7 @@ Partial Public Module B1
         Public Sub New(ByVal userCode As String)
             Dim query As String = String.Format("Select userid From OUSR Where User_Code = N'{0}' ", Main.TSQL_Escape(userCode))
             Dim result As Object = B1.Run_Scalar_Query(query)
-            If result Is Nothing Then Throw New Exception(String.Format("User ID {0} does not exist", _key))
+            If result Is Nothing Then Throw New Exception(String.Format("User ID {0} does not exist", userCode))
             ' The id is looked up once here; later calls use only the stored number.
             _key = CType(result, Integer)
         End Sub
@@ -459,9 +459,7 @@ Partial Public Module B1
         End Function
 
         Public Function [property](ByVal propertyNumber As Integer) As Boolean
-            ' The format pads the number to two digits: property 5 becomes QryGroup05 and 12 stays
-            ' QryGroup12.
-            Dim query As String = String.Format("Select QryGroup{1:00} From OCRD Where CardCode = N'{0}' ", Main.TSQL_Escape(_cardCode), propertyNumber)
+            Dim query As String = String.Format("Select QryGroup{1} From OCRD Where CardCode = N'{0}' ", Main.TSQL_Escape(_cardCode), propertyNumber)
             Return (CStr(B1.Run_Scalar_Query(query)) = "Y")
         End Function
         Public Function getFieldValue(ByVal fieldName As String) As String

@@ -146,7 +146,7 @@ nextIteration:
                         Case DataDestinationType.matrixViaUserDataSources, DataDestinationType.matrixViaCells
                             startRowToInsert = mat.RowCount
                         Case DataDestinationType.matrixViaDBDataSource
-                            If dst.Size > 0 Then startRowToInsert = dst.Size - 1
+                            If dst.Size > 0 Then startRowToInsert = dst.Size
                         Case DataDestinationType.grid
                             startRowToInsert = grid.DataTable.Rows.Count
                     End Select
@@ -174,7 +174,7 @@ nextIteration:
                                 Case DataDestinationType.matrixViaDBDataSource                  '' Data source is a database table, to set the value you must set the value in the matrix and call the method Matrix.FlushToDataSource(), to get the data to the screen Matrix.LoadFromDataSource()
                                     ' For a data source bound to a matrix the check reads the data
                                     ' source directly, without flushing the matrix.
-                                    keyData = dst.GetValue(ei.mainColumn, startRowToInsert).Trim
+                                    keyData = dst.GetValue(ei.mainColumn, startRowToInsert - 1).Trim
                                 Case DataDestinationType.matrixViaUserDataSources           '' There is no datasource for the colum on this case, only the user data source associated with datasource could be used
                                     keyData = f.DataSources.UserDataSources.Item(mat.Columns.Item(ei.mainColumn).DataBind.Alias).ValueEx.Trim
                                 Case DataDestinationType.grid
@@ -188,7 +188,7 @@ nextIteration:
                             Select Case ei._defaultDestinationType
                                 Case DataDestinationType.matrixViaDBDataSource
                                     dst.InsertRecord(dst.Size)
-                                    startRowToInsert = dst.Size - 1
+                                    startRowToInsert = dst.Size
                                 Case DataDestinationType.matrixViaUserDataSources, DataDestinationType.matrixViaCells
                                     mat.AddRow(1)
                                     startRowToInsert = mat.RowCount

@@ -635,7 +635,7 @@ Partial Public Module B1
             Combobox_Clear(combo)
             For Each item As objects.objectClass In objects.asCollection
                 ' Only objects listed as possible destinations of the chosen source are offered.
-                If Array.IndexOf(sourceObject.possibleDestionationObjects, item.code) > -1 Then
+                If sourceObject.possibleDestionationObjects.Any(Function(c) c = item.code) Then
                     combo.ValidValues.Add(item.code.ToString, item.formName)
                 End If
             Next

@@ -216,28 +216,28 @@ Partial Public Module B1
                     Case SAPbouiCOM.BoDataType.dt_DATE
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
-                    Case SAPbouiCOM.BoFieldsType.ft_AutoNumeric
+                    Case SAPbouiCOM.BoDataType.dt_LONG_NUMBER
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
-                    Case SAPbouiCOM.BoFieldsType.ft_Float
+                    Case SAPbouiCOM.BoDataType.dt_SUM
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
-                    Case SAPbouiCOM.BoFieldsType.ft_Integer
+                    Case SAPbouiCOM.BoDataType.dt_SHORT_NUMBER
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
-                    Case SAPbouiCOM.BoFieldsType.ft_Measure
+                    Case SAPbouiCOM.BoDataType.dt_MEASURE
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
-                    Case SAPbouiCOM.BoFieldsType.ft_Percent
+                    Case SAPbouiCOM.BoDataType.dt_PERCENT
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
-                    Case SAPbouiCOM.BoFieldsType.ft_Price
+                    Case SAPbouiCOM.BoDataType.dt_PRICE
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
-                    Case SAPbouiCOM.BoFieldsType.ft_Quantity
+                    Case SAPbouiCOM.BoDataType.dt_QUANTITY
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
-                    Case SAPbouiCOM.BoFieldsType.ft_Rate
+                    Case SAPbouiCOM.BoDataType.dt_RATE
                         Form.DataSources.UserDataSources.Item(ColumnSBO_ID).ValueEx = "0"
 
                     Case Else
@@ -312,8 +312,8 @@ Partial Public Module B1
                 LineID = "DocEntry"
             End Try
 
-            ' Rows are visited in the order they were selected, starting after row 0.
-            Dim SelectedRow As Integer = Mtx.GetNextSelectedRow(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)
+            ' Rows are visited in row order, starting after row 0.
+            Dim SelectedRow As Integer = Mtx.GetNextSelectedRow(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
 
             If SelectedRow = -1 Then
                 Exit Sub
@@ -328,7 +328,7 @@ Partial Public Module B1
                 ' removed so far is subtracted. For example, after removing record 1, the row
                 ' first at index 4 now sits at index 3.
                 DBD.RemoveRecord(SelectedRow - 1 - RemoveCounter)
-                SelectedRow = Mtx.GetNextSelectedRow(SelectedRow, SAPbouiCOM.BoOrderType.ot_SelectionOrder)
+                SelectedRow = Mtx.GetNextSelectedRow(SelectedRow, SAPbouiCOM.BoOrderType.ot_RowOrder)
                 RemoveCounter += 1
             End While
 
@@ -512,7 +512,7 @@ Partial Public Module B1
 
                 For i As Integer = 0 To Grd.Rows.SelectedRows.Count - 1
 
-                    Dim RowIdx As Integer = Grd.GetDataTableRowIndex(Grd.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))
+                    Dim RowIdx As Integer = Grd.GetDataTableRowIndex(Grd.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
 
                     If RowIdx > -1 Then
                         SelectedGridRows.Add(RowIdx)

@@ -95,7 +95,7 @@ Partial Public Module B1
         ' connection.
         Dim connTemp As New SQL(com.Server, com.CompanyDB, False, "sa", SQL_sa_Password)
 
-        Dim logTable As String = String.Format("brameVik_SBO_Changelog", DateAndTime.Now)
+        Dim logTable As String = String.Format("onClick_SBO_Changelog", DateAndTime.Now)
         If Not connTemp.TableExists(logTable) Then
             ' The log table is created from the embedded script on first use in a company
             ' database.
@@ -372,7 +372,7 @@ Partial Public Module B1
         End If
 
         ' The path is relative to the current directory, giving one file per user per day.
-        Dim path As String = String.Format("Logs\log-{0}-{1:yyyy-MM-dd}.txt", app.Company.UserName, DateTime.Now)
+        Dim path As String = System.IO.Path.Combine("Logs", String.Format("log-{0}-{1:yyyy-MM-dd}.txt", app.Company.UserName, DateTime.Now))
 
         System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(path))
         ' Every field is quoted and embedded quotes are doubled, so commas and quotes in messages

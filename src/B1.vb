@@ -271,7 +271,7 @@ Partial Public Module B1
         Try
             rs = CType(com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             bridge = CType(com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge), SAPbobsCOM.SBObob)
-            rs = bridge.GetObjectKeyBySingleValue(SAPbobsCOM.BoObjectTypes.oItems, "ItemName", CodeBars, SAPbobsCOM.BoQueryConditions.bqc_Equal)
+            rs = bridge.GetObjectKeyBySingleValue(SAPbobsCOM.BoObjectTypes.oItems, "CodeBars", CodeBars, SAPbobsCOM.BoQueryConditions.bqc_Equal)
             Return rs.Fields.Item("ItemCode").Value.ToString()
         Finally
             releaseBusinessObject(rs)
@@ -309,9 +309,9 @@ Partial Public Module B1
     End Function 'Item_Price_Exists
 
     Public Function Item_Price_Exists2(ByVal ItemCode As String, ByVal PriceList As Integer) As Boolean
-        Dim price As Integer
+        Dim price As Double
         Dim query As String = String.Format("Select Price From ITM1 Where ItemCode = N'{0}' and PriceList = {1} ", Replace(ItemCode, "'", "''"), PriceList)
-        price = CInt(sql.ExecuteScalarQuery(query, 60))
+        price = CDbl(sql.ExecuteScalarQuery(query, 60))
         ' A zero price, as with the DI version, counts as no price.
         Return price <> 0
     End Function 'Item_Price_Exists2

@@ -296,7 +296,7 @@ Partial Public Module B1
         dir = System.IO.Path.Combine(dir, "images")
         ' Creates folders action when does not exists. יוצר באופן אוטומטי את התיקיה או התיקיות, במידה והם לא קיימות
         System.IO.Directory.CreateDirectory(dir)
-        Dim bmpPath As String = String.Format("{0}\{1}.bmp", dir, imageFileName)
+        Dim bmpPath As String = System.IO.Path.Combine(dir, imageFileName & ".bmp")
 
         ' An existing file with the same name is overwritten before the menu points to it.
         bitMap.Save(bmpPath)

@@ -162,8 +162,16 @@ Namespace SAPbobsCOM
             End Select
         End Function
 
+        ''' <summary>
+        ''' A new business object from the Index-th BOM/BO element of a DI XML file, as GetAsXML writes it:
+        ''' AdmInfo/Object gives its type, then one element per table with row elements. The object takes
+        ''' its values from the BO element through its Friend ReadXml.
+        ''' </summary>
         Public Function GetBusinessObjectFromXML(FileName As String, Index As Integer) As Object
-            Throw Later("Company.GetBusinessObjectFromXML (business objects read from DI XML)")
+            Dim bo = Xml.Linq.XDocument.Load(FileName).Root.Elements("BO").ElementAt(Index)
+            Dim result = GetBusinessObject(CType(CInt(bo.Element("AdmInfo").Element("Object").Value), BoObjectTypes))
+            result.GetType().GetMethod("ReadXml", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(result, {bo})
+            Return result
         End Function
 
         ''' <summary>The key of the object the last successful Add created.</summary>

@@ -73,7 +73,7 @@ Namespace SAPbobsCOM
             _position = 0
             _fields = New Fields(False)
             For i As Integer = 0 To names.Count - 1
-                _fields.Append(New Field(names(i), _types(i), Me, i))
+                _fields.Append(New Field(names(i), _types(i), Me, i) With {.Description = names(i)}) ' a column's description is its name or alias
             Next
         End Sub
 
@@ -182,16 +182,26 @@ Namespace SAPbobsCOM
             Me.Owner = owner
         End Sub
 
+        ''' <summary>The keys (column ItemCode) of the items whose field PropName (a column of OITM) is equal, not equal or like Value.</summary>
         Public Function GetObjectKeyBySingleValue(ObjNum As BoObjectTypes, PropName As String, Value As String, Condition As BoQueryConditions) As Recordset
-            Throw Later("SBObob.GetObjectKeyBySingleValue (object keys looked up in the company database)")
+            If ObjNum <> BoObjectTypes.oItems Then Throw New NotSupportedException(String.Format("stand-in: GetObjectKeyBySingleValue of object type {0} is not supported", CInt(ObjNum)))
+            Dim result As New Recordset(Owner)
+            result.DoQuery(String.Format("Select ItemCode From OITM Where [{0}] {1} N'{2}'", PropName, {"=", "<>", "Like"}(Condition), Value.Replace("'", "''")))
+            Return result
         End Function
 
+        ''' <summary>One field, CurrencyRate: the currency's rate on the date (ORTT), 0 when there is none, as the SDK help says.</summary>
         Public Function GetCurrencyRate(Currency As String, [Date] As Date) As Recordset
-            Throw Later("SBObob.GetCurrencyRate (exchange rates read from ORTT)")
+            Dim rate = Db.Rows(Owner, "Select IsNull((Select Rate From ORTT Where Currency = @c and RateDate = @d), 0) As CurrencyRate", "@c", Currency, "@d", [Date].Date)
+            Dim result As New Recordset(Owner)
+            result.SetResult(rate.Columns, {BoFieldTypes.db_Float}, rate.Rows)
+            Return result
         End Function
 
+        ''' <summary>Sets the currency's rate on the date (ORTT).</summary>
         Public Sub SetCurrencyRate(Currency As String, RateDate As Date, Rate As Double, Optional UserCurrency As Boolean = False)
-            Throw Later("SBObob.SetCurrencyRate (exchange rates written to ORTT)")
+            Db.Run(Owner, "Delete From ORTT Where Currency = @c and RateDate = @d; Insert Into ORTT (RateDate, Currency, Rate) Values (@d, @c, @r)",
+                "@c", Currency, "@d", RateDate.Date, "@r", Rate)
         End Sub
     End Class
 

@@ -1,17 +1,24 @@
 ' Stand-in (test double) for SAP Business One's DI API (SAPbobsCOM): the company service and its
-' data (CompanyService, AdminInfo, blob access with BlobParams and Blob) and the messages service
-' (MessagesService, Message, recipients).
+' data (CompanyService, AdminInfo from OADM, blob fields with BlobParams and Blob) and the messages
+' service (MessagesService, Message, recipients; messages written to OALR and the inboxes OAIB).
+' Services report a failure by throwing, with the error also set on the company.
+Imports System.Runtime.InteropServices
+
 Namespace SAPbobsCOM
 
     Public Class CompanyService
+        Private Shared ReadOnly AdminMap As New RowMap("OADM", {}, "DateTemplate", "DateFormat", "LocalCurrency", "MainCurncy")
         Friend ReadOnly Owner As Company
 
         Friend Sub New(owner As Company)
             Me.Owner = owner
         End Sub
 
+        ''' <summary>The company's settings (OADM's one row; the defaults when it has none).</summary>
         Public Function GetAdminInfo() As AdminInfo
-            Throw Later("CompanyService.GetAdminInfo (administration data read from OADM)")
+            Dim info As New AdminInfo(), rows = Db.Rows(Owner, "Select DateFormat, MainCurncy From OADM")
+            If rows.Rows.Count > 0 Then AdminMap.Fill(info, rows.Columns, rows.Rows(0))
+            Return info
         End Function
 
         Public Function GetDataInterface(enumMSDI As CompanyServiceDataInterfaces) As Object
@@ -23,13 +30,14 @@ Namespace SAPbobsCOM
             End Select
         End Function
 
+        ''' <summary>The field of the record the key segments name, base64-encoded (a text field as its UTF-8 bytes).</summary>
         Public Function GetBlob(pIBlobParams As BlobParams) As Blob
-            Throw Later("CompanyService.GetBlob (blob fields read from the company database)")
+            Dim keys = Enumerable.Range(0, pIBlobParams.BlobTableKeySegments.Count).Select(Function(i) pIBlobParams.BlobTableKeySegments.Item(i)).ToList()
+            Dim value = Db.Scalar(Owner, String.Format("Select [{0}] From [{1}] Where {2}", pIBlobParams.Field, pIBlobParams.Table,
+                String.Join(" and ", keys.Select(Function(k, i) "[" & k.Name & "] = @k" & i))), keys.SelectMany(Function(k, i) New Object() {"@k" & i, k.Value}).ToArray())
+            If value Is Nothing Then Throw Failure(Owner, New HostError(ErrNotFound, "No matching records found (" & pIBlobParams.Table & ")"))
+            Return New Blob With {.Content = Convert.ToBase64String(If(TryCast(value, Byte()), Text.Encoding.UTF8.GetBytes(CStr(value))))}
         End Function
-
-        Public Sub SaveBlobToFile(pIBlobParams As BlobParams)
-            Throw Later("CompanyService.SaveBlobToFile (blob fields read from the company database)")
-        End Sub
 
         Public Function GetBusinessService(enumServiceType As ServiceTypes) As Object
             Select Case enumServiceType
@@ -49,14 +57,13 @@ Namespace SAPbobsCOM
         Public Property LocalCurrency As String = ""
     End Class
 
-    ''' <summary>Which blob field to read: table, field, key of the record, and the file for SaveBlobToFile.</summary>
+    ''' <summary>Which blob field to read: table, field and key of the record.</summary>
     Public Class BlobParams
         Friend Sub New()
         End Sub
 
         Public Property Table As String = ""
         Public Property Field As String = ""
-        Public Property FileName As String = ""
         Public ReadOnly Property BlobTableKeySegments As New BlobTableKeySegments()
     End Class
 
@@ -117,10 +124,33 @@ Namespace SAPbobsCOM
             End Select
         End Function
 
+        ''' <summary>Writes the message (OALR, from the connected user) and puts it in the inbox (OAIB) of each internal recipient.</summary>
         Public Function SendMessage(pIMessage As Message) As MessageHeader
-            Throw Later("MessagesService.SendMessage (internal messages written to the company database)")
+            Dim inboxes As New List(Of Object)
+            For i = 0 To pIMessage.RecipientCollection.Count - 1
+                Dim recipient = pIMessage.RecipientCollection.Item(i)
+                Dim user = Db.Scalar(Owner, "Select USERID From OUSR Where USER_CODE = @u", "@u", recipient.UserCode)
+                If user Is Nothing Then Throw Failure(Owner, New HostError(ErrNotFound, String.Format("User '{0}' does not exist", recipient.UserCode)))
+                If recipient.SendInternal = BoYesNoEnum.tYES AndAlso Not inboxes.Contains(user) Then inboxes.Add(user)
+            Next
+            Dim code = CInt(Db.Scalar(Owner, "Select IsNull(Max(Code), 0) + 1 From OALR"))
+            Db.Run(Owner, "Insert Into OALR (Code, Type, Priority, Subject, UserText, UserSign) Values (@c, 'M', '1', @s, @t, @u)",
+                "@c", code, "@s", pIMessage.Subject, "@t", pIMessage.Text, "@u", Owner.UserSignature)
+            For Each user In inboxes
+                Db.Run(Owner, "Insert Into OAIB (AlertCode, UserSign, Opened, RecDate, WasRead) Values (@c, @u, 'N', @d, 'N')", "@c", code, "@u", user, "@d", Date.Today)
+            Next
+            Owner.ClearError()
+            Return New MessageHeader With {.Code = code}
         End Function
     End Class
+
+    Friend Module ServiceErrors
+        ''' <summary>The exception a service throws for an error, which it also sets on the company.</summary>
+        Friend Function Failure(company As Company, err As HostError) As COMException
+            company.SetError(err.Code, err.Message)
+            Return New COMException(err.Message, err.Code)
+        End Function
+    End Module
 
     Public Class Message
         Friend Sub New()

@@ -40,6 +40,7 @@ Namespace SAPbouiCOM
         Private ReadOnly _statusBar As New StatusBar()
         Private _filter As EventFilters
         Private _lastBatchResults As String = ""
+        Private ReadOnly _answers As New Queue(Of Integer)
 
         Public Event ItemEvent(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Public Event MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
@@ -113,21 +114,30 @@ Namespace SAPbouiCOM
         End Function
 
         ''' <summary>
-        ''' Shows a modal message box and returns the 1-based index of the button pressed. Nobody
-        ''' sits at the stand-in, so the default button is the answer.
+        ''' Shows a modal message box and returns the 1-based index of the button pressed: the
+        ''' answer given with AnswerNextMessageBox, else the default button.
         ''' </summary>
         Public Function MessageBox(Text As String, Optional DefaultBtn As Integer = 1, Optional Btn1Caption As String = "Ok",
                                    Optional Btn2Caption As String = "", Optional Btn3Caption As String = "") As Integer
             LastMessageBoxText = Text
-            Return DefaultBtn
+            Return If(_answers.Count > 0, _answers.Dequeue(), DefaultBtn)
         End Function
+
+        ''' <summary>Stand-in only (what a user does): the button (1-based) the user presses in the next message box.</summary>
+        Public Sub AnswerNextMessageBox(Btn As Integer)
+            _answers.Enqueue(Btn)
+        End Sub
 
         ''' <summary>The text of the last message box shown.</summary>
         Friend Property LastMessageBoxText As String
 
-        ''' <summary>Raises MenuEvent before and, unless a handler cancels, after.</summary>
+        ''' <summary>
+        ''' Raises MenuEvent before and, unless a handler cancels, opens the client's form of the
+        ''' menu (if it has one) and raises MenuEvent after.
+        ''' </summary>
         Public Sub ActivateMenuItem(MenuUID As String)
             If Not RaiseMenuEvent(MenuUID, True) Then Return
+            SystemForms.Open(Me, MenuUID)
             RaiseMenuEvent(MenuUID, False)
         End Sub
 
@@ -142,15 +152,26 @@ Namespace SAPbouiCOM
             _filter = Filter
         End Sub
 
+        ''' <summary>Runs the actions of SAP's form XML (forms and menus); GetLastBatchResults tells the errors.</summary>
         Public Sub LoadBatchActions(ByRef XmlStr As String)
-            Throw New NotImplementedException("stand-in: LoadBatchActions (forms from XML) comes later")
+            _lastBatchResults = BatchActions.Run(Me, XmlStr)
         End Sub
 
+        ''' <summary>"&lt;result&gt;&lt;errors&gt;" with one error (code, descr) per failed action of the last batch.</summary>
         Public Function GetLastBatchResults() As String
             Return _lastBatchResults
         End Function
 
 #Region "Raising the events (stand-in)"
+
+        ''' <summary>
+        ''' The handlers of an event, each once: a handler attached again (an add-on connecting
+        ''' again to the one client of the process) does not run twice.
+        ''' </summary>
+        Private Shared Function Once(handlers As [Delegate]) As IEnumerable(Of [Delegate])
+            If handlers Is Nothing Then Return New [Delegate]() {}
+            Return handlers.GetInvocationList().Distinct()
+        End Function
 
         ''' <summary>Whether the event filter lets an event of this type on this form type through.</summary>
         Friend Function PassesFilter(eventType As BoEventTypes, formTypeEx As String) As Boolean
@@ -188,7 +209,9 @@ Namespace SAPbouiCOM
             pVal.CharPressed = charPressed
             pVal.InnerEvent = innerEvent
             Dim bubble As Boolean = True
-            RaiseEvent ItemEvent(form.UniqueID, pVal, bubble)
+            For Each h As ItemEventEventHandler In Once(ItemEventEvent)
+                h.Invoke(form.UniqueID, pVal, bubble)
+            Next
             Return bubble OrElse Not beforeAction
         End Function
 
@@ -205,12 +228,14 @@ Namespace SAPbouiCOM
             Return True
         End Function
 
+        ''' <summary>Menu events belong to the main menu form (type 169), whatever form is active.</summary>
         Friend Function RaiseMenuEvent(menuUID As String, beforeAction As Boolean) As Boolean
-            Dim active As Form = _forms.ActiveOrNothing
-            If Not PassesFilter(BoEventTypes.et_MENU_CLICK, If(active Is Nothing, Nothing, active.TypeEx)) Then Return True
+            If Not PassesFilter(BoEventTypes.et_MENU_CLICK, "169") Then Return True
             Dim pVal As New SAPbouiCOM.MenuEvent() With {.MenuUID = menuUID, .BeforeAction = beforeAction}
             Dim bubble As Boolean = True
-            RaiseEvent MenuEvent(pVal, bubble)
+            For Each h As MenuEventEventHandler In Once(MenuEventEvent)
+                h.Invoke(pVal, bubble)
+            Next
             Return bubble OrElse Not beforeAction
         End Function
 
@@ -221,7 +246,9 @@ Namespace SAPbouiCOM
                 .EventType = eventType, .FormUID = form.UniqueID, .FormTypeEx = form.TypeEx, .ObjectKey = objectKey,
                 .Type = form.BusinessObject.Type, .BeforeAction = beforeAction, .ActionSuccess = Not beforeAction AndAlso actionSuccess}
             Dim bubble As Boolean = True
-            RaiseEvent FormDataEvent(info, bubble)
+            For Each h As FormDataEventEventHandler In Once(FormDataEventEvent)
+                h.Invoke(info, bubble)
+            Next
             Return bubble OrElse Not beforeAction
         End Function
 
@@ -232,7 +259,9 @@ Namespace SAPbouiCOM
                 .FormUID = form.UniqueID, .ItemUID = If(itemUID, ""), .ColUID = If(colUID, ""), .Row = row,
                 .BeforeAction = beforeAction, .ActionSuccess = Not beforeAction}
             Dim bubble As Boolean = True
-            RaiseEvent RightClickEvent(info, bubble)
+            For Each h As RightClickEventEventHandler In Once(RightClickEventEvent)
+                h.Invoke(info, bubble)
+            Next
             Return bubble OrElse Not beforeAction
         End Function
 

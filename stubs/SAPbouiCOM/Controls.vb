@@ -173,12 +173,13 @@ Namespace SAPbouiCOM
             _slot = slot
         End Sub
 
+        ''' <summary>Setting the value enters it as a user would: et_VALIDATE before and after.</summary>
         Public Property Value As String
             Get
                 Return _slot.Value
             End Get
             Set(value As String)
-                _slot.Value = value
+                _slot.Perform(BoEventTypes.et_VALIDATE, Sub() _slot.Value = value, itemChanged:=If(value, "") <> _slot.Value)
             End Set
         End Property
 

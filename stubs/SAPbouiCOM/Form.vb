@@ -155,6 +155,19 @@ Namespace SAPbouiCOM
         Public Sub [Select]()
             _app.Forms.Activate(Me)
         End Sub
+
+        ''' <summary>
+        ''' What "1" does on a business object's form in add or update mode: et_FORM_DATA_ADD or
+        ''' _UPDATE before and after (writing the record to the company database comes later); an
+        ''' update leaves the form in OK mode.
+        ''' </summary>
+        Friend Sub SaveRecord()
+            If _businessObject.Type = "" OrElse (Mode <> BoFormMode.fm_ADD_MODE AndAlso Mode <> BoFormMode.fm_UPDATE_MODE) Then Return
+            Dim eventType = If(Mode = BoFormMode.fm_ADD_MODE, BoEventTypes.et_FORM_DATA_ADD, BoEventTypes.et_FORM_DATA_UPDATE)
+            If Not _app.RaiseFormDataEvent(Me, eventType, True, "") Then Return
+            _app.RaiseFormDataEvent(Me, eventType, False, "")
+            If Mode = BoFormMode.fm_UPDATE_MODE Then Mode = BoFormMode.fm_OK_MODE
+        End Sub
     End Class
 
     ''' <summary>The items of a form.</summary>
@@ -297,13 +310,44 @@ Namespace SAPbouiCOM
             End Select
         End Sub
 
+        ''' <summary>What the client does for a press, on system forms also the item's own action.</summary>
+        Friend Property OnPress As System.Action
+
         ''' <summary>What pressing does to the control itself.</summary>
         Private Sub Press()
+            If _uniqueID = "1" Then _form.SaveRecord()
+            If OnPress IsNot Nothing Then OnPress.Invoke()
             If TypeOf _specific Is Folder Then
                 DirectCast(_specific, Folder).SelectInGroup()
             ElseIf TypeOf _specific Is CheckBox Then
                 Dim box = DirectCast(_specific, CheckBox)
                 box.Checked = Not box.Checked
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Stand-in only (what a user does; the UI API has no member for it): the user presses a
+        ''' key (CharPressed, e.g. 40 for Down) on the item or on a matrix cell: et_KEY_DOWN before
+        ''' and, unless a handler cancels, after.
+        ''' </summary>
+        Public Sub PressKey(CharPressed As Integer, Optional ColUID As String = "", Optional Row As Integer = -1)
+            If _form.App.RaiseItemEvent(_form, BoEventTypes.et_KEY_DOWN, True, _uniqueID, ColUID, Row, charPressed:=CharPressed) Then
+                _form.App.RaiseItemEvent(_form, BoEventTypes.et_KEY_DOWN, False, _uniqueID, ColUID, Row, charPressed:=CharPressed)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Stand-in only (what a user does; the UI API has no member for it): the user opens the
+        ''' choose-from-list of the edit text or matrix column (ColUID, Row) and picks the records
+        ''' in Chosen (Nothing: cancels): et_CHOOSE_FROM_LIST before (nothing chosen yet) and,
+        ''' unless a handler cancels, after with the choice.
+        ''' </summary>
+        Public Sub ChooseFromList(Chosen As DataTable, Optional ColUID As String = "", Optional Row As Integer = -1)
+            Dim listUID As String = ""
+            If TypeOf _specific Is EditText Then listUID = DirectCast(_specific, EditText).ChooseFromListUID
+            If TypeOf _specific Is Matrix Then listUID = DirectCast(_specific, Matrix).Columns.Item(ColUID).ChooseFromListUID
+            If _form.App.RaiseItemEvent(_form, BoEventTypes.et_CHOOSE_FROM_LIST, True, _uniqueID, ColUID, Row, chooseFromListUID:=listUID) Then
+                _form.App.RaiseItemEvent(_form, BoEventTypes.et_CHOOSE_FROM_LIST, False, _uniqueID, ColUID, Row, chooseFromListUID:=listUID, selectedObjects:=Chosen)
             End If
         End Sub
     End Class

@@ -223,6 +223,22 @@ Namespace SAPbouiCOM
             End Get
         End Property
 
+        ''' <summary>
+        ''' Clicks a cell (row -1: the title) as a user would: et_CLICK or et_DOUBLE_CLICK before and
+        ''' after; a click in a column that cannot be edited selects the row when the grid allows
+        ''' selection (with Ctrl adding it to the selection).
+        ''' </summary>
+        Public Sub Click(rowIndex As Integer, Optional doubleClick As Boolean = False, Optional ModifiersMask As Integer = 0)
+            Dim form = _grid.Item.Form
+            form.App.Forms.Activate(form)
+            Dim selectRow As System.Action = Sub()
+                                                 If doubleClick OrElse rowIndex < 0 OrElse Editable OrElse _grid.SelectionMode = BoMatrixSelect.ms_None Then Return
+                                                 If _grid.SelectionMode <> BoMatrixSelect.ms_Auto OrElse (ModifiersMask And Cell.CtrlKey) = 0 Then _grid.Rows.SelectedRows.Clear()
+                                                 _grid.Rows.SelectedRows.Add(rowIndex)
+                                             End Sub
+            form.App.PerformItemAction(form, If(doubleClick, BoEventTypes.et_DOUBLE_CLICK, BoEventTypes.et_CLICK), _grid.Item.UniqueID, selectRow, _uniqueID, rowIndex)
+        End Sub
+
         Friend Sub CopySettingsFrom(other As GridColumn)
             Description = other.Description
             Editable = other.Editable

@@ -413,9 +413,14 @@ Namespace SAPbouiCOM
             End Get
         End Property
 
+        ''' <summary>BoModifiersEnum.mt_CTRL: with it a click adds the row to the selection.</summary>
+        Friend Const CtrlKey As Integer = 4096
+
         ''' <summary>
         ''' Clicks the cell: et_CLICK (et_DOUBLE_CLICK, et_MATRIX_LINK_PRESSED) before and after, with
-        ''' the column and row; a check box cell is also pressed (et_ITEM_PRESSED) and toggled.
+        ''' the column and row; a check box cell is also pressed (et_ITEM_PRESSED) and toggled. A
+        ''' click in a column that cannot be edited (e.g. the row number) selects the row, with Ctrl
+        ''' adding it to the selection.
         ''' </summary>
         Public Sub Click(Optional ClickType As BoCellClickType = BoCellClickType.ct_Regular, Optional ModifiersMask As Integer = 0)
             Dim matrix = _column.Matrix
@@ -434,7 +439,7 @@ Namespace SAPbouiCOM
                     End If
                 Case Else
                     Dim selectRow As System.Action = Sub()
-                                                         If matrix.SelectionMode <> BoMatrixSelect.ms_None Then matrix.SelectRow(_row, True, False)
+                                                         If matrix.SelectionMode <> BoMatrixSelect.ms_None AndAlso Not _column.Editable Then matrix.SelectRow(_row, True, matrix.SelectionMode = BoMatrixSelect.ms_Auto AndAlso (ModifiersMask And CtrlKey) <> 0)
                                                      End Sub
                     If Not app.PerformItemAction(form, BoEventTypes.et_CLICK, uid, selectRow, _column.UniqueID, _row) Then Return
                     If _column.Type = BoFormItemTypes.it_CHECK_BOX Then

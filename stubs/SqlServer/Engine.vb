@@ -139,6 +139,8 @@ Namespace SqlServerStandIn
                         End While
                         reader.Close()
                         For i = 0 To result.Columns.Count - 1
+                            Dim index = i
+                            If declared(i) = "" AndAlso result.Rows.All(Function(r) r(index) Is DBNull.Value) Then declared(i) = AggregateType(result.Columns(i))
                             result.Types.Add(ColumnType(result.Rows, i, declared(i)))
                         Next
                         If {"INSERT", "UPDATE", "DELETE"}.Contains(result.Command) Then result.RowsAffected = reader.RecordsAffected
@@ -148,6 +150,19 @@ Namespace SqlServerStandIn
                 Throw Failure(ex)
             End Try
             Return result
+        End Function
+
+        ''' <summary>
+        ''' The type SQL Server gives an aggregate that met no rows (its value is NULL): numeric for Sum, Avg and Count,
+        ''' the column's own type for Max and Min of a column; "" when the name is no such aggregate.
+        ''' </summary>
+        Private Function AggregateType(name As String) As String
+            If Regex.IsMatch(name, "^(sum|avg|count)\(", RegexOptions.IgnoreCase) Then Return "numeric"
+            Dim column = Regex.Match(name, "^(?:max|min)\(\s*(?:\w+\.)?""?(\w+)""?\s*\)$", RegexOptions.IgnoreCase)
+            If Not column.Success Then Return ""
+            Dim found = Run("SELECT p.type FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type = 'table' AND p.name = '" &
+                            column.Groups(1).Value & "' COLLATE NOCASE LIMIT 1").Rows
+            Return If(found.Count = 0, "", CStr(found(0)(0)))
         End Function
 
         ''' <summary>

@@ -146,7 +146,8 @@ Namespace SqlServerStandIn
                 Else
                     U8(&HE7) : U16(If(longText(c), &HFFFF, 8000)) : Raw(Collation)
                 End If
-                BVarChar(result.Columns(c))
+                ' SQLite names an unnamed expression by its text; one longer than any SQL Server name (128) goes out unnamed, as SQL Server sends it.
+                BVarChar(If(result.Columns(c).Length > 128, "", result.Columns(c)))
             Next
             For Each row In result.Rows
                 U8(&HD1)

@@ -42,7 +42,7 @@ Partial Public Module B1
                 If SourceLine < SBO_Source_Document.Lines.Count - 1 Then SBO_Target_Document.Lines.Add()
             Next
             If SBO_Target_Document.Add() <> 0 Then Throw New Exception(CompanyLastErrorString)
-            Return com.GetNewObjectKey
+            Return If(targetCompanyObject, com).GetNewObjectKey
         Finally
             releaseBusinessObject(SBO_Target_Document)
             releaseBusinessObject(SBO_Source_Document)

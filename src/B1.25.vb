@@ -585,7 +585,7 @@ Partial Public Module B1
                         Dim buttons() As String = itemEvent.ItemUID.Split("-")
                         ' Only uids of the form "btn-N" with numeric N come from addButton.
                         ' Other unknown items are ignored.
-                        If buttons.Length = 2 AndAlso buttons(0) = "btn" AndAlso IsNumeric(buttons(1)) Then
+                        If itemEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED AndAlso buttons.Length = 2 AndAlso buttons(0) = "btn" AndAlso IsNumeric(buttons(1)) Then
                             Dim btnHandler As callBack = theClass._buttons(buttons(1)).handler
                             btnHandler.Invoke(theForm)
                         End If

@@ -19,6 +19,8 @@ Namespace SAPbouiCOM
                 Throw Host.Fail("Connection - Could not find SBO that match the connection string")
             End If
             _connected = True
+            ' The company's SQL Server starts with the first connection of the process.
+            SqlServerStandIn.Engine.EnsureStarted()
         End Sub
 
         ''' <summary>Returns the one client of the process.</summary>
@@ -554,6 +556,15 @@ Namespace SAPbouiCOM
             End Try
             If i < 0 OrElse i >= list.Count Then Throw Host.Fail(what & " - Invalid index (" & i & ")")
             Return list(i)
+        End Function
+
+        ''' <summary>The first result set of a statement on the company database (empty when it gives none); its error is the client's.</summary>
+        Friend Function Run(sql As String, Optional parameters As Dictionary(Of String, Object) = Nothing) As ResultSet
+            Try
+                Return If(Engine.Instance.Execute(sql, parameters).Sets.FirstOrDefault(), New ResultSet())
+            Catch ex As EngineException
+                Throw Fail(ex.Message)
+            End Try
         End Function
 
         ''' <summary>Whether an index argument names an element (String) rather than counting (number).</summary>

@@ -1,7 +1,8 @@
 ' Stand-in for SAP Business One's UI API (test double): Application.LoadBatchActions on SAP's form
-' XML ("Adding Forms with XML"): Application/forms/action (add, update)/form with its data sources,
-' items (specific, databind, ValidValues, matrix columns) and choose-from-lists, and
-' Application/Menus/action/Menu. Each action that fails leaves one error for GetLastBatchResults.
+' XML ("Adding Forms with XML"): Application/forms/action (add, update)/form with its data sources
+' (a data table's Query runs on the company database), items (specific, databind, ValidValues,
+' matrix columns) and choose-from-lists, and Application/Menus/action/Menu. Each action that
+' fails leaves one error for GetLastBatchResults.
 Imports System.Xml
 
 Namespace SAPbouiCOM
@@ -87,6 +88,7 @@ Namespace SAPbouiCOM
                 For Each c In Nodes(d, "Columns/Column")
                     table.Columns.Add(c.GetAttribute("Uid"), CType(Int(c, "Type", BoFieldsType.ft_AlphaNumeric), BoFieldsType), Int(c, "MaxLength", 0))
                 Next
+                If Nodes(d, "Query").Count > 0 Then table.ExecuteQuery(Nodes(d, "Query")(0).InnerText)
             Next
             For Each c In Nodes(x, "ChooseFromListCollection/action/ChooseFromList")
                 f.ChooseFromLists.AddInternal(c.GetAttribute("UniqueID"), c.GetAttribute("ObjectType"), Flag(c, "MultiSelection", False))

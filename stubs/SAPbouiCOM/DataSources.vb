@@ -1,8 +1,9 @@
 ' Stand-in for SAP Business One's UI API (test double): a form's data sources (DataSource) - data
 ' tables (DataTables, DataTable, DataColumns, DataColumn, DataRows), database tables
 ' (DBDataSources, DBDataSource, Fields, Field) and user data sources (UserDataSources,
-' UserDataSource) - held in memory. Querying the company database comes later.
+' UserDataSource) - held in memory; data tables and DB data sources query the company database.
 Imports System.Globalization
+Imports SqlServerStandIn
 
 Namespace SAPbouiCOM
 
@@ -127,9 +128,24 @@ Namespace SAPbouiCOM
             _values(rowIndex)(c) = Convert(Value, _columns.Item(c).Type)
         End Sub
 
+        ''' <summary>Replaces columns and rows with the query's result on the company database, each column typed by its values.</summary>
         Public Sub ExecuteQuery(Query As String)
-            Throw New NotImplementedException("stand-in: DataTable.ExecuteQuery (querying the company database) comes later")
+            Dim result = Host.Run(Query)
+            Clear()
+            For i = 0 To result.Columns.Count - 1
+                _columns.Add(result.Columns(i), FieldType(result.Types(i)))
+            Next
+            For Each row In result.Rows
+                _values.Add(row.Select(Function(v, i) Convert(v, _columns.Item(i).Type)).ToList())
+            Next
         End Sub
+
+        ''' <summary>The field type of a result column of this .NET type.</summary>
+        Friend Shared Function FieldType(type As Type) As BoFieldsType
+            If type Is GetType(Integer) OrElse type Is GetType(Long) Then Return BoFieldsType.ft_Integer
+            If type Is GetType(Double) OrElse type Is GetType(Decimal) Then Return BoFieldsType.ft_Float
+            Return If(type Is GetType(Date), BoFieldsType.ft_Date, BoFieldsType.ft_AlphaNumeric)
+        End Function
 
         ''' <summary>Removes every column and row.</summary>
         Public Sub Clear()
@@ -396,8 +412,8 @@ Namespace SAPbouiCOM
     End Class
 
     ''' <summary>
-    ''' Records of a database table, as strings. Until the table's fields come from the database
-    ''' (later), a field becomes known when a value is set for it; an unknown field reads "".
+    ''' Records of a database table, as strings (dates yyyyMMdd). Query makes the table's columns the
+    ''' fields; before it, a field becomes known when a value is set for it; an unknown field reads "".
     ''' </summary>
     Public Class DBDataSource
         Private ReadOnly _tableName As String
@@ -473,8 +489,22 @@ Namespace SAPbouiCOM
             _offset = 0
         End Sub
 
+        ''' <summary>Reads the table's records that meet the conditions (all without), in the order of its first two columns.</summary>
         Public Sub Query(Optional Conditions As Conditions = Nothing)
-            Throw New NotImplementedException("stand-in: DBDataSource.Query (querying the company database) comes later")
+            Dim parameters As New Dictionary(Of String, Object)
+            Dim where = If(Conditions Is Nothing OrElse Conditions.Count = 0, "", " Where " & Conditions.ToSql(parameters))
+            Dim result = Host.Run("Select * From [" & _tableName & "]" & where & " Order By 1, 2", parameters)
+            _fields.Clear()
+            For i = 0 To result.Columns.Count - 1
+                _fields.AddInternal(result.Columns(i), DataTable.FieldType(result.Types(i)))
+            Next
+            Clear()
+            For Each row In result.Rows
+                InsertRecord(Size)
+                For i = 0 To row.Length - 1
+                    _records(Size - 1)(result.Columns(i)) = CStr(DataTable.Convert(row(i), BoFieldsType.ft_AlphaNumeric))
+                Next
+            Next
         End Sub
 
         Private Sub CheckRecord(recordNumber As Integer)
@@ -527,6 +557,10 @@ Namespace SAPbouiCOM
         Friend Function Find(name As String) As Field
             Return _fields.Find(Function(f) String.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase))
         End Function
+
+        Friend Sub Clear()
+            _fields.Clear()
+        End Sub
 
         Friend Function AddInternal(name As String, type As BoFieldsType, Optional size As Integer = 0) As Field
             Dim added As New Field(name, type, size)

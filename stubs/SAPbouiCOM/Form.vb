@@ -68,7 +68,21 @@ Namespace SAPbouiCOM
         Public Property Top As Integer
         Public Property Width As Integer = 400
         Public Property Height As Integer = 300
-        Public Property Mode As BoFormMode = BoFormMode.fm_OK_MODE
+        ''' <summary>The form's mode; find mode starts from empty DB data sources.</summary>
+        Public Property Mode As BoFormMode
+            Get
+                Return _mode
+            End Get
+            Set(value As BoFormMode)
+                If value = BoFormMode.fm_FIND_MODE Then
+                    For Each ds As DBDataSource In _dataSources.DBDataSources
+                        ds.Clear()
+                    Next
+                End If
+                _mode = value
+            End Set
+        End Property
+        Private _mode As BoFormMode = BoFormMode.fm_OK_MODE
         ''' <summary>A mask of BoAutoFormMode values.</summary>
         Public Property SupportedModes As Integer = BoAutoFormMode.afm_All
         Public Property PaneLevel As Integer
@@ -157,14 +171,45 @@ Namespace SAPbouiCOM
         End Sub
 
         ''' <summary>
-        ''' What "1" does on a business object's form in add or update mode: et_FORM_DATA_ADD or
-        ''' _UPDATE before and after (writing the record to the company database comes later); an
-        ''' update leaves the form in OK mode.
+        ''' What "1" does on a business object's form. In find mode: the table of the first DB data
+        ''' source is searched for the values entered in it; the first record found, with the
+        ''' records of the other DB data sources whose tables have its key (its first field),
+        ''' shows in OK mode and in the bound matrices. In add or update mode: et_FORM_DATA_ADD or
+        ''' _UPDATE before and after; an update writes the first DB data source's record back to
+        ''' its table (by its key) and leaves the form in OK mode.
         ''' </summary>
         Friend Sub SaveRecord()
+            Dim header = If(_dataSources.DBDataSources.Count = 0, Nothing, _dataSources.DBDataSources.Item(0))
+            If Mode = BoFormMode.fm_FIND_MODE AndAlso header IsNot Nothing Then
+                Dim entered = header.Fields.Cast(Of Field).Where(Function(f) header.Size > 0 AndAlso header.GetValue(f.Name, 0) <> "")
+                header.Query(Conditions.Equal(entered.SelectMany(Function(f) {f.Name, header.GetValue(f.Name, 0)}).ToArray()))
+                If header.Size = 0 Then
+                    _app.StatusBar.SetText("No matching records found")
+                    Return
+                End If
+                Dim key = header.Fields.Item(0).Name
+                For Each ds As DBDataSource In _dataSources.DBDataSources
+                    If ds IsNot header AndAlso Host.Run("Select * From [" & ds.TableName & "] Where 0 = 1").Columns.Contains(key, StringComparer.OrdinalIgnoreCase) Then
+                        ds.Query(Conditions.Equal(key, header.GetValue(key, 0)))
+                    End If
+                Next
+                For Each it As Item In _items
+                    If TypeOf it.Specific Is Matrix Then DirectCast(it.Specific, Matrix).LoadFromDataSource()
+                Next
+                Mode = BoFormMode.fm_OK_MODE
+            End If
             If _businessObject.Type = "" OrElse (Mode <> BoFormMode.fm_ADD_MODE AndAlso Mode <> BoFormMode.fm_UPDATE_MODE) Then Return
             Dim eventType = If(Mode = BoFormMode.fm_ADD_MODE, BoEventTypes.et_FORM_DATA_ADD, BoEventTypes.et_FORM_DATA_UPDATE)
             If Not _app.RaiseFormDataEvent(Me, eventType, True, "") Then Return
+            If Mode = BoFormMode.fm_UPDATE_MODE AndAlso header IsNot Nothing AndAlso header.Size > 0 Then
+                Dim values As New Dictionary(Of String, Object)
+                For i = 0 To header.Fields.Count - 1
+                    Dim field = header.Fields.Item(i), value = header.GetValue(i, header.Offset)
+                    values("@f" & i) = If(value = "", DBNull.Value, DataTable.Convert(value, field.Type))
+                Next
+                Host.Run("Update [" & header.TableName & "] Set " & String.Join(", ", header.Fields.Cast(Of Field).Skip(1).Select(Function(f, i) "[" & f.Name & "] = @f" & (i + 1))) &
+                         " Where [" & header.Fields.Item(0).Name & "] = @f0", values)
+            End If
             _app.RaiseFormDataEvent(Me, eventType, False, "")
             If Mode = BoFormMode.fm_UPDATE_MODE Then Mode = BoFormMode.fm_OK_MODE
         End Sub
@@ -379,8 +424,12 @@ Namespace SAPbouiCOM
         End Property
         Private _key As String = ""
 
+        ''' <summary>The object's next number as ONNM keeps it (AutoKey); numbering series (NNM1) are not modelled.</summary>
         Public Function GetNextSerialNumber(Series As String, Optional ObjectType As String = "") As Integer
-            Throw New NotImplementedException("stand-in: BusinessObject.GetNextSerialNumber (numbering series in the database) comes later")
+            Dim code = If(ObjectType = "", _type, ObjectType)
+            Dim rows = Host.Run("Select AutoKey From ONNM Where ObjectCode = @o", New Dictionary(Of String, Object) From {{"@o", code}}).Rows
+            If rows.Count = 0 Then Throw Host.Fail("BusinessObject - No numbering for object (" & code & ")")
+            Return CInt(rows(0)(0))
         End Function
     End Class
 
@@ -490,6 +539,27 @@ Namespace SAPbouiCOM
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _conditions.GetEnumerator()
+        End Function
+
+        ''' <summary>The conditions as a WHERE clause (operations co_EQUAL to co_NOT_EQUAL), their values as parameters.</summary>
+        Friend Function ToSql(parameters As Dictionary(Of String, Object)) As String
+            Dim sql As New Text.StringBuilder()
+            For i = 0 To _conditions.Count - 1
+                Dim c = _conditions(i)
+                parameters("@c" & i) = c.CondVal
+                sql.Append(New String("("c, c.BracketOpenNum)).Append("[" & c.Alias & "] " & {"", "=", ">", "<", ">=", "<=", "<>"}(c.Operation) & " @c" & i).Append(New String(")"c, c.BracketCloseNum))
+                If i < _conditions.Count - 1 Then sql.Append(If(c.Relationship = BoConditionRelationship.cr_OR, " Or ", " And "))
+            Next
+            Return sql.ToString()
+        End Function
+
+        ''' <summary>Conditions (joined by AND) that each field named equals the value after it.</summary>
+        Friend Shared Function Equal(ParamArray aliasValues() As String) As Conditions
+            Dim result As New Conditions()
+            For i = 0 To aliasValues.Length - 2 Step 2
+                result._conditions.Add(New Condition() With {.Alias = aliasValues(i), .Operation = BoConditionOperation.co_EQUAL, .CondVal = aliasValues(i + 1)})
+            Next
+            Return result
         End Function
 
         Friend Function Copy() As Conditions

@@ -289,6 +289,7 @@ Namespace SAPbouiCOM
         Private ReadOnly _cells As Cells
 
         Friend Sub New(matrix As Matrix, uniqueID As String, type As BoFormItemTypes)
+            _titleObject.Column = Me
             _matrix = matrix
             _uniqueID = uniqueID
             _type = type
@@ -366,6 +367,13 @@ Namespace SAPbouiCOM
 
         Public Property Caption As String = ""
         Public Property Sortable As Boolean
+        Friend Property Column As Column
+
+        ''' <summary>Clicks a matrix column's title (row 0) as a user would: et_CLICK or et_DOUBLE_CLICK before and after.</summary>
+        Public Sub Click(Optional ClickType As BoCellClickType = BoCellClickType.ct_Regular)
+            Dim it = Column.Matrix.Item
+            it.Form.App.PerformItemAction(it.Form, If(ClickType = BoCellClickType.ct_Double, BoEventTypes.et_DOUBLE_CLICK, BoEventTypes.et_CLICK), it.UniqueID, Nothing, Column.UniqueID, 0)
+        End Sub
     End Class
 
     ''' <summary>The cells of a matrix column, one per row (1-based).</summary>

@@ -120,6 +120,7 @@ Namespace SAPbouiCOM
 
         Public ReadOnly Property SubMenus As Menus
             Get
+                If _uid = "47616" Then SystemForms.ListUdos(_subMenus)
                 Return _subMenus
             End Get
         End Property

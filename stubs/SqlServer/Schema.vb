@@ -64,7 +64,7 @@ Namespace SqlServerStandIn
                 "Credit numeric(19,6), Debit numeric(19,6), PRIMARY KEY (TransId, Line_ID))",
             "OACT (AcctCode nvarchar(15) NOT NULL, AcctName nvarchar(200), ActCurr nvarchar(3), FatherNum nvarchar(15), Postable char(1), " &
                 "ExmIncome char(1), ActType char(1), FrozenFor char(1), FrozenFrom datetime, FrozenTo datetime, ValidFor char(1), " &
-                "ValidFrom datetime, ValidTo datetime, PRIMARY KEY (AcctCode))",
+                "ValidFrom datetime, ValidTo datetime, FrozenComm nvarchar(30), PRIMARY KEY (AcctCode))",
             "ODSC (AbsEntry int NOT NULL, BankCode nvarchar(30), PRIMARY KEY (AbsEntry))",
             "OCRC (CreditCard int NOT NULL, CardName nvarchar(30), PRIMARY KEY (CreditCard))",
             "OCRP (CreditCard int NOT NULL, CrTypeCode int NOT NULL, CrTypeName nvarchar(30), PRIMARY KEY (CreditCard, CrTypeCode))",

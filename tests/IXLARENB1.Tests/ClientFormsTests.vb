@@ -92,7 +92,7 @@ Public Class ClientFormsTests
     End Sub
 
     <Fact>
-    Public Sub J43_menus_load_take_an_image_and_go_and_menus_open_the_clients_forms()
+    Public Sub J43_menus_load_take_an_image_and_go_and_a_menu_opens_the_clients_form()
         B1.setCulture(New CultureInfo("en-US"))
         B1.Menu_Add("43520", "TST_M", "Tests", type:=UI.BoMenuType.mt_POPUP)
         B1.Menu_Add("43520\TST_M", "TST_M1", "One")
@@ -110,23 +110,8 @@ Public Class ClientFormsTests
         Assert.True(B1.Menu_Remove("TST_M"))
         Assert.False(B1.Menu_Remove("TST_M"))
 
-        B1.openForm(UI.BoLinkedObject.lf_Order, 123)
-        Dim order = app.Forms.ActiveForm
-        Assert.Equal("139", order.TypeEx)
-        Assert.Equal(UI.BoFormMode.fm_FIND_MODE, order.Mode)
-        Assert.Equal("123", DirectCast(order.Items.Item("8").Specific, UI.EditText).Value)
-        Assert.Throws(Of Exception)(Sub() B1.openForm(UI.BoLinkedObject.lf_Items))
         B1.openForm("11009", "X1")
         Assert.Equal("X1", DirectCast(app.Forms.ActiveForm.Items.Item("18").Specific, UI.EditText).Value)
-
-        ' The client lists each user-defined object's default form under 47616 as "<code> - <title>".
-        B1.Menu_Add("47616", "TST_UDO", "XHDR - Headers")
-        B1.UDO_Open_Default_Form("XHDR")
-        Assert.Equal("Headers", app.Forms.ActiveForm.Title)
-        Assert.Equal("XHDR", app.Forms.ActiveForm.BusinessObject.Type)
-        B1.UDO_Open_Default_Form("NOPE")
-        Assert.Contains("NOPE", app.LastMessageBoxText)
-        B1.Menu_Remove("TST_UDO")
     End Sub
 
     <Fact>

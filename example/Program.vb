@@ -1,6 +1,6 @@
 ' A short add-on: connects to the client (here its stand-in), prints the company and the user,
-' listens to the "1" button of the sales order form, and lists the users through the DI API and
-' through a direct SQL connection.
+' listens to the "1" button of the sales order form, lists the users through the DI API and
+' through a direct SQL connection, and opens the simple query form on them.
 Module Program
     Sub Main(args As String())
         Dim app As SAPbouiCOM.Application = Nothing
@@ -16,6 +16,13 @@ Module Program
         PrintUsers("DI")
         IXLAREN.B1.initSqlConnection(False, "sa", SqlServerStandIn.Settings.SaPassword)
         PrintUsers("SQL")
+
+        Dim query As New IXLAREN.B1.simpleQuery("Users") With {.query = "Select USER_CODE, U_NAME From OUSR Order By USER_CODE"}
+        Dim usersForm = query.openForm(app.Forms.ActiveForm)
+        Dim grid As SAPbouiCOM.Grid = usersForm.Items.Item("grdData").Specific
+        For row As Integer = 0 To grid.DataTable.Rows.Count - 1
+            Console.WriteLine("Form {0}: {1} ({2})", usersForm.Title, grid.DataTable.GetValue("USER_CODE", row), grid.DataTable.GetValue("U_NAME", row))
+        Next
     End Sub
 
     Private Sub PrintUsers(path As String)

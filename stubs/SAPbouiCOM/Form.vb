@@ -1,5 +1,6 @@
 ' Stand-in for SAP Business One's UI API (test double): a form (Form) with its items (Items, Item),
-' business object, choose-from-lists and conditions (Conditions, Condition), held in memory.
+' business object, choose-from-lists and conditions (Conditions, Condition), held in memory; its
+' "1" finds a record on the company database and writes an update back.
 Namespace SAPbouiCOM
 
     ''' <summary>A form of the client.</summary>
@@ -204,8 +205,8 @@ Namespace SAPbouiCOM
             If Mode = BoFormMode.fm_UPDATE_MODE AndAlso header IsNot Nothing AndAlso header.Size > 0 Then
                 Dim values As New Dictionary(Of String, Object)
                 For i = 0 To header.Fields.Count - 1
-                    Dim field = header.Fields.Item(i), value = header.GetValue(i, header.Offset)
-                    values("@f" & i) = If(value = "", DBNull.Value, DataTable.Convert(value, field.Type))
+                    Dim value = header.GetValue(i, header.Offset)
+                    values("@f" & i) = If(value = "", DBNull.Value, DataTable.Convert(value, header.Fields.Item(i).Type))
                 Next
                 Host.Run("Update [" & header.TableName & "] Set " & String.Join(", ", header.Fields.Cast(Of Field).Skip(1).Select(Function(f, i) "[" & f.Name & "] = @f" & (i + 1))) &
                          " Where [" & header.Fields.Item(0).Name & "] = @f0", values)
@@ -547,7 +548,7 @@ Namespace SAPbouiCOM
             For i = 0 To _conditions.Count - 1
                 Dim c = _conditions(i)
                 parameters("@c" & i) = c.CondVal
-                sql.Append(New String("("c, c.BracketOpenNum)).Append("[" & c.Alias & "] " & {"", "=", ">", "<", ">=", "<=", "<>"}(c.Operation) & " @c" & i).Append(New String(")"c, c.BracketCloseNum))
+                sql.Append(New String("("c, c.BracketOpenNum)).Append(c.Alias & " " & {"", "=", ">", "<", ">=", "<=", "<>"}(c.Operation) & " @c" & i).Append(New String(")"c, c.BracketCloseNum))
                 If i < _conditions.Count - 1 Then sql.Append(If(c.Relationship = BoConditionRelationship.cr_OR, " Or ", " And "))
             Next
             Return sql.ToString()

@@ -37,18 +37,6 @@ Namespace SAPbobsCOM
                 "Where ObjectCode = @o and Series = (Select DfltSeries From ONNM Where ObjectCode = @o)", "@o", code)
             Return {CInt(keys(0)), CInt(keys(1))}
         End Function
-
-        ''' <summary>Attempt as one level of the company's transaction, kept when it answers 0 and undone otherwise.</summary>
-        Friend Function Atomic(company As Company, work As Action) As Integer
-            Dim level As New Object(), result = ErrInvalid
-            Engine.Instance.BeginTransaction(level)
-            Try
-                result = Attempt(company, work)
-            Finally
-                If result = 0 Then Engine.Instance.Commit(level) Else Engine.Instance.Rollback(level)
-            End Try
-            Return result
-        End Function
     End Module
 
     ''' <summary>A marketing document; which one (order, invoice, draft, ...) is given by ObjectType.</summary>
@@ -115,7 +103,7 @@ Namespace SAPbobsCOM
         ''' document's line takes what it leaves empty from that line and reduces its open quantity.
         ''' </summary>
         Public Function Add() As Integer
-            Return Atomic(Owner,
+            Return Answer(Owner,
                 Sub()
                     If ObjectType <> BoObjectTypes.oInventoryGenEntry AndAlso ObjectType <> BoObjectTypes.oInventoryGenExit AndAlso
                         Not Has(Owner, "Select Count(*) From OCRD Where CardCode = @c", "@c", CardCode) Then Throw Invalid(String.Format("Invalid BP code '{0}'", CardCode))
@@ -179,7 +167,7 @@ Namespace SAPbobsCOM
 
         ''' <summary>Writes the read document back: header, changed lines (a quantity change moves the open quantity), new lines.</summary>
         Public Function Update() As Integer
-            Return Atomic(Owner,
+            Return Answer(Owner,
                 Sub()
                     If Not _map.Exists(Owner, DocEntry) Then Throw NotFound(_map)
                     Dim lines = "[" & LineTable(ObjectType) & "]"
@@ -316,7 +304,7 @@ Namespace SAPbobsCOM
 
         ''' <summary>Writes the transfer with new keys; every warehouse named must exist.</summary>
         Public Function Add() As Integer
-            Return Atomic(Owner,
+            Return Answer(Owner,
                 Sub()
                     Dim keys = NextKeys(Owner, BoObjectTypes.oStockTransfer)
                     DocEntry = keys(0)

@@ -313,6 +313,7 @@ Partial Public Module B1
 
             'if the form isn't being tracked, exit sub
             If ICFLImport Is Nothing Then Return
+            If itemEvent.EventType = SAPbouiCOM.BoEventTypes.et_FORM_UNLOAD Then _forms.Remove(formUID) : Return
             form = app.Forms.Item(formUID)
 
             ' Only after-action events are handled, and bubbleEvent is never changed, so no event

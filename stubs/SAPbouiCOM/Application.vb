@@ -133,6 +133,9 @@ Namespace SAPbouiCOM
         ''' <summary>The text of the last message box shown.</summary>
         Friend Property LastMessageBoxText As String
 
+        ''' <summary>The object the last link arrow pressed opened, as "type:key".</summary>
+        Friend Property LinkOpened As String
+
         ''' <summary>
         ''' Raises MenuEvent before and, unless a handler cancels, opens the client's form of the
         ''' menu (if it has one) and raises MenuEvent after.
@@ -219,13 +222,15 @@ Namespace SAPbouiCOM
 
         ''' <summary>
         ''' Raises an item event before, runs what the client does (if no handler set BubbleEvent
-        ''' to False) and raises it after. Returns whether the action ran.
+        ''' to False) and raises it after. Returns whether the action ran. A changed value
+        ''' (itemChanged) puts a form in OK mode into update mode, as in the client.
         ''' </summary>
         Friend Function PerformItemAction(form As Form, eventType As BoEventTypes, itemUID As String, action As System.Action,
                                           Optional colUID As String = "", Optional row As Integer = -1,
                                           Optional itemChanged As Boolean = False) As Boolean
             If Not RaiseItemEvent(form, eventType, True, itemUID, colUID, row, itemChanged) Then Return False
             If action IsNot Nothing Then action()
+            If itemChanged AndAlso form.Mode = BoFormMode.fm_OK_MODE Then form.Mode = BoFormMode.fm_UPDATE_MODE
             RaiseItemEvent(form, eventType, False, itemUID, colUID, row, itemChanged)
             Return True
         End Function

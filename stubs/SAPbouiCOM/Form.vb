@@ -166,6 +166,23 @@ Namespace SAPbouiCOM
             _app.PerformItemAction(Me, BoEventTypes.et_FORM_UNLOAD, "", Sub() _app.Forms.Remove(Me))
         End Sub
 
+        ''' <summary>
+        ''' The unique ID of the item with the focus ("" for none). Setting it moves the focus as a
+        ''' user does (Tab or a click): the item that had it gets et_LOST_FOCUS, an after event only
+        ''' as in the client.
+        ''' </summary>
+        Public Property ActiveItem As String
+            Get
+                Return _activeItem
+            End Get
+            Set(value As String)
+                Dim left = _activeItem
+                _activeItem = _items.Item(value).UniqueID
+                If left <> "" AndAlso left <> value Then _app.RaiseItemEvent(Me, BoEventTypes.et_LOST_FOCUS, False, left)
+            End Set
+        End Property
+        Private _activeItem As String = ""
+
         ''' <summary>Gives the form the focus.</summary>
         Public Sub [Select]()
             _app.Forms.Activate(Me)
@@ -335,7 +352,8 @@ Namespace SAPbouiCOM
         ''' <summary>
         ''' Clicks the item as a user would: et_CLICK before and after; then for a button, folder,
         ''' check box or option button et_ITEM_PRESSED before, the press, and after. Each after
-        ''' event is raised only when no before handler set BubbleEvent to False.
+        ''' event is raised only when no before handler set BubbleEvent to False. Pressing "2"
+        ''' (Cancel) then closes the form (Close).
         ''' </summary>
         Public Sub Click(Optional ClickType As BoCellClickType = BoCellClickType.ct_Regular)
             Dim app = _form.App
@@ -351,7 +369,8 @@ Namespace SAPbouiCOM
                     If Not app.PerformItemAction(_form, BoEventTypes.et_CLICK, _uniqueID, Nothing) Then Return
                     Select Case _type
                         Case BoFormItemTypes.it_BUTTON, BoFormItemTypes.it_FOLDER, BoFormItemTypes.it_CHECK_BOX, BoFormItemTypes.it_OPTION_BUTTON
-                            app.PerformItemAction(_form, BoEventTypes.et_ITEM_PRESSED, _uniqueID, AddressOf Press)
+                            If app.PerformItemAction(_form, BoEventTypes.et_ITEM_PRESSED, _uniqueID, AddressOf Press) AndAlso _uniqueID = "2" AndAlso
+                               app.Forms.Cast(Of Form).Contains(_form) Then _form.Close()
                     End Select
             End Select
         End Sub

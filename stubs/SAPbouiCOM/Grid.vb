@@ -183,7 +183,7 @@ Namespace SAPbouiCOM
 
     ''' <summary>A grid column; Item returns the EditTextColumn, ComboBoxColumn or CheckBoxColumn it is.</summary>
     Public Class GridColumn
-        Private ReadOnly _grid As Grid
+        Protected ReadOnly _grid As Grid
         Private ReadOnly _uniqueID As String
         Private ReadOnly _type As BoGridColumnType
         Private ReadOnly _titleObject As New ColumnTitle()
@@ -268,6 +268,31 @@ Namespace SAPbouiCOM
                 Return _columnSetting
             End Get
         End Property
+
+        ''' <summary>
+        ''' Enters a cell's text (grid row rowIndex) as a user types it: et_VALIDATE before and after,
+        ''' with ColUID and Row; a changed value puts a form in OK mode into update mode.
+        ''' </summary>
+        Public Sub SetText(rowIndex As Integer, newVal As String)
+            Dim form = _grid.Item.Form, dataRow = _grid.GetDataTableRowIndex(rowIndex)
+            If dataRow < 0 Then Throw Host.Fail("Grid - Invalid row (" & rowIndex & ")")
+            form.App.PerformItemAction(form, BoEventTypes.et_VALIDATE, _grid.Item.UniqueID, Sub() _grid.DataTable.SetValue(UniqueID, dataRow, newVal),
+                                       UniqueID, rowIndex, CStr(_grid.DataTable.GetValue(UniqueID, dataRow)) <> newVal)
+        End Sub
+
+        ''' <summary>
+        ''' Presses a cell's link arrow (grid row rowIndex) as a user would: et_MATRIX_LINK_PRESSED
+        ''' before and after, with ColUID and Row. In between the client opens the object of
+        ''' LinkedObjectType whose key the cell then holds; the stand-in notes it in
+        ''' Application.LinkOpened ("type:key") instead of opening the object's form.
+        ''' </summary>
+        Public Sub PressLink(rowIndex As Integer)
+            Dim form = _grid.Item.Form
+            form.App.Forms.Activate(form)
+            form.App.PerformItemAction(form, BoEventTypes.et_MATRIX_LINK_PRESSED, _grid.Item.UniqueID,
+                                       Sub() If LinkedObjectType <> "" Then form.App.LinkOpened = LinkedObjectType & ":" & CStr(_grid.DataTable.GetValue(UniqueID, _grid.GetDataTableRowIndex(rowIndex))),
+                                       UniqueID, rowIndex)
+        End Sub
     End Class
 
     ''' <summary>A grid column of combo boxes.</summary>

@@ -30,7 +30,7 @@ Public Class DialogTests
     End Sub
 
     ''' <summary>The user types the text into the focused box and presses the button.</summary>
-    Private Shared Sub UserTypes(text As String, button As String)
+    Friend Shared Sub UserTypes(text As String, button As String)
         UserDoes(Sub(dialog)
                      Controls(dialog).First(Function(c) c.Focused).Text = text
                      Controls(dialog).OfType(Of Button).First(Function(b) b.Text = button).PerformClick()

@@ -28,6 +28,7 @@ Public Class QueryTests
         Assert.Equal(0, s.ExecuteScalarQuery("Select Count(*) From [@Q03]", 60))
         Assert.Throws(Of SqlClient.SqlException)(Sub() s.ExecuteNonQuery("Update Q03_NONE Set x = 1", 60))
         s.Disconnect()
+        TestData.Connect()
     End Sub
 
     <Fact>

@@ -6,6 +6,7 @@ Public Class ReadyFormsTests
     Private ReadOnly app As UI.Application = StartTests.Connect()
 
     Public Sub New()
+        TestData.Connect()
         B1.eventListener.removeListeners()
     End Sub
 
@@ -34,24 +35,32 @@ Public Class ReadyFormsTests
            "Delete From OUTB Where TableName = N'IXLUDO'", "Insert Into OUTB (TableName, Descr) Values (N'IXLUDO', N'Names')")
         Dim u As New B1.simpleUDO("@IXLUDO", B1.simpleUDO.selections.multipleSelection)
         u.addEditTextColumn("U_Name")
+        u.addLinkedButton(UI.BoLinkedObject.lf_BusinessPartner, "Name")
         Dim f = u.openForm()
         Dim g = Grid(f, "grdData")
+        Dim name As UI.EditTextColumn = g.Columns.Item("Name")
         Assert.Equal("Names", f.Title)
         Assert.Equal(2, g.DataTable.Rows.Count)
+        name.PressLink(1)
+        Assert.Equal("2:Bob", app.LinkOpened)
 
         f.Items.Item("btnRemRow").Click()
         Assert.Contains(Res("exNoRowsSelected"), app.LastMessageBoxText)
         Assert.Equal(2, g.DataTable.Rows.Count)
 
+        name.SetText(1, "Bo")
+        Assert.Equal(UI.BoFormMode.fm_UPDATE_MODE, f.Mode)
+        f.Items.Item("1").Click()
+        Assert.Equal("Bo", B1.Run_Scalar_Query("Select U_Name From [@IXLUDO] Where DocEntry = 2"))
         f.Items.Item("btnAddRow").Click()
-        g.DataTable.SetValue("Name", 2, "Cid")
+        name.SetText(2, "Cid")
         f.Items.Item("1").Click()
         Assert.Equal("Cid", B1.Run_Scalar_Query("Select U_Name From [@IXLUDO] Where DocEntry = 3"))
 
         g.Columns.Item("#").Click(0)
         app.AnswerNextMessageBox(1)
         f.Items.Item("btnRemRow").Click()
-        Assert.Equal({"Bob", "Cid"}, B1.Run_StringVector_Query("Select U_Name From [@IXLUDO] Order By DocEntry"))
+        Assert.Equal({"Bo", "Cid"}, B1.Run_StringVector_Query("Select U_Name From [@IXLUDO] Order By DocEntry"))
         Assert.Equal(2, B1.Run_Scalar_Query("Select Max(DocEntry) From [@IXLUDO]"))
         Assert.Equal(2, g.DataTable.Rows.Count)
     End Sub
@@ -62,8 +71,9 @@ Public Class ReadyFormsTests
            "Insert Into OITM (ItemCode, ItemName) Values (N'IXQ1', N'Bolt'), (N'IXQ2', N'Nut')")
         Dim seen As New List(Of String)
         Dim q As New B1.simpleQuery("Items", B1.simpleQuery.selections.singleSelection, Sub(ByRef f As UI.Form) seen.Add("double-click"))
-        q.query = "Select ItemCode, ItemName From OITM Where ItemCode Like N'IXQ%' Order By ItemCode"
+        q.query = "Select ItemCode, ItemName, DocNum = 70, DocEntry = 7, ObjType = N'17' From OITM Where ItemCode Like N'IXQ%' Order By ItemCode"
         q("ItemCode").setLink(UI.BoLinkedObject.lf_Items)
+        q("DocNum").setLink("DocEntry", "ObjType")
         q.addButton("Print", Sub(ByRef f As UI.Form) seen.Add("print " & f.UniqueID))
         Dim form = q.openForm(app.Forms.ActiveForm)
         Dim g = Grid(form, "grdData")
@@ -71,6 +81,8 @@ Public Class ReadyFormsTests
         Assert.True(form.Visible)
         Assert.Equal("Nut", g.DataTable.GetValue("ItemName", 1))
         Assert.Equal("4", DirectCast(g.Columns.Item("ItemCode"), UI.EditTextColumn).LinkedObjectType)
+        DirectCast(g.Columns.Item("DocNum"), UI.EditTextColumn).PressLink(1)
+        Assert.Equal({"17:7", "70"}, {app.LinkOpened, CStr(g.DataTable.GetValue("DocNum", 1))})
 
         g.Columns.Item("ItemName").Click(1, doubleClick:=True)
         form.Items.Item("btn-0").Click()
@@ -103,14 +115,17 @@ Public Class ReadyFormsTests
         Return file
     End Function
 
-    ''' <summary>The user maps spreadsheet columns A, B, … to fields in the importer's matrix, enters the file and first row and presses Import.</summary>
+    ''' <summary>The user maps spreadsheet columns A, B, … to fields in the importer's matrix, browses for the file, enters the first row and presses Import.</summary>
     Private Function Import(ei As B1.excelImporter, file As String, ParamArray fields As String()) As UI.Form
         Dim f = B1.excelImporter.loadForm(ei)
         Dim m As UI.Matrix = f.Items.Item("matData").Specific
         For r = 1 To fields.Length
             DirectCast(m.Columns.Item("Field").Cells.Item(r).Specific, UI.ComboBox).Select(fields(r - 1))
         Next
-        DirectCast(f.Items.Item("FileName").Specific, UI.EditText).Value = file
+        If file <> "" Then
+            DialogTests.UserTypes(file, "Open")
+            f.Items.Item("btnBrowse").Click()
+        End If
         DirectCast(f.Items.Item("FirstRow").Specific, UI.EditText).Value = "2"
         f.Items.Item("btnGo").Click()
         Return f
@@ -149,6 +164,8 @@ Public Class ReadyFormsTests
             Assert.Equal(String.Format(Res("exEmptyField"), Res("sFileName")), app.LastMessageBoxText.Trim())
             Assert.Contains(f, app.Forms.Cast(Of UI.Form))
             f.Items.Item("2").Click()
+            Assert.DoesNotContain(f, app.Forms.Cast(Of UI.Form))
+            B1.excelImporter.loadForm(importer(B1.DataDestinationType.matrixViaCells, "mtxCells", B1.ColumnDataType.dataColumn)).Close()
 
             app.FontHeight = 12
             f = Import(importer(B1.DataDestinationType.matrixViaCells, "mtxCells", B1.ColumnDataType.dataColumn), file, "ItemCode", "Qty")
@@ -178,7 +195,7 @@ Public Class ReadyFormsTests
     Public Sub J56_document_lines_chains_fetch_open_order_lines_and_create_deliveries()
         Db("OCRD", Nothing, "Delete From OCRD Where CardCode = N'IXC1'", "Insert Into OCRD (CardCode, CardName) Values (N'IXC1', N'Chains Ltd')",
            "Delete From ORDR Where DocEntry = 9561", "Delete From RDR1 Where DocEntry = 9561",
-           "Insert Into ORDR (DocEntry, DocNum, ObjType, DocDate, DocDueDate, CardCode) Values (9561, 9561, N'17', '20240105', '20240110', N'IXC1')",
+           "Insert Into ORDR (DocEntry, DocNum, ObjType, DocDate, DocDueDate, CardCode) Values (9561, 61, N'17', '20240105', '20240110', N'IXC1')",
            "Insert Into RDR1 (DocEntry, LineNum, ItemCode, Dscription, Quantity, Price, DiscPrcnt, OpenQty, LineStatus) Values (9561, 0, N'A1', N'Bolt', 4, 2.5, 0, 4, 'O')")
         Dim chains As New B1.documentLinesChainsClass() With {.defaultSourceObject = 17, .defaultDestinationObject = -1}
         Dim f = chains.openNewForm()
@@ -187,6 +204,8 @@ Public Class ReadyFormsTests
         Dim g = Grid(f, "grdData")
         Assert.True(f.Items.Item("grdData").Visible)
         Assert.Equal(1, g.DataTable.Rows.Count)
+        DirectCast(g.Columns.Item(Res("ctDocNum")), UI.EditTextColumn).PressLink(0)
+        Assert.Equal({"17:9561", "61"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctDocNum"), 0))})
         Assert.Equal({"13", "15"}, DirectCast(f.Items.Item("DstType").Specific, UI.ComboBox).ValidValues.Cast(Of UI.ValidValue).Select(Function(v) v.Value).OrderBy(Function(v) v))
 
         Dim noType = Assert.Throws(Of Exception)(Sub() f.Items.Item("btnCreate").Click())
@@ -203,7 +222,7 @@ Public Class ReadyFormsTests
 
     <Fact>
     Public Sub J58_change_log_tracks_saves_and_shows_a_fields_old_and_new_value()
-        Db("@IXLHDR", "DocEntry int NOT NULL, U_Status nvarchar(1)", "Delete From [@IXLHDR]", "Insert Into [@IXLHDR] Values (1, N'O'), (2, N'O')",
+        Db("@IXLHDR", "DocEntry int NOT NULL, U_Status nvarchar(1), U_Note nvarchar(20)", "Delete From [@IXLHDR]", "Insert Into [@IXLHDR] Values (1, N'O', N'a'), (2, N'O', N'a')",
            "Delete From OUDO Where Code = N'IXLHDR'", "Insert Into OUDO (Code, Name, TableName) Values (N'IXLHDR', N'Header', N'IXLHDR')",
            "Delete From CUFD Where TableID = N'@IXLHDR'", "Insert Into CUFD (TableID, FieldID, AliasID, Descr) Values (N'@IXLHDR', 0, N'Status', N'Status')",
            "Delete From OUTB Where TableName = N'IXLHDR'", "Insert Into OUTB (TableName, Descr) Values (N'IXLHDR', N'Header')")
@@ -214,7 +233,8 @@ Public Class ReadyFormsTests
                                                        <items><action type="add"><item uid="1" type="4"/><item uid="cmbStatus" type="113"><specific>
                                                            <ValidValues><action type="add"><ValidValue value="O" description="Open"/><ValidValue value="C" description="Closed"/></action></ValidValues>
                                                            <databind databound="1" table="@IXLHDR" alias="U_Status"/>
-                                                       </specific></item></action></items></form></action></forms></Application>.ToString())
+                                                       </specific></item><item uid="txtNote" type="16"><specific><databind databound="1" table="@IXLHDR" alias="U_Note"/></specific></item>
+                                                       </action></items></form></action></forms></Application>.ToString())
                        Dim conditions As UI.Conditions = app.CreateObject(UI.BoCreatableObjectType.cot_Conditions)
                        Dim c = conditions.Add()
                        c.Alias = "DocEntry" : c.Operation = UI.BoConditionOperation.co_EQUAL : c.CondVal = docEntry.ToString()
@@ -223,16 +243,20 @@ Public Class ReadyFormsTests
                        Return f
                    End Function
         B1.eventListener.addItemEventListenerAfter("TST58", "cmbStatus", UI.BoEventTypes.et_COMBO_SELECT, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
+        B1.eventListener.addItemEventListenerAfter("TST58", "txtNote", UI.BoEventTypes.et_LOST_FOCUS, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
         B1.eventListener.addDataEventListenerBefore("TST58", UI.BoEventTypes.et_FORM_DATA_UPDATE, Sub(ByRef f As UI.Form, ByRef e As UI.BusinessObjectInfo, ByRef bubble As Boolean) B1.Handle_Changelog_Save_Changes(f, pwd))
         B1.eventListener.addMenuEventListenerBefore("4876", Sub(ByRef e As UI.MenuEvent) B1.Handle_Changelog_Form(app.Forms.ActiveForm, True, pwd))
 
         Dim doc = open(1)
         DirectCast(doc.Items.Item("cmbStatus").Specific, UI.ComboBox).Select("C")
         Assert.Equal("@IXLHDR,-1,U_Status", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
-        doc.Mode = UI.BoFormMode.fm_UPDATE_MODE
+        doc.ActiveItem = "txtNote"
+        DirectCast(doc.Items.Item("txtNote").Specific, UI.EditText).Value = "b"
+        doc.ActiveItem = "cmbStatus"
+        Assert.Equal("@IXLHDR,-1,U_Status;@IXLHDR,-1,U_Note", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
         doc.Items.Item("1").Click()
         Assert.Equal("", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
-        Assert.Equal("U_Status: O > C", B1.Run_Scalar_Query("Select Field + ': ' + OldVal + ' > ' + NewVal From onClick_SBO_Changelog Where [Table] = N'@IXLHDR' And DocEntry = 1 And LineID = -1"))
+        Assert.Equal({"U_Note: a > b", "U_Status: O > C"}, B1.Run_StringVector_Query("Select Field + ': ' + OldVal + ' > ' + NewVal From onClick_SBO_Changelog Where [Table] = N'@IXLHDR' And DocEntry = 1 And LineID = -1 Order By Field"))
 
         doc.Select()
         app.ActivateMenuItem("4876")

@@ -94,7 +94,8 @@ Namespace SAPbobsCOM
             Dim header = Db.Rows(Owner, "Select * From [" & HeaderTable(type) & "] Where DocEntry = @e", "@e", entry)
             If header.Rows.Count = 0 Then Return False
             _map.Fill(Me, header.Columns, header.Rows(0))
-            Lines.Load(_lineMap, Db.Rows(Owner, "Select * From [" & LineTable(type) & "] Where DocEntry = @e Order By VisOrder, LineNum", "@e", entry))
+            Lines.Load(Db.Rows(Owner, "Select * From [" & LineTable(type) & "] Where DocEntry = @e Order By VisOrder, LineNum", "@e", entry), _lineMap)
+            If Lines.Count > 0 Then Lines.SetCurrentLine(0)
             Return True
         End Function
 
@@ -218,11 +219,11 @@ Namespace SAPbobsCOM
     End Class
 
     Public Class Document_Lines
+        Inherits MetadataLines
         Private _userFields As New UserFields()
-        Private ReadOnly _lines As LineSet
 
         Friend Sub New()
-            _lines = New LineSet(Me)
+            Start()
         End Sub
 
         Public Property DocEntry As Integer
@@ -253,29 +254,6 @@ Namespace SAPbobsCOM
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _lines.Count
-            End Get
-        End Property
-
-        Public Sub SetCurrentLine(LineNum As Integer)
-            _lines.SetCurrentLine(LineNum)
-        End Sub
-
-        Public Sub Add()
-            _lines.Add()
-        End Sub
-
-        ''' <summary>Replaces the lines with the rows read and shows the first.</summary>
-        Friend Sub Load(map As RowMap, rows As ResultSet)
-            _lines.Clear()
-            For Each row In rows.Rows
-                _lines.Add()
-                map.Fill(Me, rows.Columns, row)
-            Next
-            If Count > 0 Then SetCurrentLine(0)
-        End Sub
     End Class
 
     ''' <summary>An inventory transfer between warehouses (OWTR); GetByKey reads its header.</summary>
@@ -326,10 +304,10 @@ Namespace SAPbobsCOM
     End Class
 
     Public Class StockTransfer_Lines
-        Private ReadOnly _lines As LineSet
+        Inherits MetadataLines
 
         Friend Sub New()
-            _lines = New LineSet(Me)
+            Start()
         End Sub
 
         Public Property DocEntry As Integer
@@ -340,20 +318,6 @@ Namespace SAPbobsCOM
         Public Property WarehouseCode As String = ""
         Public Property Quantity As Double
         Public Property Price As Double
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _lines.Count
-            End Get
-        End Property
-
-        Public Sub SetCurrentLine(LineNum As Integer)
-            _lines.SetCurrentLine(LineNum)
-        End Sub
-
-        Public Sub Add()
-            _lines.Add()
-        End Sub
     End Class
 
     ''' <summary>A line of an external bank statement (OBNK), numbered per account.</summary>

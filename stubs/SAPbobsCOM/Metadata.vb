@@ -79,7 +79,7 @@ Namespace SAPbobsCOM
     End Module
 
     ''' <summary>
-    ''' A child collection of a metadata object. Its rows are kept by LineSet; as with the host, the
+    ''' A child collection of a DI object (metadata, document or transfer lines). Its rows are kept by LineSet; as with the host, the
     ''' blank row that the last Add leaves is not written.
     ''' </summary>
     Public MustInherit Class MetadataLines

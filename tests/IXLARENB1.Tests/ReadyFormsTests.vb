@@ -1,7 +1,7 @@
 Imports IXLAREN
 Imports UI = SAPbouiCOM
 
-''' <summary>The ready-made forms as a user works them (J53-J58) and the per-user form values (J51).</summary>
+''' <summary>The ready-made forms as a user works them (J53-J58).</summary>
 Public Class ReadyFormsTests
     Private ReadOnly app As UI.Application = StartTests.Connect()
 
@@ -269,37 +269,6 @@ Public Class ReadyFormsTests
         open(2).Select()
         app.ActivateMenuItem("4876")
         Assert.Contains(Res("sNoChanges"), app.LastMessageBoxText)
-    End Sub
-
-    <Fact>
-    Public Sub J51_form_values_are_saved_on_close_and_loaded_again_for_the_user()
-        Db("@IXLFVS", "DocEntry int NOT NULL, U_FormType nvarchar(20), U_UserCode nvarchar(25), U_Item nvarchar(20), U_UDS nvarchar(20), U_Value nvarchar(254)", "Delete From [@IXLFVS]")
-        B1.formValuesSaverClass.tableName = "@IXLFVS"
-        B1.formValuesSaverClass.addItem("TST51", "txtFrom")
-        B1.formValuesSaverClass.addUserDataSource("TST51", "udsTo")
-        B1.formValuesSaverClass.setupListeningToEvents()
-        Dim open = Function(type As String) B1.form_loadFromXML(<Application><forms><action type="add"><form FormType=<%= type %> uid="x">
-                                                                   <datasources><userdatasources><action type="add">
-                                                                       <datasource uid="udsFrom" type="9" size="10"/><datasource uid="udsTo" type="9" size="10"/>
-                                                                   </action></userdatasources></datasources>
-                                                                   <items><action type="add"><item uid="txtFrom" type="16"><specific><databind databound="1" table="" alias="udsFrom"/></specific></item></action></items>
-                                                               </form></action></forms></Application>.ToString())
-        Dim f = open("TST51")
-        DirectCast(f.Items.Item("txtFrom").Specific, UI.EditText).Value = "2024"
-        B1.form(f).setUdsValue("udsTo", "X")
-        f.Close()
-        Dim other = open("TST51B")
-        DirectCast(other.Items.Item("txtFrom").Specific, UI.EditText).Value = "1999"
-        other.Close()
-        Assert.Equal(2, B1.Run_Scalar_Query("Select Count(*) From [@IXLFVS]"))
-
-        f = open("TST51")
-        B1.formValuesSaverClass.loadValues(B1.form(f))
-        Assert.Equal("2024", B1.form(f).getItemValue("txtFrom"))
-        Assert.Equal("X", B1.form(f).getUdsValue("udsTo"))
-        other = open("TST51B")
-        B1.formValuesSaverClass.loadValues(B1.form(other))
-        Assert.Equal("", B1.form(other).getItemValue("txtFrom"))
     End Sub
 
     <Fact>

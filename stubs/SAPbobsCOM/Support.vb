@@ -1,5 +1,5 @@
 ' Stand-in (test double) for SAP Business One's DI API (SAPbobsCOM): internal helpers shared by the
-' business objects (not part of the SDK): empty date, "comes later" errors, access to the company
+' business objects (not part of the SDK): empty date, access to the company
 ' database through the SQL Server stand-in's engine, and the row keeping of child collections such
 ' as Document_Lines.
 Imports System.Reflection
@@ -10,11 +10,6 @@ Namespace SAPbobsCOM
     Friend Module StandIn
         ''' <summary>The DI API's value for an empty date.</summary>
         Friend ReadOnly EmptyDate As New Date(1899, 12, 30)
-
-        ''' <summary>The error of a member whose work on the company database is not written yet.</summary>
-        Friend Function Later(what As String) As NotImplementedException
-            Return New NotImplementedException("stand-in: " & what & " comes later")
-        End Function
 
         ''' <summary>The value a field of this type shows for NULL (or when there is no current row).</summary>
         Friend Function TypedDefault(type As BoFieldTypes) As Object

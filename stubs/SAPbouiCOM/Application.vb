@@ -111,7 +111,7 @@ Namespace SAPbouiCOM
                 Case BoCreatableObjectType.cot_MenuCreationParams
                     Return New MenuCreationParams()
                 Case Else
-                    Throw New NotImplementedException("stand-in: CreateObject(" & Type.ToString() & ") comes later")
+                    Throw New NotSupportedException("stand-in: CreateObject(" & Type.ToString() & ") is not supported")
             End Select
         End Function
 

@@ -55,8 +55,9 @@ Partial Public Module B1
         Return value.Replace("'", "''")
     End Function
 
-    ' Replaces any known tags in the querystring
+    ' Replaces any known tags in the querystring; before the document exists (its header fields) there is nothing to fill them with
     Private Function Create_Documents_Parse_Query(ByRef document As SAPbobsCOM.Documents, ByVal query As String) As String
+        If document Is Nothing Then Return query
         query = query.Replace("[[Document.CardCode]]", Create_Documents_Escape_Value(document.CardCode))
         query = query.Replace("[[Document.CardName]]", Create_Documents_Escape_Value(document.CardName))
         query = query.Replace("[[Line.ItemCode]]", Create_Documents_Escape_Value(document.Lines.ItemCode))
@@ -201,9 +202,11 @@ Partial Public Module B1
                         If currentRowNumber > 1 Then document.Lines.Add() ' When current line number is greater than one, start a new line in the SAP Object
                         Dim currentItemCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "ItemCode")
                         If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" AndAlso Not item(currentItemCode).exists Then Throw New Exception(String.Format("Item {0} does not exist", currentItemCode))
+                        If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" Then document.Lines.ItemCode = currentItemCode
                         Dim currentQuantity As Double = Create_Documents_GetMandatoryField(document, currentLineNode, "Quantity")
                         Dim currentWarehouseCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "WarehouseCode")
                         If Not currentWarehouseCode Is Nothing AndAlso Not WareHouse_Exists(currentWarehouseCode) Then Throw New Exception(String.Format("Warehouse {0} does not exist", currentWarehouseCode))
+                        If Not currentWarehouseCode Is Nothing Then document.Lines.WarehouseCode = currentWarehouseCode
                         Dim currentUnitPrice As String = Create_Documents_GetOptionalField(document, currentLineNode, "UnitPrice")
                         Dim currentPriceAfterDiscount As String = Create_Documents_GetOptionalField(document, currentLineNode, "PriceAfterDiscount")
                         Dim currentDiscount As String = Create_Documents_GetOptionalField(document, currentLineNode, "DiscountPercent")
@@ -223,11 +226,9 @@ Partial Public Module B1
                             document.Lines.BaseLine = currentBaseLine
                         End If
 
-                        If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" Then document.Lines.ItemCode = currentItemCode
                         document.Lines.Quantity = CDbl(IIf(createNegative, -1, 1)) * currentQuantity
                         Dim itemTotal As Double = document.Lines.Quantity
                         If Not currentFreeText Is Nothing Then document.Lines.FreeText = currentFreeText
-                        If Not currentWarehouseCode Is Nothing Then document.Lines.WarehouseCode = currentWarehouseCode
                         If Not currentLineSlpCode Is Nothing Then document.Lines.SalesPersonCode = str2int(currentLineSlpCode, "SalesPersonCode")
                         If Not currentSerialNum Is Nothing Then document.Lines.SerialNum = currentSerialNum
                         If Not currentDescription Is Nothing Then document.Lines.ItemDescription = currentDescription
@@ -308,6 +309,7 @@ Partial Public Module B1
                 If Not isInTransaction Then com.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
 
                 releaseBusinessObject(document)
+                document = Nothing
 
                 XMLDocument.SelectSingleNode("/Documents").RemoveChild(currentDocumentNode)
                 If UpdatedXML IsNot Nothing Then UpdatedXML = XMLDocument.InnerXml

@@ -26,6 +26,8 @@ Partial Public Module B1
 
     Public Sub Order_Tag_Line_As_Unsuccessful_Close(ByVal DocEntry As Integer, ByVal LineNum As Integer)
 
+        ' THE TABLE IS CREATED FROM THE RESOURCE SCRIPT THE FIRST TIME IT IS MISSING.
+        If Not SQL_TableExists("[@ixlaren_tmp_orders]") Then Run_Query(My.Resources.create_tmp_orders_table, False)
         ' BOTH DESTINATION COLUMNS GET -1, WHICH RECORDS THE LINE WITH NO TARGET DOCUMENT.
         Dim oInsert As String = String.Format("Insert into [@ixlaren_tmp_orders] ( source_dn, source_de, source_ln, dest_dn, dest_de ) Values ( {0}, {1}, {2}, -1, -1 ) ", Document_Get_Docnum(DocEntry, SAPbobsCOM.BoObjectTypes.oOrders), DocEntry, LineNum)
         Run_Query(oInsert, False)

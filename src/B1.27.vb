@@ -50,11 +50,11 @@ Partial Module B1
         "[{7}]  = T2.CardName, " & _
         "[{8}]  = T1.ItemCode, " & _
         "[{9}]  = T1.Dscription, " & _
-        "[{10}] = T1.Price, " & _
+        "[{10}] = T1.PriceBefDi, " & _
         "[{11}] = T1.Quantity, " & _
         "[{12}] = T1.DiscPrcnt, " & _
         "[{13}] = T1.OpenQty, " & _
-        "[{14}] = T1.Price, " & _
+        "[{14}] = T1.PriceBefDi, " & _
         "[{15}] = T1.DiscPrcnt, " & _
         "[{16}] = T1.OpenQty" & _
         " From            {{0}} T0" & _

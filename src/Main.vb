@@ -81,9 +81,13 @@ Namespace Global.IXLAREN
             Return fileName.Replace("*", CStr(counter))
         End Function
 
-        ''' <summary>Opens the file with the program the system associates with it.</summary>
+        ''' <summary>Opens the file with the program the system associates with it (on Unix xdg-open, given the path as Mono's MONO_IOMAP reads it).</summary>
         Public Sub Open_File(ByVal fileName As String)
-            Process.Start(New ProcessStartInfo(fileName) With {.UseShellExecute = True})
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                Process.Start(New ProcessStartInfo("xdg-open") With {.UseShellExecute = False, .Arguments = """" & fileName.Replace("\"c, "/"c) & """"})
+            Else
+                Process.Start(New ProcessStartInfo(fileName) With {.UseShellExecute = True})
+            End If
         End Sub
 
         ''' <summary>Posts form data and returns the answer's body.</summary>

@@ -44,7 +44,8 @@ Namespace SAPbobsCOM
         Private Shared ReadOnly HeaderColumns As String() = {"DocEntry", "DocEntry", "DocNum", "DocNum", "DocObjectCode", "ObjType",
             "DocType", "DocType", "DocumentStatus", "DocStatus", "CardCode", "CardCode", "CardName", "CardName", "DocDate", "DocDate",
             "DocDueDate", "DocDueDate", "TaxDate", "TaxDate", "JournalMemo", "JrnlMemo", "Comments", "Comments", "NumAtCard", "NumAtCard",
-            "FederalTaxID", "LicTradNum", "SalesPersonCode", "SlpCode", "VatPercent", "VatPercent", "DiscountPercent", "DiscPrcnt", "DocTotal", "DocTotal"}
+            "FederalTaxID", "LicTradNum", "SalesPersonCode", "SlpCode", "VatPercent", "VatPercent", "DiscountPercent", "DiscPrcnt", "DocTotal", "DocTotal",
+            "DocCurrency", "DocCur"}
         Private Shared ReadOnly LineColumns As String() = {"DocEntry", "DocEntry", "LineNum", "LineNum", "VisualOrder", "VisOrder",
             "ItemCode", "ItemCode", "ItemDescription", "Dscription", "Quantity", "Quantity", "Price", "Price", "UnitPrice", "PriceBefDi",
             "DiscountPercent", "DiscPrcnt", "WarehouseCode", "WhsCode", "FreeText", "FreeTxt", "SerialNum", "SerialNum",
@@ -75,6 +76,8 @@ Namespace SAPbobsCOM
         Public Property JournalMemo As String = ""
         Public Property Comments As String = ""
         Public Property NumAtCard As String = ""
+        ''' <summary>Left empty, Add sets it to the partner's currency (the local one for a partner in all currencies, "##").</summary>
+        Public Property DocCurrency As String = ""
         Public Property FederalTaxID As String = ""
         Public Property SalesPersonCode As Integer = -1
         Public Property VatPercent As Double
@@ -101,13 +104,14 @@ Namespace SAPbobsCOM
 
         ''' <summary>
         ''' Writes the document with new keys and its lines, skipping empty ones. A line based on another
-        ''' document's line takes what it leaves empty from that line and reduces its open quantity.
+        ''' document's line takes what the add-on left unset from that line and reduces its open quantity.
         ''' </summary>
         Public Function Add() As Integer
             Return Answer(Owner,
                 Sub()
                     If ObjectType <> BoObjectTypes.oInventoryGenEntry AndAlso ObjectType <> BoObjectTypes.oInventoryGenExit AndAlso
                         Not Has(Owner, "Select Count(*) From OCRD Where CardCode = @c", "@c", CardCode) Then Throw Invalid(String.Format("Invalid BP code '{0}'", CardCode))
+                    If DocCurrency = "" Then DocCurrency = CStr(Db.Scalar(Owner, "Select Case When Currency = N'##' Then (Select MainCurncy From OADM) Else Currency End From OCRD Where CardCode = @c", "@c", CardCode))
                     Dim keys = NextKeys(Owner, ObjectType), count = 0
                     DocEntry = keys(0)
                     DocNum = keys(1)
@@ -139,10 +143,12 @@ Namespace SAPbobsCOM
                 If Lines.ItemCode = "" Then
                     Lines.ItemCode = baseLine.ItemCode
                     Lines.ItemDescription = baseLine.ItemDescription
+                    Lines.WarehouseCode = baseLine.WarehouseCode
+                End If
+                If Lines.Price = 0 AndAlso Lines.UnitPrice = 0 Then
                     Lines.Price = baseLine.Price
                     Lines.UnitPrice = baseLine.UnitPrice
                     Lines.DiscountPercent = baseLine.DiscountPercent
-                    Lines.WarehouseCode = baseLine.WarehouseCode
                 End If
                 If Lines.Quantity = 0 Then Lines.Quantity = Convert.ToDouble(base.Rows(0)(0))
                 Db.Run(Owner, "Update " & baseLines & " Set OpenQty = OpenQty - @q, LineStatus = Case When OpenQty - @q > 0 Then 'O' Else 'C' End" & where &

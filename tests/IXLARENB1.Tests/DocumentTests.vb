@@ -9,7 +9,7 @@ Imports DI = SAPbobsCOM
 Public Class DocumentTests
     ''' <summary>
     ''' Customer D-C and supplier D-S, items D-I1 and D-I2 ("D Item 2"), warehouses D-W1 and D-W2, user fields
-    ''' on orders, invoices and drafts, the add-on's table [@IXLAREN_TMP_ORDERS], order, draft and transfer
+    ''' on orders, invoices and drafts, a price of D-I2 in price list 1, order, draft and transfer
     ''' series that start far from the documents' keys (a DocNum is never taken for a DocEntry), and delivery
     ''' keys far from order keys.
     ''' </summary>
@@ -20,7 +20,7 @@ Public Class DocumentTests
             "Alter Table ORDR Add U_DNote nvarchar(20)", "Alter Table RDR1 Add U_DLine nvarchar(20)",
             "Alter Table ODRF Add U_DNote nvarchar(20)", "Alter Table DRF1 Add U_DLine nvarchar(20)",
             "Alter Table OINV Add U_DNote nvarchar(20)", "Alter Table INV1 Add U_DLine nvarchar(20)",
-            "Create Table [@IXLAREN_TMP_ORDERS] (source_dn int, source_de int, source_ln int, dest_dn int, dest_de int)")
+            "Insert Into ITM1 (ItemCode, PriceList, Price) Values (N'D-I2', 1, 20)")
         For Each type In {17, 67, 112}
             TestData.Insert(String.Format("Insert Into NNM1 (ObjectCode, Series, NextNumber) Select N'{0}', 1, 1 Where Not Exists (Select 1 From NNM1 Where ObjectCode = N'{0}')", type),
                 String.Format("Update NNM1 Set NextNumber = NextNumber + 7000 Where ObjectCode = N'{0}'", type))
@@ -56,13 +56,15 @@ Public Class DocumentTests
         Dim created As New List(Of Integer), updated = ""
         Dim count = B1.Create_Documents(
             <Documents>
-                <Order><CardCode>D-C</CardCode><DocType>17</DocType><DocDate>20240305</DocDate><DocDueDate>20240310</DocDueDate>
+                <Order><CardCode query="Select CardCode From OCRD Where CardName = N'D Customer'"/><DocType>17</DocType><DocDate>20240305</DocDate><DocDueDate>20240310</DocDueDate>
                     <Comments>from xml</Comments><NumAtCard>PO-7</NumAtCard><U_DNote>n1</U_DNote>
                     <Lines>
                         <Line><ItemCode>D-I1</ItemCode><Quantity>2</Quantity><UnitPrice>10</UnitPrice><DiscountPercent>50</DiscountPercent><WarehouseCode>D-W1</WarehouseCode><U_DLine>l1</U_DLine></Line>
-                        <Line><ItemCode query="Select ItemCode From OITM Where ItemName = N'D Item 2' and N'[[Document.CardCode]]' = N'D-C'"/><Quantity>1</Quantity><PriceAfterDiscount>8</PriceAfterDiscount></Line>
+                        <Line><ItemCode query="Select ItemCode From OITM Where ItemName = N'D Item 2' and N'[[Document.CardCode]]' = N'D-C'"/><Quantity>1</Quantity><WarehouseCode>D-W2</WarehouseCode><PriceAfterDiscount>8</PriceAfterDiscount>
+                            <UnitPrice query="Select Price From ITM1 Where ItemCode = N'[[Line.ItemCode]]' and PriceList = 1 and N'[[Line.WarehouseCode]]' = N'D-W2'"/></Line>
                     </Lines></Order>
-                <Invoice><CardCode>D-C</CardCode><DocType>13</DocType><Lines><Line><ItemCode>D-I1</ItemCode><Quantity>-3</Quantity><UnitPrice>5</UnitPrice></Line></Lines></Invoice>
+                <Invoice><CardCode>D-C</CardCode><DocType>13</DocType><NumAtCard query="Select CardCode From OCRD Where CardCode = N'[[Document.CardCode]]'"/>
+                    <Lines><Line><ItemCode>D-I1</ItemCode><Quantity>-3</Quantity><UnitPrice>5</UnitPrice></Line></Lines></Invoice>
             </Documents>.ToString(), False, updated, Sub(xml, entry) created.Add(entry), Nothing, False, True)
 
         Assert.Equal(2, count)
@@ -71,8 +73,8 @@ Public Class DocumentTests
             Row("Select CardCode, DocDate, DocDueDate, Comments, NumAtCard, U_DNote, DocTotal From ORDR Where DocEntry = " & created(0)))
         Assert.Equal(New Object() {"D-I1", 2D, 10D, 50D, 5D, "D-W1", "l1", 2D, "O"},
             Row("Select ItemCode, Quantity, PriceBefDi, DiscPrcnt, Price, WhsCode, U_DLine, OpenQty, LineStatus From RDR1 Where LineNum = 0 and DocEntry = " & created(0)))
-        Assert.Equal(New Object() {"D-I2", 8D}, Row("Select ItemCode, Price From RDR1 Where LineNum = 1 and DocEntry = " & created(0)))
-        Assert.Equal(New Object() {"D-C", 3D, 15D}, Row("Select T0.CardCode, T1.Quantity, T0.DocTotal From ORIN T0 Inner Join RIN1 T1 on T1.DocEntry = T0.DocEntry Where T0.DocEntry = " & created(1)))
+        Assert.Equal(New Object() {"D-I2", 8D, 20D, 60D}, Row("Select ItemCode, Price, PriceBefDi, DiscPrcnt From RDR1 Where LineNum = 1 and DocEntry = " & created(0)))
+        Assert.Equal(New Object() {"D-C", 3D, 15D, ""}, Row("Select T0.CardCode, T1.Quantity, T0.DocTotal, T0.NumAtCard From ORIN T0 Inner Join RIN1 T1 on T1.DocEntry = T0.DocEntry Where T0.DocEntry = " & created(1)))
     End Sub
 
     <Fact>

@@ -92,7 +92,8 @@ Public Class LookupTests
 
     <Fact>
     Public Sub J27_document_keys_are_looked_up()
-        TestData.Insert("Insert Into ORDR (DocEntry, DocNum, DocCur) Values (2701, 27001, N'EUR')")
+        TestData.Insert("Insert Into ORDR (DocEntry, DocNum, DocCur) Values (2701, 27001, N'EUR')",
+            "Insert Into OCRD (CardCode, CardName, Currency) Values (N'Q27U', N'Q27 Dollars', N'USD')", "Insert Into OITM (ItemCode, ItemName) Values (N'Q27I', N'Q27 Item')")
         TestData.BothPaths(
             Sub()
                 Assert.Equal("2701", B1.GetObjectKey(SAPbobsCOM.BoObjectTypes.oOrders, 27001))
@@ -108,6 +109,8 @@ Public Class LookupTests
         Assert.Contains("27099", Fails(Sub() B1.BusinessObject_Get_DocEntry("ORDR", 27099)))
         Assert.Equal("EUR", B1.Document_Get_Currency(2701, "ORDR"))
         Assert.Contains("2799", Fails(Sub() B1.Document_Get_Currency(2799, "ORDR")))
+        B1.Order_Create("Q27U", Today, Today, New SortedList From {{1, New Hashtable From {{"ItemCode", "Q27I"}, {"Quantity", 1}}}})
+        Assert.Equal("USD", B1.Document_Get_Currency(B1.com.GetNewObjectKey(), "ORDR"))
     End Sub
 
     <Fact>

@@ -116,6 +116,16 @@ Public Class QueryTests
         End While
         Assert.Equal(expected.Replace("|", vbCrLf), csv)
         Assert.Equal("The report has no data.", Assert.ThrowsAny(Of Exception)(Sub() B1.Run_Query_Into_CSV_File("Select Ref1 From OJDT Where TransId = 8999")).Message)
+        ' The system's opener (xdg-open) ends at BROWSER once no mailcap viewer would open a terminal on the display.
+        Dim opened = IO.Path.Combine(IO.Path.GetTempPath(), "q08-opened.csv")
+        Environment.SetEnvironmentVariable("MAILCAPS", "/dev/null")
+        Environment.SetEnvironmentVariable("BROWSER", "cp %s " & opened)
+        B1.Run_Query_Into_CSV_File(query)
+        For wait = 1 To 100
+            If IO.File.Exists(opened) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(B1.Run_Query_Into_CSV_String(query), IO.File.ReadAllText(opened))
     End Sub
 
     <Fact>

@@ -196,7 +196,7 @@ Public Class ReadyFormsTests
         Db("OCRD", Nothing, "Delete From OCRD Where CardCode = N'IXC1'", "Insert Into OCRD (CardCode, CardName) Values (N'IXC1', N'Chains Ltd')",
            "Delete From ORDR Where DocEntry = 9561", "Delete From RDR1 Where DocEntry = 9561",
            "Insert Into ORDR (DocEntry, DocNum, ObjType, DocDate, DocDueDate, CardCode) Values (9561, 61, N'17', '20240105', '20240110', N'IXC1')",
-           "Insert Into RDR1 (DocEntry, LineNum, ItemCode, Dscription, Quantity, Price, DiscPrcnt, OpenQty, LineStatus) Values (9561, 0, N'A1', N'Bolt', 4, 2.5, 0, 4, 'O')")
+           "Insert Into RDR1 (DocEntry, LineNum, ItemCode, Dscription, Quantity, PriceBefDi, Price, DiscPrcnt, OpenQty, LineStatus) Values (9561, 0, N'A1', N'Bolt', 4, 8, 7, 12.5, 4, 'O')")
         Dim chains As New B1.documentLinesChainsClass() With {.defaultSourceObject = 17, .defaultDestinationObject = -1}
         Dim f = chains.openNewForm()
         DirectCast(f.Items.Item("CCode").Specific, UI.EditText).Value = "IXC1"
@@ -204,6 +204,7 @@ Public Class ReadyFormsTests
         Dim g = Grid(f, "grdData")
         Assert.True(f.Items.Item("grdData").Visible)
         Assert.Equal(1, g.DataTable.Rows.Count)
+        Assert.Equal({8.0, 8.0}, {g.DataTable.GetValue(Res("ctPriceBeforeDiscount"), 0), g.DataTable.GetValue(Res("ctNewPriceBeforeDiscount"), 0)})
         DirectCast(g.Columns.Item(Res("ctDocNum")), UI.EditTextColumn).PressLink(0)
         Assert.Equal({"17:9561", "61"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctDocNum"), 0))})
         Assert.Equal({"13", "15"}, DirectCast(f.Items.Item("DstType").Specific, UI.ComboBox).ValidValues.Cast(Of UI.ValidValue).Select(Function(v) v.Value).OrderBy(Function(v) v))
@@ -213,11 +214,12 @@ Public Class ReadyFormsTests
         DirectCast(f.Items.Item("DstType").Specific, UI.ComboBox).Select("15")
         Assert.Equal(Res("exNoRowsSelected"), Assert.Throws(Of Exception)(Sub() f.Items.Item("btnCreate").Click()).Message)
 
+        DirectCast(g.Columns.Item(Res("ctNewPriceBeforeDiscount")), UI.EditTextColumn).SetText(0, "9.5")
         g.Columns.Item(Res("ctCardCode")).Click(0)
         app.AnswerNextMessageBox(1)
         f.Items.Item("btnCreate").Click()
         Assert.Contains(String.Format(Res("sDocumentsCreatedSuccessfuly"), 1), app.LastMessageBoxText)
-        Assert.Equal("IXC1", B1.Run_Scalar_Query("Select T0.CardCode From ODLN T0 Inner Join DLN1 T1 On T1.DocEntry = T0.DocEntry Where T1.ItemCode = N'A1'"))
+        Assert.Equal(New Object() {"IXC1", 9.5D, 12.5D, 8.3125D}, ItemTests.Row("Select T0.CardCode, T1.PriceBefDi, T1.DiscPrcnt, T1.Price From ODLN T0 Inner Join DLN1 T1 On T1.DocEntry = T0.DocEntry Where T1.ItemCode = N'A1'"))
     End Sub
 
     <Fact>

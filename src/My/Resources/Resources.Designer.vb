@@ -61,6 +61,12 @@ Namespace My.Resources
             End Get
         End Property
         
+        Friend ReadOnly Property create_tmp_orders_table() As String
+            Get
+                Return ResourceManager.GetString("create_tmp_orders_table", resourceCulture)
+            End Get
+        End Property
+        
         Friend ReadOnly Property ctCardCode() As String
             Get
                 Return ResourceManager.GetString("ctCardCode", resourceCulture)

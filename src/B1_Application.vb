@@ -327,9 +327,9 @@ Partial Public Module B1
         batchXMLDocRoot = batchXMLDoc.DocumentElement
         Main.removeFeaturesFromXML(batchXMLDoc, batchXMLDocRoot, featuresList)
 
-        ' Every child of Action must carry a UniqueID attribute. A missing one throws outside the
+        ' Every child of action must carry a UniqueID attribute. A missing one throws outside the
         ' Try and stops the loop.
-        For Each menuNode In batchXMLDoc.SelectNodes("/Application/Menus/Action/*")
+        For Each menuNode In batchXMLDoc.SelectNodes("/Application/Menus/action/*")
             menuUID = menuNode.Attributes("UniqueID").Value
             Try
                 ' Removal errors are ignored so one absent menu does not stop the rest from being

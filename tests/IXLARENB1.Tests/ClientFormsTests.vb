@@ -97,9 +97,9 @@ Public Class ClientFormsTests
         B1.Menu_Add("43520", "TST_M", "Tests", type:=UI.BoMenuType.mt_POPUP)
         B1.Menu_Add("43520\TST_M", "TST_M1", "One")
         Assert.Equal("One", B1.Menu_Add("43520\TST_M", "TST_M1", "Again").String)
-        Dim menusXml = <Application><Menus><Action type="add">
+        Dim menusXml = <Application><Menus><action type="add">
                            <Menu FatherUID="TST_M" UniqueID="TST_M2" String="Two" Type="1" Position="0"/>
-                       </Action></Menus></Application>.ToString()
+                       </action></Menus></Application>.ToString()
         B1.Menus_Load(menusXml)
         Assert.Equal("TST_M2", app.Menus.Item("TST_M").SubMenus.Item(0).UID)
         B1.Menus_Set_Image("TST_M2", New Drawing.Bitmap(4, 4), "tst_m2")

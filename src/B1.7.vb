@@ -369,6 +369,7 @@ Partial Public Module B1
             Dim Mtx As SAPbouiCOM.Matrix = Form.Items.Item(MatrixUID).Specific
 
             Dim SelectedRows As ArrayList = Matrix_Get_Selected_Rows(Mtx)
+            SelectedRows.Sort()
 
             Dim TotalRemoveRows As Integer = 0
 

@@ -200,6 +200,18 @@ Public Class ClientDataTests
         mtxU.Columns.Item("Qty").Cells.Item(2).Click()
         B1.Handle_Add_Row_After(f, "mtxU")
         Assert.Equal({"I1", "", "I1"}, Enumerable.Range(1, 3).Select(Function(r) B1.Matrix_Get_Cell_Value(mtxU, r, "Item")))
+
+        ' Rows selected from the bottom up are removed, the others stay.
+        B1.Matrix_Remove_All_Rows(mtxU)
+        For Each v In {"A1", "B2", "C3", "D4"}
+            f.DataSources.UserDataSources.Item("udsItem").ValueEx = v
+            mtxU.AddRow()
+        Next
+        B1.eventListener.addItemEventListenerAfter("TSTD", "btnRem", UI.BoEventTypes.et_ITEM_PRESSED, Sub(ByRef form As UI.Form, ByRef ev As UI.ItemEvent) B1.Handle_Rem_Row_After(form, ev, "mtxU"))
+        mtxU.Columns.Item("Qty").Cells.Item(3).Click()
+        mtxU.Columns.Item("Qty").Cells.Item(1).Click(ModifiersMask:=4096)
+        f.Items.Item("btnRem").Click()
+        Assert.Equal({"B2", "D4"}, Enumerable.Range(1, mtxU.RowCount).Select(Function(r) B1.Matrix_Get_Cell_Value(mtxU, r, "Item")))
     End Sub
 
     <Fact>

@@ -164,9 +164,9 @@ Partial Public Module B1
 
             End If
 
-            Dim DefaultColumnAfterSave As Object = Matrix_Preference_Get(Form, MatrixUID, MatrixPreferenceKey.MainColumn)
+            Dim DefaultColumnAfterSave As Object = Matrix_Preference_Get(Form, MatrixUID, MatrixPreferenceKey.ColumnToClickInNewRow)
             If DefaultColumnAfterSave Is Nothing Then
-                If LineNumCol IsNot Nothing Then
+                If LineNumCol IsNot Nothing AndAlso AdededRowNumber + 1 > 0 Then
                     Mtx.Columns.Item(LineNumCol).Cells.Item(AdededRowNumber + 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                 End If
             ElseIf DefaultColumnAfterSave IsNot "" Then

@@ -167,6 +167,9 @@ Public Class ClientDataTests
         ' The Add button appends a line after the last filled one, the Down key on the last line too;
         ' the Remove button removes the selected lines; LineId stays 1..n.
         B1.Matrix_Preference_AddUpdate(f.TypeEx, "mtx", B1.MatrixPreferenceKey.MainColumn, "U_Item")
+        B1.Matrix_Preference_AddUpdate(f.TypeEx, "mtx", B1.MatrixPreferenceKey.ColumnToClickInNewRow, "U_Qty")
+        Dim clicked As String = Nothing
+        B1.eventListener.addItemEventListenerAfter("TSTD", "mtx", UI.BoEventTypes.et_CLICK, Sub(ByRef form As UI.Form, ByRef ev As UI.ItemEvent) clicked = ev.ColUID & ev.Row)
         B1.eventListener.addItemEventListenerAfter("TSTD", "btnAdd", UI.BoEventTypes.et_ITEM_PRESSED, Sub(ByRef form As UI.Form, ByRef ev As UI.ItemEvent) B1.Handle_Add_Row_After(form, "mtx", "@LINES", ev))
         B1.eventListener.addItemEventListenerBefore("TSTD", "btnRem", UI.BoEventTypes.et_ITEM_PRESSED, Sub(ByRef form As UI.Form, ByRef ev As UI.ItemEvent, ByRef bubble As Boolean) B1.Handle_Rem_Row_Before(form, ev, bubble, "mtx"))
         B1.eventListener.addItemEventListenerAfter("TSTD", "btnRem", UI.BoEventTypes.et_ITEM_PRESSED, Sub(ByRef form As UI.Form, ByRef ev As UI.ItemEvent) B1.Handle_Rem_Row_After(form, ev, "mtx", "@LINES"))
@@ -174,7 +177,9 @@ Public Class ClientDataTests
         f.Items.Item("btnAdd").Click()
         Assert.Equal({4, 4}, {lines.Size, Matrix.RowCount})
         Assert.Equal("4", lines.GetValue("LineId", 3))
+        Assert.Equal("U_Qty4", clicked)
         Assert.Equal(UI.BoFormMode.fm_UPDATE_MODE, f.Mode)
+        B1.Matrix_Preference_AddUpdate(f.TypeEx, "mtx", B1.MatrixPreferenceKey.ColumnToClickInNewRow, Nothing)
         f.Items.Item("btnAdd").Click()
         Assert.Equal(4, lines.Size)
         Assert.Equal(Res("exLastLineAlreadyEmpty"), app.StatusBar.LastText)

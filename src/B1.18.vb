@@ -323,6 +323,7 @@ Partial Public Module B1
             ' If no row is marked "A" or "U", no query runs.
             If Not sql Is Nothing Then
                 Run_Query(sql, False)
+                loadGrid()
             End If
 
         End Sub

@@ -56,6 +56,9 @@ Public Class ReadyFormsTests
         name.SetText(2, "Cid")
         f.Items.Item("1").Click()
         Assert.Equal("Cid", B1.Run_Scalar_Query("Select U_Name From [@IXLUDO] Where DocEntry = 3"))
+        name.SetText(0, "An")
+        f.Items.Item("1").Click()
+        Assert.Equal({"An", "Bo", "Cid"}, B1.Run_StringVector_Query("Select U_Name From [@IXLUDO] Order By DocEntry"))
 
         g.Columns.Item("#").Click(0)
         app.AnswerNextMessageBox(1)

@@ -27,9 +27,12 @@ Partial Public Module B1
         ' reports a change.
         If ItemEvent.EventType = BoEventTypes.et_LOST_FOCUS Then
             Select Case oItem.Type
-                Case BoFormItemTypes.it_EDIT, BoFormItemTypes.it_COMBO_BOX
+                Case BoFormItemTypes.it_EDIT
                     alias_name = CType(oItem.Specific, EditText).DataBind.Alias
                     table_name = CType(oItem.Specific, EditText).DataBind.TableName
+                Case BoFormItemTypes.it_COMBO_BOX
+                    alias_name = CType(oItem.Specific, ComboBox).DataBind.Alias
+                    table_name = CType(oItem.Specific, ComboBox).DataBind.TableName
                 Case BoFormItemTypes.it_MATRIX
                     alias_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.Alias
                     table_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.TableName
@@ -44,9 +47,12 @@ Partial Public Module B1
                 Case BoFormItemTypes.it_CHECK_BOX
                     alias_name = CType(oItem.Specific, CheckBox).DataBind.Alias
                     table_name = CType(oItem.Specific, CheckBox).DataBind.TableName
-                Case BoFormItemTypes.it_EDIT, BoFormItemTypes.it_COMBO_BOX
+                Case BoFormItemTypes.it_EDIT
                     alias_name = CType(oItem.Specific, EditText).DataBind.Alias
                     table_name = CType(oItem.Specific, EditText).DataBind.TableName
+                Case BoFormItemTypes.it_COMBO_BOX
+                    alias_name = CType(oItem.Specific, ComboBox).DataBind.Alias
+                    table_name = CType(oItem.Specific, ComboBox).DataBind.TableName
                 Case BoFormItemTypes.it_MATRIX
                     alias_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.Alias
                     table_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.TableName

@@ -246,7 +246,7 @@ Public Class ReadyFormsTests
                        Return f
                    End Function
         B1.eventListener.addItemEventListenerAfter("TST58", "cmbStatus", UI.BoEventTypes.et_COMBO_SELECT, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
-        B1.eventListener.addItemEventListenerAfter("TST58", "txtNote", UI.BoEventTypes.et_LOST_FOCUS, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
+        B1.eventListener.addItemEventListenerAfter("TST58", "*", UI.BoEventTypes.et_LOST_FOCUS, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
         B1.eventListener.addDataEventListenerBefore("TST58", UI.BoEventTypes.et_FORM_DATA_UPDATE, Sub(ByRef f As UI.Form, ByRef e As UI.BusinessObjectInfo, ByRef bubble As Boolean) B1.Handle_Changelog_Save_Changes(f, pwd))
         B1.eventListener.addMenuEventListenerBefore("4876", Sub(ByRef e As UI.MenuEvent) B1.Handle_Changelog_Form(app.Forms.ActiveForm, True, pwd))
 
@@ -257,6 +257,7 @@ Public Class ReadyFormsTests
         DirectCast(doc.Items.Item("txtNote").Specific, UI.EditText).Value = "b"
         doc.ActiveItem = "cmbStatus"
         Assert.Equal("@IXLHDR,-1,U_Status;@IXLHDR,-1,U_Note", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
+        doc.ActiveItem = "txtNote"
         doc.Items.Item("1").Click()
         Assert.Equal("", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
         Assert.Equal({"U_Note: a > b", "U_Status: O > C"}, B1.Run_StringVector_Query("Select Field + ': ' + OldVal + ' > ' + NewVal From onClick_SBO_Changelog Where [Table] = N'@IXLHDR' And DocEntry = 1 And LineID = -1 Order By Field"))

@@ -226,7 +226,8 @@ Namespace SAPbouiCOM
         ''' <summary>
         ''' Clicks a cell (row -1: the title) as a user would: et_CLICK or et_DOUBLE_CLICK before and
         ''' after; a click in a column that cannot be edited selects the row when the grid allows
-        ''' selection (with Ctrl adding it to the selection).
+        ''' selection (with Ctrl adding it to the selection). A click on an editable check-box cell then
+        ''' presses it (et_ITEM_PRESSED before and after), turning its value from "Y" to "N" or back.
         ''' </summary>
         Public Sub Click(rowIndex As Integer, Optional doubleClick As Boolean = False, Optional ModifiersMask As Integer = 0)
             Dim form = _grid.Item.Form
@@ -236,7 +237,11 @@ Namespace SAPbouiCOM
                                                  If _grid.SelectionMode <> BoMatrixSelect.ms_Auto OrElse (ModifiersMask And Cell.CtrlKey) = 0 Then _grid.Rows.SelectedRows.Clear()
                                                  _grid.Rows.SelectedRows.Add(rowIndex)
                                              End Sub
-            form.App.PerformItemAction(form, If(doubleClick, BoEventTypes.et_DOUBLE_CLICK, BoEventTypes.et_CLICK), _grid.Item.UniqueID, selectRow, _uniqueID, rowIndex)
+            If Not form.App.PerformItemAction(form, If(doubleClick, BoEventTypes.et_DOUBLE_CLICK, BoEventTypes.et_CLICK), _grid.Item.UniqueID, selectRow, _uniqueID, rowIndex) Then Return
+            Dim dataRow = _grid.GetDataTableRowIndex(rowIndex)
+            If _type <> BoGridColumnType.gct_CheckBox OrElse doubleClick OrElse Not Editable OrElse dataRow < 0 Then Return
+            form.App.PerformItemAction(form, BoEventTypes.et_ITEM_PRESSED, _grid.Item.UniqueID,
+                                       Sub() _grid.DataTable.SetValue(_uniqueID, dataRow, If(CStr(_grid.DataTable.GetValue(_uniqueID, dataRow)) = "Y", "N", "Y")), _uniqueID, rowIndex, True)
         End Sub
 
         Friend Sub CopySettingsFrom(other As GridColumn)

@@ -289,8 +289,10 @@ Public Class ReadyFormsTests
         Dim f = B1.gridSelection_loadForm(father, "sel", query, "Sel", "0,2")
         Dim g = Grid(f, "grid")
         Assert.Equal({"Y", "N", "Y"}, Enumerable.Range(0, 3).Select(Function(r) CStr(g.DataTable.GetValue("Sel", r))))
+        g.Columns.Item("Sel").Click(1)
+        g.Columns.Item("Sel").Click(2)
         f.Items.Item("btnGo").Click()
-        Assert.Equal("0,2", father.DataSources.UserDataSources.Item("sel").ValueEx)
+        Assert.Equal("0,1", father.DataSources.UserDataSources.Item("sel").ValueEx)
         Assert.DoesNotContain(f, app.Forms.Cast(Of UI.Form))
 
         f = B1.gridSelection_loadForm(father, "sel", query, "Sel", "first")

@@ -56,6 +56,9 @@ Public Class ReadyFormsTests
         name.SetText(2, "Cid")
         f.Items.Item("1").Click()
         Assert.Equal("Cid", B1.Run_Scalar_Query("Select U_Name From [@IXLUDO] Where DocEntry = 3"))
+        name.SetText(0, "An")
+        f.Items.Item("1").Click()
+        Assert.Equal({"An", "Bo", "Cid"}, B1.Run_StringVector_Query("Select U_Name From [@IXLUDO] Order By DocEntry"))
 
         g.Columns.Item("#").Click(0)
         app.AnswerNextMessageBox(1)
@@ -245,7 +248,7 @@ Public Class ReadyFormsTests
                        Return f
                    End Function
         B1.eventListener.addItemEventListenerAfter("TST58", "cmbStatus", UI.BoEventTypes.et_COMBO_SELECT, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
-        B1.eventListener.addItemEventListenerAfter("TST58", "txtNote", UI.BoEventTypes.et_LOST_FOCUS, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
+        B1.eventListener.addItemEventListenerAfter("TST58", "*", UI.BoEventTypes.et_LOST_FOCUS, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
         B1.eventListener.addDataEventListenerBefore("TST58", UI.BoEventTypes.et_FORM_DATA_UPDATE, Sub(ByRef f As UI.Form, ByRef e As UI.BusinessObjectInfo, ByRef bubble As Boolean) B1.Handle_Changelog_Save_Changes(f, pwd))
         B1.eventListener.addMenuEventListenerBefore("4876", Sub(ByRef e As UI.MenuEvent) B1.Handle_Changelog_Form(app.Forms.ActiveForm, True, pwd))
 
@@ -256,6 +259,7 @@ Public Class ReadyFormsTests
         DirectCast(doc.Items.Item("txtNote").Specific, UI.EditText).Value = "b"
         doc.ActiveItem = "cmbStatus"
         Assert.Equal("@IXLHDR,-1,U_Status;@IXLHDR,-1,U_Note", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
+        doc.ActiveItem = "txtNote"
         doc.Items.Item("1").Click()
         Assert.Equal("", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
         Assert.Equal({"U_Note: a > b", "U_Status: O > C"}, B1.Run_StringVector_Query("Select Field + ': ' + OldVal + ' > ' + NewVal From onClick_SBO_Changelog Where [Table] = N'@IXLHDR' And DocEntry = 1 And LineID = -1 Order By Field"))
@@ -287,8 +291,10 @@ Public Class ReadyFormsTests
         Dim f = B1.gridSelection_loadForm(father, "sel", query, "Sel", "0,2")
         Dim g = Grid(f, "grid")
         Assert.Equal({"Y", "N", "Y"}, Enumerable.Range(0, 3).Select(Function(r) CStr(g.DataTable.GetValue("Sel", r))))
+        g.Columns.Item("Sel").Click(1)
+        g.Columns.Item("Sel").Click(2)
         f.Items.Item("btnGo").Click()
-        Assert.Equal("0,2", father.DataSources.UserDataSources.Item("sel").ValueEx)
+        Assert.Equal("0,1", father.DataSources.UserDataSources.Item("sel").ValueEx)
         Assert.DoesNotContain(f, app.Forms.Cast(Of UI.Form))
 
         f = B1.gridSelection_loadForm(father, "sel", query, "Sel", "first")

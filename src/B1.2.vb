@@ -220,7 +220,7 @@ Partial Public Module B1
             ' Quantity is written with the invariant culture so the SQL literal always uses a
             ' point, e.g. 2.5 and never "2,5". With one component needing 2 per unit, 10 on
             ' hand and Quantity 4, Spare = 10 - 8 = 2, which gives True.
-            Query = String.Format("Select Spare = Sum(T2.OnHand - {1} * T1.Quantity)  " &
+            Query = String.Format("Select Spare = Min(T2.OnHand - {1} * T1.Quantity)  " &
                                   "From            ITT1 T1 " &
                                   "Inner join OITM T2 on T2.ItemCode = T1.Code " &
                                   "Where T1.Father = N'{0}' ", _

@@ -163,14 +163,14 @@ Public Class LookupTests
 
     <Fact>
     Public Sub J15_item_stock_is_summed_from_movements()
-        TestData.Insert("Insert Into OITM (ItemCode, ItemName, OnHand) Values (N'Q15A', N'Q15 Part', 10), (N'Q15K', N'Q15 Kit', 0)",
+        TestData.Insert("Insert Into OITM (ItemCode, ItemName, OnHand) Values (N'Q15A', N'Q15 Part', 10), (N'Q15K', N'Q15 Kit', 0), (N'Q15T', N'Q15 Tree', 0), (N'Q15B', N'Q15 Bolt', 12), (N'Q15N', N'Q15 Nut', 40)",
             "Insert Into OIVL (TransSeq, ItemCode, DocDate, InQty, OutQty) Values (1501, N'Q15A', '20240105', 10, 0), (1502, N'Q15A', '20240201', 0, 3)",
             "Insert Into OINM (TransNum, ItemCode, DocDate, InQty, OutQty, Warehouse, CreatedBy, DocLineNum, TransType) Values " &
                 "(1501, N'Q15A', '20240105', 10, 0, N'01', 1501, 0, 20), (1502, N'Q15A', '20240110', 4, 0, N'02', 1502, 0, 20), (1503, N'Q15A', '20240201', 0, 3, N'01', 1503, 0, 15)",
             "Insert Into OBTN (AbsEntry, ItemCode, SysNumber, DistNumber) Values (1501, N'Q15A', 1, N'Q15LOT')",
             "Insert Into OITL (LogEntry, ItemCode, DocEntry, DocLine, DocType, DocDate) Values (1501, N'Q15A', 1501, 0, 20, '20240105'), (1502, N'Q15A', 1502, 0, 20, '20240110')",
             "Insert Into ITL1 (LogEntry, ItemCode, SysNumber, Quantity) Values (1501, N'Q15A', 1, 6), (1502, N'Q15A', 1, 2)",
-            "Insert Into ITT1 (Father, ChildNum, Code, Quantity) Values (N'Q15K', 0, N'Q15A', 2)",
+            "Insert Into ITT1 (Father, ChildNum, Code, Quantity) Values (N'Q15K', 0, N'Q15A', 2), (N'Q15T', 0, N'Q15B', 2), (N'Q15T', 1, N'Q15N', 4)",
             "Insert Into OINV (DocEntry, DocNum, CardCode, DocDate) Values (1501, 1501, N'Q15C', '20240110')", "Insert Into INV1 (DocEntry, LineNum, ItemCode, Quantity) Values (1501, 0, N'Q15A', 10)",
             "Insert Into ORIN (DocEntry, DocNum, CardCode, DocDate) Values (1501, 1501, N'Q15C', '20240115')", "Insert Into RIN1 (DocEntry, LineNum, ItemCode, Quantity) Values (1501, 0, N'Q15A', 3)")
         TestData.BothPaths(
@@ -189,6 +189,9 @@ Public Class LookupTests
         Assert.Equal(10.0, B1.Item_Get_Quantity_Invoiced("Q15A", "Q15C", #1/1/2024#, #1/12/2024#))
         Assert.True(B1.Item_Has_Sufficient_Quantity_For_Production_Order("Q15K", 5))
         Assert.False(B1.Item_Has_Sufficient_Quantity_For_Production_Order("Q15K", 6))
+        ' 8 kits need 16 bolts of 12 on hand; the nuts' spare must not hide that.
+        Assert.True(B1.Item_Has_Sufficient_Quantity_For_Production_Order("Q15T", 6))
+        Assert.False(B1.Item_Has_Sufficient_Quantity_For_Production_Order("Q15T", 8))
     End Sub
 
     <Fact>

@@ -72,14 +72,15 @@ Namespace SAPbobsCOM
         End Function
 
         ''' <summary>
-        ''' Adds the item; as in SAP Business One it gets a price line for every price list (OPLN) and a
-        ''' warehouse line for every warehouse (OWHS) it was not given one for.
+        ''' Adds the item; as in SAP Business One it gets the next DocEntry, TreeType N (not a tree), a price
+        ''' line for every price list (OPLN) and a warehouse line for every warehouse (OWHS) it was not given one for.
         ''' </summary>
         Public Function Add() As Integer
             Return Answer(Owner, Sub()
                                      Need("ItemCode", ItemCode)
                                      If Map.Exists(Owner, ItemCode) Then Throw Duplicate(Map)
                                      Map.Insert(Owner, Me)
+                                     Db.Run(Owner, "Update OITM Set DocEntry = (Select IsNull(Max(DocEntry), 0) + 1 From OITM), TreeType = 'N' Where ItemCode = @key", "@key", ItemCode)
                                      WriteLines()
                                      Db.Run(Owner, "Insert Into ITM1 (ItemCode, PriceList) Select @key, ListNum From OPLN " &
                                          "Where ListNum Not In (Select PriceList From ITM1 Where ItemCode = @key)", "@key", ItemCode)

@@ -39,8 +39,10 @@ Public Class ItemTests
         TestData.Insert("Alter Table OITM Add U_M12Note nvarchar(20)", "Insert Into OWHS (WhsCode, WhsName) Values (N'M12W', N'M12 Store')")
         TestData.Connect(False)
         B1.Item_Create("M12A", "M12 Bolt", True, False, True, False, "4000", "5000", True, False, "M12 Schraube")
-        Assert.Equal(New Object() {"M12 Bolt", "M12 Schraube", "L", "4000", "5000", "N", "Y", "Y", "N", "Y", "A"},
-            Row("Select ItemName, FrgnName, GLMethod, IncomeAcct, ExpensAcct, SellItem, PrchseItem, InvntItem, VATLiable, ManSerNum, MngMethod From OITM Where ItemCode = N'M12A'"))
+        Assert.Equal(New Object() {"M12 Bolt", "M12 Schraube", "L", "4000", "5000", "N", "Y", "Y", "N", "Y", "A", "N"},
+            Row("Select ItemName, FrgnName, GLMethod, IncomeAcct, ExpensAcct, SellItem, PrchseItem, InvntItem, VATLiable, ManSerNum, MngMethod, TreeType From OITM Where ItemCode = N'M12A'"))
+        Assert.Equal(SAPbobsCOM.BoItemTreeTypes.iNotATree, B1.Item_Get_TreeType("M12A"))
+        Assert.Equal("M12A", B1.Item_Get_ItemCode(Row("Select Max(DocEntry) From OITM")(0)))
         Assert.Contains("-2035", Fails(Sub() B1.Item_Create("M12A", "M12 Again", True, True, True, False, "", "")))
         Assert.Contains("-5002", Fails(Sub() B1.Item_Create("", "M12 Nameless", True, True, True, False, "", "")))
 

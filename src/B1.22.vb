@@ -491,13 +491,13 @@ Partial Public Module B1
                     Throw New Exception(String.Format("Business Partner {0} does not exist", _cardCode))
                 End If
                 With oBp.Addresses
+                    ' The current line is the partner's first address, if it has one: Add appends
+                    ' the new line to fill. It is saved only through oBp.Update below.
+                    If .AddressName <> "" Then .Add()
                     .AddressName = addressName
                     .City = city
                     .Street = street
                     .AddressType = SAPbobsCOM.BoAddressType.bo_ShipTo
-                    ' Address fields take effect only through oBp.Update below; Add on its own
-                    ' saves nothing to the database.
-                    .Add()
                 End With
                 ' A non-zero return means the partner was not saved, and the DI error text is put
                 ' into the message.
@@ -517,10 +517,11 @@ Partial Public Module B1
                     Throw New Exception(String.Format("Business Partner {0} does not exist", _cardCode))
                 End If
                 With oBp.ContactEmployees
+                    ' As with addresses, the contact gets a new line and is stored only when Update
+                    ' succeeds.
+                    If .Name <> "" Then .Add()
                     .Name = name
                     .Phone1 = phone1
-                    ' As with addresses, the contact is stored only when Update succeeds.
-                    .Add()
                 End With
                 If oBp.Update <> 0 Then
                     Throw New Exception(String.Format("Failed to add contact person: {0}", com.GetLastErrorDescription))

@@ -301,6 +301,7 @@ Namespace SAPbobsCOM
         Inherits MetadataLines
 
         Private _blankWhenEmpty As Boolean
+        Private _read As New List(Of Object())
 
         ''' <summary>The key of the object the lines belong to (the first key column of their table).</summary>
         Public Property ParentKey As String = ""
@@ -316,10 +317,12 @@ Namespace SAPbobsCOM
             Return False
         End Function
 
-        ''' <summary>Reads the rows whose first key columns hold these values.</summary>
+        ''' <summary>Reads the rows whose first key columns hold these values, and the key each was read with.</summary>
         Friend Sub Read(company As Company, map As RowMap, ParamArray parent() As Object)
-            Fill(map, Db.Rows(company, "Select * From [" & map.Table & "] Where " & String.Join(" and ", parent.Select(Function(v, i) "[" & map.Keys(i) & "] = @p" & i)),
-                parent.SelectMany(Function(v, i) New Object() {"@p" & i, v}).ToArray()))
+            Dim rows = Db.Rows(company, "Select * From [" & map.Table & "] Where " & String.Join(" and ", parent.Select(Function(v, i) "[" & map.Keys(i) & "] = @p" & i)),
+                parent.SelectMany(Function(v, i) New Object() {"@p" & i, v}).ToArray())
+            Fill(map, rows)
+            _read = rows.Rows.Select(Function(r) map.Keys.Select(Function(k) r(rows.Columns.IndexOf(k))).ToArray()).ToList()
         End Sub
 
         Friend Sub Fill(map As RowMap, rows As ResultSet)
@@ -327,11 +330,15 @@ Namespace SAPbobsCOM
             If Count > 0 Then SetCurrentLine(0) Else If _blankWhenEmpty Then Add()
         End Sub
 
-        ''' <summary>Writes the lines that are ready under the parent's key: new rows inserted, known ones updated.</summary>
+        ''' <summary>Writes the lines that are ready under the parent's key: as in the DI, a line read is updated under the key it was read with; a new one is inserted (updated where its key is there).</summary>
         Friend Sub Save(company As Company, map As RowMap, key As String)
             ParentKey = key
             ForEach(Sub(n)
                         If Not Ready(company) Then Return
+                        If n <= _read.Count Then
+                            map.Update(company, Me, _read(n - 1))
+                            Return
+                        End If
                         Try
                             map.Insert(company, Me)
                         Catch ex As EngineException When ex.Number = 2627

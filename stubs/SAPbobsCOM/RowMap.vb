@@ -68,12 +68,12 @@ Namespace SAPbobsCOM
                 Parameters(values))
         End Sub
 
-        ''' <summary>Writes source's mapped columns and user fields to the row with its key.</summary>
-        Friend Sub Update(company As Company, source As Object)
+        ''' <summary>Writes source's mapped columns and user fields to the row with its key, or with the key values given (those it was read with).</summary>
+        Friend Sub Update(company As Company, source As Object, ParamArray keyValues() As Object)
             Dim values = ColumnValues(source)
-            Dim assignments = values.Keys.Where(Function(c) Not Keys.Contains(c, StringComparer.OrdinalIgnoreCase)).Select(Function(c) "[" & c & "] = @" & c)
-            Db.Run(company, String.Format("Update [{0}] Set {1} Where {2}", Table, String.Join(", ", assignments),
-                String.Join(" and ", Keys.Select(Function(k) "[" & k & "] = @" & k))), Parameters(values))
+            If keyValues.Length = 0 Then keyValues = Keys.Select(Function(k) values(k)).ToArray()
+            Db.Run(company, String.Format("Update [{0}] Set {1} Where {2}", Table, String.Join(", ", values.Keys.Select(Function(c) "[" & c & "] = @" & c)),
+                String.Join(" and ", Keys.Select(Function(k) "[" & k & "] = @old" & k))), Parameters(values).Concat(Keys.SelectMany(Function(k, i) New Object() {"@old" & k, keyValues(i)})).ToArray())
         End Sub
 
         Friend Sub Delete(company As Company, ParamArray keyValues() As Object)

@@ -50,8 +50,11 @@ Public Class PartnerTests
 
         works.addShippingAddress("M18 Dock", "Haifa", "Port 1")
         works.addContactPerson("M18 Dana", "555-18")
+        works.addShippingAddress("M18 Yard", "Eilat", "Port 2")
+        works.addContactPerson("M18 Eli", "555-19")
         Assert.Equal(New Object() {"S", "Port 1", "Haifa"}, ItemTests.Row("Select AdresType, Street, City From CRD1 Where CardCode = N'M18A' and Address = N'M18 Dock'"))
         Assert.Equal("555-18", ItemTests.Row("Select Tel1 From OCPR Where CardCode = N'M18A' and Name = N'M18 Dana'")(0))
+        Assert.Equal(New Object() {"Eilat", "555-19"}, ItemTests.Row("Select T0.City, T1.Tel1 From CRD1 T0, OCPR T1 Where T0.CardCode = N'M18A' and T0.Address = N'M18 Yard' and T1.CardCode = N'M18A' and T1.Name = N'M18 Eli'"))
 
         B1.Card_Add_Activity("M18A", DI.BoActivities.cn_Meeting, 3, "M18 visit")
         Assert.Equal(New Object() {"M", 3, "Y", "M18 visit"}, ItemTests.Row("Select Action, CntctType, Closed, Notes From OCLG Where CardCode = N'M18A'"))

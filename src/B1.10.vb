@@ -435,11 +435,11 @@ Partial Public Module B1
                             ' form's "UserPerm" user data source, so the form XML must define that
                             ' data source.
                             CType(tmpForm.DataSources.UserDataSources.Item("UserPerm"), SAPbouiCOM.UserDataSource).ValueEx = currentPermission(1)
-                        Else
-                            ' Any entry whose key is not the form's own TypeEx is read as TypeEx,
+                        ElseIf currentPermission(0).Length > currentFormTypeEx.Length Then
+                            ' Any other entry whose key is longer than TypeEx is read as TypeEx,
                             ' one separator character, then the item UID. For example,
-                            ' "MYFORM.btnOk" with TypeEx "MYFORM" gives item "btnOk". A key
-                            ' shorter than TypeEx plus one character makes Substring throw.
+                            ' "MYFORM.btnOk" with TypeEx "MYFORM" gives item "btnOk". Shorter keys
+                            ' ("*", an empty entry, the form's ID in other capitals) name no item.
                             itemKey = currentPermission(0).Substring(currentFormTypeEx.Length + 1)
                             itemValue = currentPermission(1)
                             ' Only "F" and "R" make an item visible. Any other value leaves the

@@ -39,6 +39,11 @@ Public Class ClientFormsTests
                                   <item uid="lblNote" type="8"><specific caption="Note"/></item>
                               </action></items></form></action></forms></Application>.ToString(), f)
         Assert.Equal("Note", B1.StaticText_Get_Caption(f, "lblNote"))
+
+        ' Permission IDs in capitals for the form type Tst41p: the form's own ID is no item key.
+        TestData.Insert("Insert Into OUPT (AbsId) Values (N'TST41P'), (N'TST41P.fldA')")
+        Dim g = B1.form_loadFromXML(xml.ToString().Replace("TST41", "Tst41p"), applyPermissonsToItems:=True)
+        Assert.True(g.Items.Item("fldA").Visible)
     End Sub
 
     <Fact>

@@ -122,7 +122,10 @@ Partial Public Module B1
         Try
             sbobob = com.GetBusinessObject(sapbobsc.BoObjectTypes.BoBridge)
             rs = com.GetBusinessObject(sapbobsc.BoObjectTypes.BoRecordset)
-            ' GetCurrencyRate returns its own recordset whose first field holds the rate.
+            ' GetCurrencyRate returns its own recordset whose first field holds the rate, so the
+            ' one created above is released before rs takes it.
+            releaseBusinessObject(rs)
+            rs = Nothing
             rs = sbobob.GetCurrencyRate(Currency, ValueDate)
             Return rs.Fields.Item(0).Value
 

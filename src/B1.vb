@@ -226,8 +226,10 @@ Partial Public Module B1
 
     Public Function Item_Get_ItemCode(ByVal DocEntry As Integer) As String
         Dim query As String = String.Format("Select ItemCode From OITM Where DocEntry = {0} ", DocEntry)
+        Dim itemCode As Object = Run_Scalar_Query(query)
+        If itemCode Is Nothing Then Throw New Exception(String.Format(My.Resources.exNonexistentSQLRecord, "OITM", "DocEntry", DocEntry))
         ' Trailing spaces are removed from the code before it is returned.
-        Return CStr(Run_Scalar_Query(query)).Trim()
+        Return CStr(itemCode).Trim()
     End Function 'Item_Get_ItemCode
 
     Public Function Item_Get_Name(ByVal ItemCode As String) As String
@@ -271,10 +273,14 @@ Partial Public Module B1
         Try
             rs = CType(com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             bridge = CType(com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge), SAPbobsCOM.SBObob)
+            ' The bridge returns its own recordset, so the one created above is released first.
+            releaseBusinessObject(rs)
+            rs = Nothing
             rs = bridge.GetObjectKeyBySingleValue(SAPbobsCOM.BoObjectTypes.oItems, "CodeBars", CodeBars, SAPbobsCOM.BoQueryConditions.bqc_Equal)
             Return rs.Fields.Item("ItemCode").Value.ToString()
         Finally
             releaseBusinessObject(rs)
+            releaseBusinessObject(bridge)
         End Try
     End Function 'Item_Get_Code_By_CodeBars2
 

@@ -751,8 +751,9 @@ Partial Public Module B1
             sql = New SQL(DbServer, CompanyDB, useTrustedConnection, DbUserName, SQL_SA_Password)
 
         Catch ex As Exception
-            ' On any failure the company reference is cleared, while sql may already have been
-            ' disconnected or replaced.
+            ' On any failure a company that did connect is disconnected and the reference is
+            ' cleared, while sql may already have been disconnected or replaced.
+            If _com IsNot Nothing AndAlso _com.Connected Then _com.Disconnect()
             _com = Nothing
             Throw ex
         End Try
@@ -777,7 +778,7 @@ Partial Public Module B1
 
         CmpSer = com.GetCompanyService
 
-        ' The month-name template is mapped to a numeric month. Unlisted templates fall back to
+        ' The month-name template gives the month's name. Unlisted templates fall back to
         ' day/month/year.
         Select Case CmpSer.GetAdminInfo.DateTemplate
             Case BoDateTemplate.dt_CCYYMMDD
@@ -787,7 +788,7 @@ Partial Public Module B1
             Case BoDateTemplate.dt_DDMMYY
                 Return "dd/MM/yy"
             Case BoDateTemplate.dt_DDMonthYYYY
-                Return "dd/MM/yyyy"
+                Return "dd/MMMM/yyyy"
             Case BoDateTemplate.dt_MMDDCCYY
                 Return "MM/dd/yyyy"
             Case BoDateTemplate.dt_MMDDYY
@@ -803,7 +804,7 @@ Partial Public Module B1
         Try
             RSQL = "Select AttachPath From OADP "
 
-            rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs = Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             RecSet_DoQuery_Extended(rs, RSQL)
 
             ' Only the first row of OADP is read.

@@ -506,22 +506,25 @@ Partial Public Module B1
                 'noop
             Case BoFieldsType.ft_Date
                 ' Admin info is read on every call.
-                Select Case B1.com.GetCompanyService.GetAdminInfo.DateTemplate
+                Dim adminInfo As SAPbobsCOM.AdminInfo = B1.com.GetCompanyService.GetAdminInfo
+                ' In a custom .NET format, "/" is replaced by the provider's date separator, which
+                ' is set here to the company's.
+                Dim dateFormat As DateTimeFormatInfo = CType(CultureInfo.CurrentCulture.DateTimeFormat.Clone(), DateTimeFormatInfo)
+                dateFormat.DateSeparator = adminInfo.DateSeparator
+                Select Case adminInfo.DateTemplate
                     Case SAPbobsCOM.BoDateTemplate.dt_CCYYMMDD
-                        ' In a custom .NET format, "/" is replaced by the current culture's
-                        ' date separator, so the output may show "." or "-" instead.
-                        ret = Main.ISODate2Date(ret).ToString("yyyy/MM/dd")
+                        ret = Main.ISODate2Date(ret).ToString("yyyy/MM/dd", dateFormat)
                     Case SAPbobsCOM.BoDateTemplate.dt_DDMMCCYY
-                        ret = Main.ISODate2Date(ret).ToString("dd/MM/yyyy")
+                        ret = Main.ISODate2Date(ret).ToString("dd/MM/yyyy", dateFormat)
                     Case SAPbobsCOM.BoDateTemplate.dt_DDMMYY
-                        ret = Main.ISODate2Date(ret).ToString("dd/MM/yy")
+                        ret = Main.ISODate2Date(ret).ToString("dd/MM/yy", dateFormat)
                     Case SAPbobsCOM.BoDateTemplate.dt_DDMonthYYYY
-                        ' The month-name template is given the numeric-month pattern here.
-                        ret = Main.ISODate2Date(ret).ToString("dd/MM/yyyy")
+                        ' The month-name template writes the month's name, e.g. 31/December/2000.
+                        ret = Main.ISODate2Date(ret).ToString("dd/MMMM/yyyy", dateFormat)
                     Case SAPbobsCOM.BoDateTemplate.dt_MMDDCCYY
-                        ret = Main.ISODate2Date(ret).ToString("MM/dd/yyyy")
+                        ret = Main.ISODate2Date(ret).ToString("MM/dd/yyyy", dateFormat)
                     Case SAPbobsCOM.BoDateTemplate.dt_MMDDYY
-                        ret = Main.ISODate2Date(ret).ToString("MM/dd/yy")
+                        ret = Main.ISODate2Date(ret).ToString("MM/dd/yy", dateFormat)
                 End Select
         End Select
 

@@ -7,7 +7,7 @@ Imports System.Runtime.InteropServices
 Namespace SAPbobsCOM
 
     Public Class CompanyService
-        Private Shared ReadOnly AdminMap As New RowMap("OADM", {}, "DateTemplate", "DateFormat", "LocalCurrency", "MainCurncy")
+        Private Shared ReadOnly AdminMap As New RowMap("OADM", {}, "DateTemplate", "DateFormat", "LocalCurrency", "MainCurncy", "DateSeparator", "DateSep")
         Friend ReadOnly Owner As Company
 
         Friend Sub New(owner As Company)
@@ -16,7 +16,7 @@ Namespace SAPbobsCOM
 
         ''' <summary>The company's settings (OADM's one row; the defaults when it has none).</summary>
         Public Function GetAdminInfo() As AdminInfo
-            Dim info As New AdminInfo(), rows = Db.Rows(Owner, "Select DateFormat, MainCurncy From OADM")
+            Dim info As New AdminInfo(), rows = Db.Rows(Owner, "Select DateFormat, MainCurncy, DateSep From OADM")
             If rows.Rows.Count > 0 Then AdminMap.Fill(info, rows.Columns, rows.Rows(0))
             Return info
         End Function
@@ -55,6 +55,7 @@ Namespace SAPbobsCOM
 
         Public Property DateTemplate As BoDateTemplate = BoDateTemplate.dt_DDMMYY
         Public Property LocalCurrency As String = ""
+        Public Property DateSeparator As String = "/"
     End Class
 
     ''' <summary>Which blob field to read: table, field and key of the record.</summary>

@@ -77,7 +77,7 @@ Namespace SqlServerStandIn
             "OBNK (AcctCode nvarchar(15) NOT NULL, Sequence int NOT NULL, Ref nvarchar(35), DueDate datetime, Memo nvarchar(254), DebAmount numeric(19,6), " &
                 "CredAmnt numeric(19,6), PRIMARY KEY (AcctCode, Sequence))",
             "ORTT (RateDate datetime NOT NULL, Currency nvarchar(3) NOT NULL, Rate numeric(19,6), PRIMARY KEY (RateDate, Currency))",
-            "OADM (DateFormat char(1), MainCurncy nvarchar(3))",
+            "OADM (DateFormat char(1), MainCurncy nvarchar(3), DateSep char(1) DEFAULT '/')",
             "RDOC (DocCode nvarchar(8) NOT NULL, DocName nvarchar(120), Template image, PRIMARY KEY (DocCode))",
             "OALR (Code int NOT NULL, Type char(1), Priority char(1), Subject nvarchar(254), UserText ntext, UserSign int, PRIMARY KEY (Code))",
             "OAIB (AlertCode int NOT NULL, UserSign int NOT NULL, Opened char(1), RecDate datetime, WasRead char(1), PRIMARY KEY (AlertCode, UserSign))",

@@ -136,186 +136,194 @@ Partial Public Module B1
 
             ' Loop through all document nodes
             For Each currentDocumentNode In XMLDocument.SelectNodes("/Documents/*")
-                Dim currentCardName As String
-                Dim currentDueDate As String
-                Dim currentDocumentDate As String
-                Dim currentDiscountPercent As String
-                Dim currentComments As String
-                Dim currentOrderType As Integer
-                Dim currentSlpCode As String
-                Dim currentNumAtCard As String
-                Dim currentTaxId As String
-                Dim currentDocTotal As String
-                Dim successfulCreationQuery As String
-                Dim createNegative As Boolean = False
-                totalPrice = 0
+                Try
+                    Dim currentCardName As String
+                    Dim currentDueDate As String
+                    Dim currentDocumentDate As String
+                    Dim currentDiscountPercent As String
+                    Dim currentComments As String
+                    Dim currentOrderType As Integer
+                    Dim currentSlpCode As String
+                    Dim currentNumAtCard As String
+                    Dim currentTaxId As String
+                    Dim currentDocTotal As String
+                    Dim successfulCreationQuery As String
+                    Dim createNegative As Boolean = False
+                    totalPrice = 0
 
-                currentCardCode = Create_Documents_GetMandatoryField(document, currentDocumentNode, "CardCode")
-                If Not card(currentCardCode).exists Then Throw New Exception(String.Format("Card {0} does not exist", currentCardCode))
-                currentOrderType = Create_Documents_GetMandatoryField(document, currentDocumentNode, "DocType")
-                Dim currentTaxDate As String = Create_Documents_GetOptionalField(document, currentDocumentNode, "TaxDate")
-                currentDocumentDate = Create_Documents_GetOptionalField(document, currentDocumentNode, "DocDate")
-                currentDueDate = Create_Documents_GetOptionalField(document, currentDocumentNode, "DocDueDate")
-                currentDiscountPercent = Create_Documents_GetOptionalField(document, currentDocumentNode, "DiscountPercent")
-                currentCardName = Create_Documents_GetOptionalField(document, currentDocumentNode, "CardName")
-                currentComments = Create_Documents_GetOptionalField(document, currentDocumentNode, "Comments")
-                currentSlpCode = Create_Documents_GetOptionalField(document, currentDocumentNode, "SalesPersonCode")
-                currentNumAtCard = Create_Documents_GetOptionalField(document, currentDocumentNode, "NumAtCard")
-                currentTaxId = Create_Documents_GetOptionalField(document, currentDocumentNode, "LicTradNum")
-                currentDocTotal = Create_Documents_GetOptionalField(document, currentDocumentNode, "DocTotal")
+                    currentCardCode = Create_Documents_GetMandatoryField(document, currentDocumentNode, "CardCode")
+                    If Not card(currentCardCode).exists Then Throw New Exception(String.Format("Card {0} does not exist", currentCardCode))
+                    currentOrderType = Create_Documents_GetMandatoryField(document, currentDocumentNode, "DocType")
+                    Dim currentTaxDate As String = Create_Documents_GetOptionalField(document, currentDocumentNode, "TaxDate")
+                    currentDocumentDate = Create_Documents_GetOptionalField(document, currentDocumentNode, "DocDate")
+                    currentDueDate = Create_Documents_GetOptionalField(document, currentDocumentNode, "DocDueDate")
+                    currentDiscountPercent = Create_Documents_GetOptionalField(document, currentDocumentNode, "DiscountPercent")
+                    currentCardName = Create_Documents_GetOptionalField(document, currentDocumentNode, "CardName")
+                    currentComments = Create_Documents_GetOptionalField(document, currentDocumentNode, "Comments")
+                    currentSlpCode = Create_Documents_GetOptionalField(document, currentDocumentNode, "SalesPersonCode")
+                    currentNumAtCard = Create_Documents_GetOptionalField(document, currentDocumentNode, "NumAtCard")
+                    currentTaxId = Create_Documents_GetOptionalField(document, currentDocumentNode, "LicTradNum")
+                    currentDocTotal = Create_Documents_GetOptionalField(document, currentDocumentNode, "DocTotal")
 
-                Do ' This loop determines if the document or a credit note of the document needs to be created
-                    If createDraftDocuments Then
-                        document = DirectCast(com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oDrafts), SAPbobsCOM.Documents)
-                        document.DocObjectCode = currentOrderType
-                    Else
-                        document = DirectCast(com.GetBusinessObject(currentOrderType), SAPbobsCOM.Documents)
-                    End If
-
-                    successfulCreationQuery = Create_Documents_GetOptionalField(document, currentDocumentNode, "SucessfulCreationQuery")
-
-                    document.CardCode = currentCardCode
-                    If Not currentCardName Is Nothing Then document.CardName = currentCardName
-
-                    If Not currentDocumentDate Is Nothing Then document.DocDate = ISODate2Date(currentDocumentDate)
-                    If Not currentDueDate Is Nothing Then document.DocDueDate = ISODate2Date(currentDueDate)
-                    If Not currentTaxDate Is Nothing Then document.TaxDate = ISODate2Date(currentTaxDate)
-                    If Not currentDiscountPercent Is Nothing Then document.DiscountPercent = str2double(currentDiscountPercent, "No extra info")
-                    If Not currentCardName Is Nothing Then document.CardName = currentCardName
-                    If Not currentComments Is Nothing Then document.Comments = currentComments
-                    If Not currentSlpCode Is Nothing Then document.SalesPersonCode = str2int(currentSlpCode, "SalesPersonCode")
-                    If Not currentNumAtCard Is Nothing Then document.NumAtCard = currentNumAtCard
-                    If Not currentTaxId Is Nothing Then document.FederalTaxID = currentTaxId
-
-                    ' Find all UDFs.
-                    ' Notice: It is expected that the UDF name itself for headers and lines start with U_.
-                    ' Notice: Using this method does not guarantee that upper and lower case letters are honored, eg. name in database is u_maNY
-                    '                                                                                                U_MANY will work
-                    For Each childNode As XmlNode In currentDocumentNode.ChildNodes
-                        If childNode.Name.StartsWith("U_") Then document.UserFields.Fields.Item(childNode.Name).Value = Create_Documents_GetOptionalField(document, currentDocumentNode, childNode.Name)
-                    Next
-
-                    ' Loop all lines
-                    Dim currentRowNumber As Integer = 0
-                    For Each currentLineNode As XmlNode In currentDocumentNode.SelectNodes("Lines/*")
-                        currentRowNumber += 1
-                        If currentRowNumber > 1 Then document.Lines.Add() ' When current line number is greater than one, start a new line in the SAP Object
-                        Dim currentItemCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "ItemCode")
-                        If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" AndAlso Not item(currentItemCode).exists Then Throw New Exception(String.Format("Item {0} does not exist", currentItemCode))
-                        If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" Then document.Lines.ItemCode = currentItemCode
-                        Dim currentQuantity As Double = Create_Documents_GetMandatoryField(document, currentLineNode, "Quantity")
-                        Dim currentWarehouseCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "WarehouseCode")
-                        If Not currentWarehouseCode Is Nothing AndAlso Not WareHouse_Exists(currentWarehouseCode) Then Throw New Exception(String.Format("Warehouse {0} does not exist", currentWarehouseCode))
-                        If Not currentWarehouseCode Is Nothing Then document.Lines.WarehouseCode = currentWarehouseCode
-                        Dim currentUnitPrice As String = Create_Documents_GetOptionalField(document, currentLineNode, "UnitPrice")
-                        Dim currentPriceAfterDiscount As String = Create_Documents_GetOptionalField(document, currentLineNode, "PriceAfterDiscount")
-                        Dim currentDiscount As String = Create_Documents_GetOptionalField(document, currentLineNode, "DiscountPercent")
-                        Dim currentFreeText As String = Create_Documents_GetOptionalField(document, currentLineNode, "FreeText")
-                        Dim currentLineSlpCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "SalesPersonCode")
-                        Dim currentSerialNum As String = Create_Documents_GetOptionalField(document, currentLineNode, "SerialNum")
-                        Dim currentBaseEntry As String = Create_Documents_GetOptionalField(document, currentLineNode, "BaseEntry")
-                        Dim currentBaseType As String = Create_Documents_GetOptionalField(document, currentLineNode, "BaseType")
-                        Dim currentBaseLine As String = Create_Documents_GetOptionalField(document, currentLineNode, "BaseLine")
-                        Dim currentDescription As String = Create_Documents_GetOptionalField(document, currentLineNode, "ItemDesc")
-
-                        If Not currentBaseEntry Is Nothing Then
-                            If currentBaseType Is Nothing Then Throw New Exception(My.Resources.Resources.exNoBaseTypeSpecified)
-                            If currentBaseLine Is Nothing Then Throw New Exception(My.Resources.Resources.exNoBaseLineSpecified)
-                            document.Lines.BaseEntry = currentBaseEntry
-                            document.Lines.BaseType = currentBaseType
-                            document.Lines.BaseLine = currentBaseLine
-                        End If
-
-                        document.Lines.Quantity = CDbl(IIf(createNegative, -1, 1)) * currentQuantity
-                        Dim itemTotal As Double = document.Lines.Quantity
-                        If Not currentFreeText Is Nothing Then document.Lines.FreeText = currentFreeText
-                        If Not currentLineSlpCode Is Nothing Then document.Lines.SalesPersonCode = str2int(currentLineSlpCode, "SalesPersonCode")
-                        If Not currentSerialNum Is Nothing Then document.Lines.SerialNum = currentSerialNum
-                        If Not currentDescription Is Nothing Then document.Lines.ItemDescription = currentDescription
-
-                        ' Handle unit price
-                        If Not currentUnitPrice Is Nothing Then document.Lines.UnitPrice = str2double(currentUnitPrice, "Price for Item")
-
-                        ' Handle price after discount
-                        If Not currentPriceAfterDiscount Is Nothing Then
-                            Dim priceAfterDiscount As Double = str2double(currentPriceAfterDiscount, "Price after discount for item")
-                            If Not currentDiscount Is Nothing Then
-                                Dim lineDiscount As Double = str2double(currentDiscount, "Discount for Item")
-                                Dim lineUnitPrice As Double = priceAfterDiscount / (1 - lineDiscount / 100)
-                                document.Lines.UnitPrice = lineUnitPrice
-                                document.Lines.DiscountPercent = lineDiscount
-                            Else
-                                Dim originalUnitPrice As Double = document.Lines.UnitPrice
-                                If originalUnitPrice = 0 Then
-                                    document.Lines.UnitPrice = priceAfterDiscount
-                                Else
-                                    Dim discount As Double = (originalUnitPrice - priceAfterDiscount) / originalUnitPrice * 100
-                                    document.Lines.DiscountPercent = discount
-                                End If
-                            End If
+                    Do ' This loop determines if the document or a credit note of the document needs to be created
+                        If createDraftDocuments Then
+                            document = DirectCast(com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oDrafts), SAPbobsCOM.Documents)
+                            document.DocObjectCode = currentOrderType
                         Else
-                            ' Handle discount percent
-                            If Not currentDiscount Is Nothing Then document.Lines.DiscountPercent = str2double(currentDiscount, "Discount for Item")
+                            document = DirectCast(com.GetBusinessObject(currentOrderType), SAPbobsCOM.Documents)
                         End If
 
-                        totalPrice += (document.Lines.UnitPrice * document.Lines.Quantity)
+                        successfulCreationQuery = Create_Documents_GetOptionalField(document, currentDocumentNode, "SucessfulCreationQuery")
+
+                        document.CardCode = currentCardCode
+                        If Not currentCardName Is Nothing Then document.CardName = currentCardName
+
+                        If Not currentDocumentDate Is Nothing Then document.DocDate = ISODate2Date(currentDocumentDate)
+                        If Not currentDueDate Is Nothing Then document.DocDueDate = ISODate2Date(currentDueDate)
+                        If Not currentTaxDate Is Nothing Then document.TaxDate = ISODate2Date(currentTaxDate)
+                        If Not currentDiscountPercent Is Nothing Then document.DiscountPercent = str2double(currentDiscountPercent, "No extra info")
+                        If Not currentCardName Is Nothing Then document.CardName = currentCardName
+                        If Not currentComments Is Nothing Then document.Comments = currentComments
+                        If Not currentSlpCode Is Nothing Then document.SalesPersonCode = str2int(currentSlpCode, "SalesPersonCode")
+                        If Not currentNumAtCard Is Nothing Then document.NumAtCard = currentNumAtCard
+                        If Not currentTaxId Is Nothing Then document.FederalTaxID = currentTaxId
 
                         ' Find all UDFs.
-                        ' Notice: It is expected that the UDF name starts with U_.
+                        ' Notice: It is expected that the UDF name itself for headers and lines start with U_.
                         ' Notice: Using this method does not guarantee that upper and lower case letters are honored, eg. name in database is u_maNY
-                        '                                                                                              U_MANY will work
-                        For Each childNode As XmlNode In currentLineNode.ChildNodes
-                            If childNode.Name.StartsWith("U_") Then document.Lines.UserFields.Fields.Item(childNode.Name).Value = Create_Documents_GetOptionalField(document, currentLineNode, childNode.Name)
+                        '                                                                                                U_MANY will work
+                        For Each childNode As XmlNode In currentDocumentNode.ChildNodes
+                            If childNode.Name.StartsWith("U_") Then document.UserFields.Fields.Item(childNode.Name).Value = Create_Documents_GetOptionalField(document, currentDocumentNode, childNode.Name)
                         Next
-                    Next
 
-                    If Not currentDocTotal Is Nothing Then
-                        totalPrice = currentDocTotal
-                        document.DocTotal = CDbl(IIf(createNegative, -1, 1)) * CDbl(currentDocTotal)
-                    End If
+                        ' Loop all lines
+                        Dim currentRowNumber As Integer = 0
+                        For Each currentLineNode As XmlNode In currentDocumentNode.SelectNodes("Lines/*")
+                            currentRowNumber += 1
+                            If currentRowNumber > 1 Then document.Lines.Add() ' When current line number is greater than one, start a new line in the SAP Object
+                            Dim currentItemCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "ItemCode")
+                            If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" AndAlso Not item(currentItemCode).exists Then Throw New Exception(String.Format("Item {0} does not exist", currentItemCode))
+                            If Not currentItemCode Is Nothing AndAlso currentItemCode <> "" Then document.Lines.ItemCode = currentItemCode
+                            Dim currentQuantity As Double = Create_Documents_GetMandatoryField(document, currentLineNode, "Quantity")
+                            Dim currentWarehouseCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "WarehouseCode")
+                            If Not currentWarehouseCode Is Nothing AndAlso Not WareHouse_Exists(currentWarehouseCode) Then Throw New Exception(String.Format("Warehouse {0} does not exist", currentWarehouseCode))
+                            If Not currentWarehouseCode Is Nothing Then document.Lines.WarehouseCode = currentWarehouseCode
+                            Dim currentUnitPrice As String = Create_Documents_GetOptionalField(document, currentLineNode, "UnitPrice")
+                            Dim currentPriceAfterDiscount As String = Create_Documents_GetOptionalField(document, currentLineNode, "PriceAfterDiscount")
+                            Dim currentDiscount As String = Create_Documents_GetOptionalField(document, currentLineNode, "DiscountPercent")
+                            Dim currentFreeText As String = Create_Documents_GetOptionalField(document, currentLineNode, "FreeText")
+                            Dim currentLineSlpCode As String = Create_Documents_GetOptionalField(document, currentLineNode, "SalesPersonCode")
+                            Dim currentSerialNum As String = Create_Documents_GetOptionalField(document, currentLineNode, "SerialNum")
+                            Dim currentBaseEntry As String = Create_Documents_GetOptionalField(document, currentLineNode, "BaseEntry")
+                            Dim currentBaseType As String = Create_Documents_GetOptionalField(document, currentLineNode, "BaseType")
+                            Dim currentBaseLine As String = Create_Documents_GetOptionalField(document, currentLineNode, "BaseLine")
+                            Dim currentDescription As String = Create_Documents_GetOptionalField(document, currentLineNode, "ItemDesc")
 
-                    ' Check for negative invoices
-                    If createCreditInsteadOfNegativeInvoices AndAlso totalPrice < 0 Then
-                        If currentOrderType = SAPbobsCOM.BoObjectTypes.oInvoices Then
-                            ' Negative invoice, create credit note
-                            currentOrderType = SAPbobsCOM.BoObjectTypes.oCreditNotes
-                            createNegative = True
-                            releaseBusinessObject(document)
-                        ElseIf currentOrderType = SAPbobsCOM.BoObjectTypes.oPurchaseInvoices Then
-                            ' Negative invoice, create credit note
-                            currentOrderType = SAPbobsCOM.BoObjectTypes.oPurchaseCreditNotes
-                            createNegative = True
-                            releaseBusinessObject(document)
+                            If Not currentBaseEntry Is Nothing Then
+                                If currentBaseType Is Nothing Then Throw New Exception(My.Resources.Resources.exNoBaseTypeSpecified)
+                                If currentBaseLine Is Nothing Then Throw New Exception(My.Resources.Resources.exNoBaseLineSpecified)
+                                document.Lines.BaseEntry = currentBaseEntry
+                                document.Lines.BaseType = currentBaseType
+                                document.Lines.BaseLine = currentBaseLine
+                            End If
+
+                            document.Lines.Quantity = CDbl(IIf(createNegative, -1, 1)) * currentQuantity
+                            Dim itemTotal As Double = document.Lines.Quantity
+                            If Not currentFreeText Is Nothing Then document.Lines.FreeText = currentFreeText
+                            If Not currentLineSlpCode Is Nothing Then document.Lines.SalesPersonCode = str2int(currentLineSlpCode, "SalesPersonCode")
+                            If Not currentSerialNum Is Nothing Then document.Lines.SerialNum = currentSerialNum
+                            If Not currentDescription Is Nothing Then document.Lines.ItemDescription = currentDescription
+
+                            ' Handle unit price
+                            If Not currentUnitPrice Is Nothing Then document.Lines.UnitPrice = str2double(currentUnitPrice, "Price for Item")
+
+                            ' Handle price after discount
+                            If Not currentPriceAfterDiscount Is Nothing Then
+                                Dim priceAfterDiscount As Double = str2double(currentPriceAfterDiscount, "Price after discount for item")
+                                If Not currentDiscount Is Nothing Then
+                                    Dim lineDiscount As Double = str2double(currentDiscount, "Discount for Item")
+                                    Dim lineUnitPrice As Double = priceAfterDiscount / (1 - lineDiscount / 100)
+                                    document.Lines.UnitPrice = lineUnitPrice
+                                    document.Lines.DiscountPercent = lineDiscount
+                                Else
+                                    Dim originalUnitPrice As Double = document.Lines.UnitPrice
+                                    If originalUnitPrice = 0 Then
+                                        document.Lines.UnitPrice = priceAfterDiscount
+                                    Else
+                                        Dim discount As Double = (originalUnitPrice - priceAfterDiscount) / originalUnitPrice * 100
+                                        document.Lines.DiscountPercent = discount
+                                    End If
+                                End If
+                            Else
+                                ' Handle discount percent
+                                If Not currentDiscount Is Nothing Then document.Lines.DiscountPercent = str2double(currentDiscount, "Discount for Item")
+                            End If
+
+                            totalPrice += (document.Lines.UnitPrice * document.Lines.Quantity)
+
+                            ' Find all UDFs.
+                            ' Notice: It is expected that the UDF name starts with U_.
+                            ' Notice: Using this method does not guarantee that upper and lower case letters are honored, eg. name in database is u_maNY
+                            '                                                                                              U_MANY will work
+                            For Each childNode As XmlNode In currentLineNode.ChildNodes
+                                If childNode.Name.StartsWith("U_") Then document.Lines.UserFields.Fields.Item(childNode.Name).Value = Create_Documents_GetOptionalField(document, currentLineNode, childNode.Name)
+                            Next
+                        Next
+
+                        If Not currentDocTotal Is Nothing Then
+                            totalPrice = currentDocTotal
+                            document.DocTotal = CDbl(IIf(createNegative, -1, 1)) * CDbl(currentDocTotal)
+                        End If
+
+                        ' Check for negative invoices
+                        If createCreditInsteadOfNegativeInvoices AndAlso totalPrice < 0 Then
+                            If currentOrderType = SAPbobsCOM.BoObjectTypes.oInvoices Then
+                                ' Negative invoice, create credit note
+                                currentOrderType = SAPbobsCOM.BoObjectTypes.oCreditNotes
+                                createNegative = True
+                                releaseBusinessObject(document)
+                            ElseIf currentOrderType = SAPbobsCOM.BoObjectTypes.oPurchaseInvoices Then
+                                ' Negative invoice, create credit note
+                                currentOrderType = SAPbobsCOM.BoObjectTypes.oPurchaseCreditNotes
+                                createNegative = True
+                                releaseBusinessObject(document)
+                            Else
+                                Exit Do
+                            End If
                         Else
                             Exit Do
                         End If
-                    Else
-                        Exit Do
-                    End If
 
-                Loop
+                    Loop
 
-                If Not isInTransaction Then com.StartTransaction()
-                returnCode = document.Add
+                    If Not isInTransaction Then com.StartTransaction()
+                    returnCode = document.Add
 
-                If returnCode <> 0 Then Throw New Exception(CompanyLastErrorString)
+                    If returnCode <> 0 Then Throw New Exception(CompanyLastErrorString)
 
-                returnValue += 1
+                    returnValue += 1
 
-                Dim documentNumber As Integer = com.GetNewObjectKey
-                If Not successfulCreationQuery Is Nothing Then Run_Query(successfulCreationQuery, False)
-                If Not SuccessfulCreationOperation Is Nothing Then SuccessfulCreationOperation(currentDocumentNode.OuterXml, documentNumber)
+                    Dim documentNumber As Integer = com.GetNewObjectKey
+                    If Not successfulCreationQuery Is Nothing Then Run_Query(successfulCreationQuery, False)
+                    If Not SuccessfulCreationOperation Is Nothing Then SuccessfulCreationOperation(currentDocumentNode.OuterXml, documentNumber)
 
-                If Not isInTransaction Then com.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
+                    If Not isInTransaction Then com.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
 
-                releaseBusinessObject(document)
-                document = Nothing
+                    releaseBusinessObject(document)
+                    document = Nothing
 
-                XMLDocument.SelectSingleNode("/Documents").RemoveChild(currentDocumentNode)
-                If UpdatedXML IsNot Nothing Then UpdatedXML = XMLDocument.InnerXml
+                    XMLDocument.SelectSingleNode("/Documents").RemoveChild(currentDocumentNode)
+                    If UpdatedXML IsNot Nothing Then UpdatedXML = XMLDocument.InnerXml
+                Catch ex As Exception When IgnoreErrors
+                    ' Only this document is skipped: its work is undone and it stays in the XML, and the run goes on with the next one
+                    If Not FailedCreationOperation Is Nothing Then FailedCreationOperation(currentDocumentNode.OuterXml, ex.Message)
+                    If Not isInTransaction Then If com.InTransaction Then com.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                    releaseBusinessObject(document)
+                    document = Nothing
+                End Try
             Next
         Catch ex As Exception
-            If Not FailedCreationOperation Is Nothing Then FailedCreationOperation(currentDocumentNode.OuterXml, ex.Message)
+            If Not FailedCreationOperation Is Nothing Then FailedCreationOperation(If(currentDocumentNode Is Nothing, XMLString, currentDocumentNode.OuterXml), ex.Message)
             If Not IgnoreErrors Then Throw ex
         Finally
             If Not isInTransaction Then If com.InTransaction Then com.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)

@@ -83,13 +83,16 @@ Public Class DocumentTests
         Dim xml = <Documents>
                       <Order><CardCode>D-C</CardCode><DocType>17</DocType><Comments>D28 kept</Comments><Lines><Line><ItemCode>D-I1</ItemCode><Quantity>1</Quantity></Line></Lines></Order>
                       <Order><CardCode>D-C</CardCode><DocType>17</DocType><Lines><Line><ItemCode>D-NONE</ItemCode><Quantity>1</Quantity></Line></Lines></Order>
-                      <Order><CardCode>D-C</CardCode><DocType>17</DocType><Comments>D28 never</Comments><Lines><Line><ItemCode>D-I1</ItemCode><Quantity>1</Quantity></Line></Lines></Order>
+                      <Order><CardCode>D-C</CardCode><DocType>17</DocType><Comments>D28 after</Comments><Lines><Line><ItemCode>D-I1</ItemCode><Quantity>1</Quantity></Line></Lines></Order>
                   </Documents>.ToString()
-        Assert.Equal(1, B1.Create_Documents(xml, True, updated, Nothing, Sub(node, message) failures.Add(message)))
+        ' IgnoreErrors skips only the failing document; it stays in the xml.
+        Assert.Equal(2, B1.Create_Documents(xml, True, updated, Nothing, Sub(node, message) failures.Add(message)))
         Assert.Equal({"Item D-NONE does not exist"}, failures)
-        Assert.Equal(2, XElement.Parse(updated).Elements().Count())
+        Assert.Equal(1, XElement.Parse(updated).Elements().Count())
         Assert.Equal(1, Row("Select Count(*) From ORDR Where Comments = N'D28 kept'")(0))
-        Assert.Equal(0, Row("Select Count(*) From ORDR Where Comments = N'D28 never'")(0))
+        Assert.Equal(1, Row("Select Count(*) From ORDR Where Comments = N'D28 after'")(0))
+        Assert.Contains("Item D-NONE does not exist", Fails(Sub() B1.Create_Documents(xml.Replace("D28 after", "D28 stopped"))))
+        Assert.Equal(0, Row("Select Count(*) From ORDR Where Comments = N'D28 stopped'")(0))
 
         Assert.Contains("Card D-NONE does not exist", Fails(Sub() B1.Create_Documents(xml.Replace("<CardCode>D-C</CardCode>", "<CardCode>D-NONE</CardCode>"))))
         Assert.Contains("Quantity", Fails(Sub() B1.Create_Documents(xml.Replace("<Quantity>1</Quantity>", ""))))

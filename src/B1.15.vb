@@ -222,6 +222,7 @@ Partial Public Module B1
             End If
 
             For Each properties As System.Collections.Hashtable In objects
+                releaseBusinessObject(obj)
                 obj = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD)
                 If properties("Code") Is Nothing Then Throw New Exception("Code was not specified")
 

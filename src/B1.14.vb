@@ -115,6 +115,7 @@ Partial Public Module B1
 
             bridge = com.GetBusinessObject(BoObjectTypes.oBridge)
             rs = com.GetBusinessObject(BoObjectTypes.oRecordSet)
+            releaseBusinessObject(rs)
             rs = bridge.GetCurrencyRate(currency, valueDate)
 
             Return rs.Fields.Item(0).Value

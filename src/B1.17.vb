@@ -311,7 +311,7 @@ Partial Public Module B1
         query = String.Format("Select OUSR.SUPERUSER From OUSR Where OUSR.USER_CODE = N'{0}'  ", TSQL_Escape(UserCode))
         ' SUPERUSER is trimmed before the comparison, so padding does not matter. Only "Y" counts
         ' as administrator.
-        Return (CStr(Run_Scalar_Query(query)).Trim = "Y")
+        Return (Trim(CStr(Run_Scalar_Query(query))) = "Y")
     End Function
 
     ''' <summary>

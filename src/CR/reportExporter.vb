@@ -51,6 +51,8 @@ Public Class reportExporter
         _reportDocument.PrintOptions.PrinterName = printerName
         ' One copy, uncollated; a start and end page of 0 prints all pages.
         _reportDocument.PrintToPrinter(1, False, 0, 0)
+        ' Closing frees the engine's job and its temporary copy of the layout; the next call loads again.
+        _reportDocument.Close()
     End Sub
 
     Public Sub printDocumentToPdf(ByVal layoutCode As String, _
@@ -71,6 +73,7 @@ Public Class reportExporter
         _reportDocument.SetParameterValue("ObjectId@", CType(objectType, Integer).ToString())
 
         _reportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, fileName)
+        _reportDocument.Close()
     End Sub
 
 End Class

@@ -147,9 +147,9 @@ Partial Public Module B1
             col = Grid.Columns.Item(i)
             If Not col.Visible Then
             Else
-                ' Row is used directly as the data table row, and grid column i as data table
+                ' The grid row is turned into its data table row, and grid column i is data table
                 ' column i. A null cell adds an empty string, so the separators still line up.
-                value = Grid.DataTable.GetValue(i, Row)
+                value = Grid.DataTable.GetValue(i, Grid.GetDataTableRowIndex(Row))
                 Str_Value = ""
                 If value IsNot Nothing Then Str_Value = value.ToString
                 If Title Is Nothing Then
@@ -175,11 +175,10 @@ Partial Public Module B1
         Dim i As Integer
         Dim Temp_double As Double
 
-        ' Only these four column types give NaN. Every other type is summed through CDbl.
+        ' Only these three column types give NaN. Every other type is summed through CDbl.
         If Grid.DataTable.Columns.Item(Column).Type = SAPbouiCOM.BoFieldsType.ft_AlphaNumeric Then Return Double.NaN
         If Grid.DataTable.Columns.Item(Column).Type = SAPbouiCOM.BoFieldsType.ft_Text Then Return Double.NaN
         If Grid.DataTable.Columns.Item(Column).Type = SAPbouiCOM.BoFieldsType.ft_NotDefined Then Return Double.NaN
-        If Grid.DataTable.Columns.Item(Column).Type = SAPbouiCOM.BoFieldsType.ft_Integer Then Return Double.NaN
 
 
         ' Every data table row is summed, whether or not the grid shows it. An empty table gives

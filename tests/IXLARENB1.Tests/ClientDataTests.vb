@@ -100,8 +100,12 @@ Public Class ClientDataTests
         Assert.Equal(-1, B1.Grid_Search(Grid, "Code", "a*"))
         Assert.Equal("#, Code, Qty", B1.Grid_Get_Title(Grid))
         Assert.Equal("2, b2, 3.5", B1.Grid_Get_Row(Grid, 1))
+        Grid.CollapseLevel = 1
+        Assert.Equal("1, A1, 2", B1.Grid_Get_Row(Grid, 1))
+        Grid.CollapseLevel = 0
         Assert.Equal(6.5, B1.Grid_Sum_Column(Grid, "Qty"))
         Assert.True(Double.IsNaN(B1.Grid_Sum_Column(Grid, "Code")))
+        Assert.Equal(6.0, B1.Grid_Sum_Column(Grid, "#"))
         Assert.True(B1.Grid_Column_Exists(Grid, "Qty"))
         Assert.False(B1.Grid_Column_Exists(Grid, "Price"))
         Assert.False(B1.Grid_IsEmpty(Grid, "Code"))

@@ -101,7 +101,7 @@ NextRow:
 			If Control_Type = SAPbouiCOM.BoFormItemTypes.it_EDIT Or _
 			  Control_Type = SAPbouiCOM.BoFormItemTypes.it_LINKED_BUTTON Then
 				Edit = Matrix.Columns.Item(Column).Cells.Item(i).Specific
-				If CDbl(Edit.Value) = Value Then
+				If Edit.Value <> "" AndAlso CDbl(Edit.Value) = Value Then
 					found = True
 				End If
 			ElseIf Control_Type = SAPbouiCOM.BoFormItemTypes.it_COMBO_BOX Then

@@ -48,6 +48,7 @@ Partial Public Module [B1]
                                 ' 1234567 becomes "1,234,567" under an English culture.
                                 Return String.Format("{0:#,###,###,###,##0}", IntValue)
                             End If
+                            Return Value
                         Case SAPbouiCOM.BoDataType.dt_PERCENT, SAPbouiCOM.BoDataType.dt_MEASURE, SAPbouiCOM.BoDataType.dt_PRICE, SAPbouiCOM.BoDataType.dt_QUANTITY, SAPbouiCOM.BoDataType.dt_RATE, SAPbouiCOM.BoDataType.dt_SUM
                             '****************************************************
                             '   Amounts
@@ -58,6 +59,7 @@ Partial Public Module [B1]
                                 ' "1,234.50".
                                 Return String.Format("{0:#,###,###,###,##0.00}", DoubleValue)
                             End If
+                            Return Value
                         Case Else
                             Return Value
                     End Select
@@ -80,6 +82,7 @@ Partial Public Module [B1]
                             If Integer.TryParse(Value, IntValue) Then
                                 Return String.Format("{0:#,###,###,###,##0}", IntValue)
                             End If
+                            Return Value
                         Case SAPbouiCOM.BoFieldsType.ft_Float, SAPbouiCOM.BoFieldsType.ft_Quantity, SAPbouiCOM.BoFieldsType.ft_Price, SAPbouiCOM.BoFieldsType.ft_Rate, SAPbouiCOM.BoFieldsType.ft_Measure, SAPbouiCOM.BoFieldsType.ft_Sum, SAPbouiCOM.BoFieldsType.ft_Percent
                             '****************************************************
                             '   Amounts
@@ -88,6 +91,7 @@ Partial Public Module [B1]
                             If Double.TryParse(Value, DoubleValue) Then
                                 Return String.Format("{0:#,###,###,###,##0.00}", DoubleValue)
                             End If
+                            Return Value
                         Case Else
                             Return Value
                     End Select

@@ -209,6 +209,10 @@ Public Class ClientDataTests
         mtxU.Columns.Item("Qty").Cells.Item(2).Click()
         B1.Handle_Add_Row_After(f, "mtxU")
         Assert.Equal({"I1", "", "I1"}, Enumerable.Range(1, 3).Select(Function(r) B1.Matrix_Get_Cell_Value(mtxU, r, "Item")))
+        Assert.Equal(-1, B1.Matrix_Search(mtxU, "Qty", 5.0))
+        f.DataSources.UserDataSources.Item("udsQty").ValueEx = "EUR 12"
+        mtxU.AddRow()
+        Assert.Equal("EUR 12", B1.Matrix_Get_Cell_as_Formatted_String(f, mtxU, 4, "Qty"))
 
         ' Rows selected from the bottom up are removed, the others stay.
         B1.Matrix_Remove_All_Rows(mtxU)

@@ -308,7 +308,7 @@ NextIteration:
 	Public Sub MatrixColumn_Fill_ValidValues(ByRef Company As SAPbobsCOM.Company, ByRef Column As SAPbouiCOM.Column)
 		Dim Recordset As SAPbobsCOM.Recordset = Nothing
 		Try
-			Recordset = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+			Recordset = Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
 			Dim TableName As String = Column.DataBind.TableName
 			' Drops the first two characters of the bound alias so the name can be compared with

@@ -185,7 +185,7 @@ Partial Public Module [B1]
     '**********************************************************************************
     Function Matrix_IsEmpty(ByRef Form As SAPbouiCOM.Form, ByVal MatrixUID As String, ByVal Column As Object) As Boolean
         Dim Matrix As SAPbouiCOM.Matrix = CType(Form.Items.Item(MatrixUID).Specific, SAPbouiCOM.Matrix)
-        If Matrix.Columns.Item(Column).DataBind.TableName IsNot Nothing Then
+        If Matrix.Columns.Item(Column).DataBind.TableName <> "" Then
             Dim DBDataSource As SAPbouiCOM.DBDataSource = Form.DataSources.DBDataSources.Item(Matrix.Columns.Item(Column).DataBind.TableName)
             Dim DataSource As String = Matrix.Columns.Item(Column).DataBind.Alias
             ' This scans the data source rather than the matrix cells. Its rows are 0-based,
@@ -296,10 +296,10 @@ Partial Public Module [B1]
                 If Matrix.Columns.Item(CCOL).Visible = False Then Continue For
 
                 Dim Cell As String = Matrix_Get_Cell_as_Formatted_String(Form, Matrix, C_ROW, CCOL)
-                ' The date is only reformatted to the company date format when the already
-                ' formatted cell passes IsISODate.
-                If IsISODate(Cell) Then
-                    Dim Dt As Date = ISODate2Date(Cell)
+                ' A date cell, already formatted as dd/MM/yyyy, is reformatted to the company date
+                ' format.
+                Dim Dt As Date
+                If Date.TryParseExact(Cell, "dd/MM/yyyy", Nothing, Globalization.DateTimeStyles.None, Dt) Then
                     Cell = Dt.ToString(Company_Get_Date_Format_String())
                 End If
 

@@ -101,7 +101,7 @@ NextRow:
 			If Control_Type = SAPbouiCOM.BoFormItemTypes.it_EDIT Or _
 			  Control_Type = SAPbouiCOM.BoFormItemTypes.it_LINKED_BUTTON Then
 				Edit = Matrix.Columns.Item(Column).Cells.Item(i).Specific
-				If CDbl(Edit.Value) = Value Then
+				If Edit.Value <> "" AndAlso CDbl(Edit.Value) = Value Then
 					found = True
 				End If
 			ElseIf Control_Type = SAPbouiCOM.BoFormItemTypes.it_COMBO_BOX Then
@@ -308,7 +308,7 @@ NextIteration:
 	Public Sub MatrixColumn_Fill_ValidValues(ByRef Company As SAPbobsCOM.Company, ByRef Column As SAPbouiCOM.Column)
 		Dim Recordset As SAPbobsCOM.Recordset = Nothing
 		Try
-			Recordset = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+			Recordset = Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
 			Dim TableName As String = Column.DataBind.TableName
 			' Drops the first two characters of the bound alias so the name can be compared with

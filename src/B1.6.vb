@@ -48,6 +48,7 @@ Partial Public Module [B1]
                                 ' 1234567 becomes "1,234,567" under an English culture.
                                 Return String.Format("{0:#,###,###,###,##0}", IntValue)
                             End If
+                            Return Value
                         Case SAPbouiCOM.BoDataType.dt_PERCENT, SAPbouiCOM.BoDataType.dt_MEASURE, SAPbouiCOM.BoDataType.dt_PRICE, SAPbouiCOM.BoDataType.dt_QUANTITY, SAPbouiCOM.BoDataType.dt_RATE, SAPbouiCOM.BoDataType.dt_SUM
                             '****************************************************
                             '   Amounts
@@ -58,6 +59,7 @@ Partial Public Module [B1]
                                 ' "1,234.50".
                                 Return String.Format("{0:#,###,###,###,##0.00}", DoubleValue)
                             End If
+                            Return Value
                         Case Else
                             Return Value
                     End Select
@@ -80,6 +82,7 @@ Partial Public Module [B1]
                             If Integer.TryParse(Value, IntValue) Then
                                 Return String.Format("{0:#,###,###,###,##0}", IntValue)
                             End If
+                            Return Value
                         Case SAPbouiCOM.BoFieldsType.ft_Float, SAPbouiCOM.BoFieldsType.ft_Quantity, SAPbouiCOM.BoFieldsType.ft_Price, SAPbouiCOM.BoFieldsType.ft_Rate, SAPbouiCOM.BoFieldsType.ft_Measure, SAPbouiCOM.BoFieldsType.ft_Sum, SAPbouiCOM.BoFieldsType.ft_Percent
                             '****************************************************
                             '   Amounts
@@ -88,6 +91,7 @@ Partial Public Module [B1]
                             If Double.TryParse(Value, DoubleValue) Then
                                 Return String.Format("{0:#,###,###,###,##0.00}", DoubleValue)
                             End If
+                            Return Value
                         Case Else
                             Return Value
                     End Select
@@ -181,7 +185,7 @@ Partial Public Module [B1]
     '**********************************************************************************
     Function Matrix_IsEmpty(ByRef Form As SAPbouiCOM.Form, ByVal MatrixUID As String, ByVal Column As Object) As Boolean
         Dim Matrix As SAPbouiCOM.Matrix = CType(Form.Items.Item(MatrixUID).Specific, SAPbouiCOM.Matrix)
-        If Matrix.Columns.Item(Column).DataBind.TableName IsNot Nothing Then
+        If Matrix.Columns.Item(Column).DataBind.TableName <> "" Then
             Dim DBDataSource As SAPbouiCOM.DBDataSource = Form.DataSources.DBDataSources.Item(Matrix.Columns.Item(Column).DataBind.TableName)
             Dim DataSource As String = Matrix.Columns.Item(Column).DataBind.Alias
             ' This scans the data source rather than the matrix cells. Its rows are 0-based,
@@ -292,10 +296,10 @@ Partial Public Module [B1]
                 If Matrix.Columns.Item(CCOL).Visible = False Then Continue For
 
                 Dim Cell As String = Matrix_Get_Cell_as_Formatted_String(Form, Matrix, C_ROW, CCOL)
-                ' The date is only reformatted to the company date format when the already
-                ' formatted cell passes IsISODate.
-                If IsISODate(Cell) Then
-                    Dim Dt As Date = ISODate2Date(Cell)
+                ' A date cell, already formatted as dd/MM/yyyy, is reformatted to the company date
+                ' format.
+                Dim Dt As Date
+                If Date.TryParseExact(Cell, "dd/MM/yyyy", Nothing, Globalization.DateTimeStyles.None, Dt) Then
                     Cell = Dt.ToString(Company_Get_Date_Format_String())
                 End If
 

@@ -100,8 +100,12 @@ Public Class ClientDataTests
         Assert.Equal(-1, B1.Grid_Search(Grid, "Code", "a*"))
         Assert.Equal("#, Code, Qty", B1.Grid_Get_Title(Grid))
         Assert.Equal("2, b2, 3.5", B1.Grid_Get_Row(Grid, 1))
+        Grid.CollapseLevel = 1
+        Assert.Equal("1, A1, 2", B1.Grid_Get_Row(Grid, 1))
+        Grid.CollapseLevel = 0
         Assert.Equal(6.5, B1.Grid_Sum_Column(Grid, "Qty"))
         Assert.True(Double.IsNaN(B1.Grid_Sum_Column(Grid, "Code")))
+        Assert.Equal(6.0, B1.Grid_Sum_Column(Grid, "#"))
         Assert.True(B1.Grid_Column_Exists(Grid, "Qty"))
         Assert.False(B1.Grid_Column_Exists(Grid, "Price"))
         Assert.False(B1.Grid_IsEmpty(Grid, "Code"))
@@ -205,6 +209,10 @@ Public Class ClientDataTests
         mtxU.Columns.Item("Qty").Cells.Item(2).Click()
         B1.Handle_Add_Row_After(f, "mtxU")
         Assert.Equal({"I1", "", "I1"}, Enumerable.Range(1, 3).Select(Function(r) B1.Matrix_Get_Cell_Value(mtxU, r, "Item")))
+        Assert.Equal(-1, B1.Matrix_Search(mtxU, "Qty", 5.0))
+        f.DataSources.UserDataSources.Item("udsQty").ValueEx = "EUR 12"
+        mtxU.AddRow()
+        Assert.Equal("EUR 12", B1.Matrix_Get_Cell_as_Formatted_String(f, mtxU, 4, "Qty"))
 
         ' Rows selected from the bottom up are removed, the others stay.
         B1.Matrix_Remove_All_Rows(mtxU)

@@ -154,9 +154,9 @@ Partial Public Module B1
             If AdededRowNumber > -1 Then
 
                 If Not CustomAction Is Nothing Then
-                    ' The callback always gets the index of the last record, even when the
-                    ' insert happened at a selected position.
-                    CustomAction(Form.UniqueID, DBD.Size - 1)
+                    ' The callback gets the index of the last record when no row was selected,
+                    ' and the index of the inserted record when it went in at a selected row.
+                    CustomAction(Form.UniqueID, If(SelectedRow = -1, DBD.Size - 1, AdededRowNumber))
                 End If
 
                 ' The matrix is reloaded only when a record was added.

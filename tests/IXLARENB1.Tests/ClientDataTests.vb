@@ -193,6 +193,11 @@ Public Class ClientDataTests
         Assert.Equal({"I1", "I1", ""}, Enumerable.Range(0, 3).Select(Function(r) lines.GetValue("U_Item", r)))
         Assert.Equal("3", lines.GetValue("LineId", 2))
         Assert.Equal(3, Matrix.RowCount)
+        ' With one line selected the new record goes there, and the custom action gets that record.
+        Dim actedOn = -1
+        Matrix.Columns.Item("LineId").Cells.Item(2).Click()
+        B1.Handle_Add_Row_After(f, "mtx", "@LINES", CustomAction:=Sub(uid As String, record As Integer) actedOn = record)
+        Assert.Equal(1, actedOn)
         B1.Matrix_Remove_All_Rows(Matrix)
         Assert.Equal(0, Matrix.RowCount)
     End Sub

@@ -125,7 +125,7 @@ Partial Public Module B1
                             sValue = oDTResult.GetValue(sKey, i).ToString
                             sQuery = sQuery.Replace("[[" & sKey & "]]", TSQL_Escape(sValue))
                         Next
-                        oRS = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                        If oRS Is Nothing Then oRS = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                         oRS.DoQuery(sQuery)
 
                     End If
@@ -135,10 +135,12 @@ Partial Public Module B1
                         lineNumber = itemEvent.Row - 1
                     Else
                         If i < oDTResult.Rows.Count Then
+                            Dim lastLineId As Integer = 0
+                            Int32.TryParse(dbDs.GetValue(LineIDColumn, dbDs.Size - 1).Trim, lastLineId)
                             dbDs.InsertRecord(dbDs.Size)
-                            ' The new record is numbered with the new size. If Size becomes 5,
-                            ' the LineId is "5".
-                            dbDs.SetValue(LineIDColumn, dbDs.Size - 1, dbDs.Size.ToString)
+                            ' The new record is numbered above both the new size and the last used
+                            ' number. With Size 5 and last LineId 7, the LineId is "8".
+                            dbDs.SetValue(LineIDColumn, dbDs.Size - 1, Max(lastLineId + 1, dbDs.Size).ToString)
 
                             For Each key As String In ColumnsToCopy.Keys
                                 Dim columnB As String = ColumnsToCopy(key).ToString

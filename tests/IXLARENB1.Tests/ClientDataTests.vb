@@ -293,6 +293,11 @@ Public Class ClientDataTests
         f.Items.Item("mtx").ChooseFromList(Chosen("ItemCode", "I7", "I8"), "U_Item", 3)
         Assert.Equal({"I1", "I2", "I7", "I8", ""}, Enumerable.Range(1, 5).Select(Function(r) B1.Matrix_Get_Cell_Value(Matrix, r, "U_Item")))
         Assert.Equal("5", lines.GetValue("LineId", 4))
+        ' After a line is deleted, picked lines still get line ids not yet used.
+        lines.RemoveRecord(1)
+        Matrix.LoadFromDataSource()
+        f.Items.Item("mtx").ChooseFromList(Chosen("ItemCode", "I5", "I6"), "U_Item", 4)
+        Assert.Equal({"1", "3", "4", "5", "6", "7"}, Enumerable.Range(0, 6).Select(Function(r) lines.GetValue("LineId", r)))
         f.Items.Item("grd").ChooseFromList(Chosen("ItemCode", "X1", "X2"), "Code", 1)
         Assert.Equal({"A1", "X1", "A3", "X2"}, Enumerable.Range(0, 4).Select(Function(r) CStr(Grid.DataTable.GetValue("Code", r))))
         Assert.Equal(4, Grid.DataTable.GetValue("#", 3))

@@ -14,7 +14,7 @@ Partial Public Module B1
     ''' </summary>
     Public Sub Handle_CFL_For_Matrix_Column_After(ByRef form As SAPbouiCOM.Form, ByRef itemEvent As SAPbouiCOM.ItemEvent, ByVal ColumnsToCopy As Collections.Hashtable, ByVal MainColumn As Object, Optional ByVal Query As String = Nothing, Optional ByRef VerifyBeforeAdding As Verify_Before_Add_To_CFL_Delegate = Nothing, Optional ByRef DupArray As ArrayList = Nothing, Optional ByVal StrCFL As String = Nothing, Optional ByVal NewStrCFL As String = Nothing)
         Dim oRS As SAPbobsCOM.Recordset = Nothing
-        Dim Verify As Boolean = False
+        Dim Verify As Boolean = VerifyBeforeAdding IsNot Nothing
 
         Try
             form.Freeze(True)
@@ -70,13 +70,19 @@ Partial Public Module B1
 
                 Dim oMatrixRowCount As Integer = mtx.RowCount
 
-                If Verify Then
+                If Verify AndAlso Not DupArray Is Nothing Then
                     If (ValueOldCFL = "" Or (Not ColumnsToCopy.ContainsValue(ValueOldCFL))) And DupArray.Contains(NewStrCFL) Then
                         Throw New Exception(String.Format(My.Resources.Resources.exDupCFL))
                     End If
                 End If
 
                 If Verify Then
+                    ' Nothing lets the pick go ahead; any other string cancels it with that message.
+                    Dim RV As String = VerifyBeforeAdding(form.UniqueID, NewStrCFL)
+                    If RV IsNot Nothing Then Throw New Exception(RV)
+                End If
+
+                If Verify AndAlso Not DupArray Is Nothing Then
                     If Not DupArray.Contains(NewStrCFL) Then
                         DupArray.Add(NewStrCFL)
                     End If

@@ -311,5 +311,12 @@ Public Class ClientDataTests
         mtxU.AddRow()
         f.Items.Item("mtxU").ChooseFromList(pick, "Item", 1)
         Assert.Equal({"I9", "Nine"}, {B1.Matrix_Get_Cell_Value(mtxU, 1, "Item"), f.DataSources.UserDataSources.Item("udsName").ValueEx})
+
+        ' With a verify delegate and the list of chosen items, an item chosen on another line is refused.
+        B1.eventListener.removeListeners()
+        B1.eventListener.addItemEventListenerAfter("TSTD", "mtxU", UI.BoEventTypes.et_CHOOSE_FROM_LIST, Sub(ByRef form As UI.Form, ByRef ev As UI.ItemEvent) B1.Handle_CFL_For_Matrix_Column_After(form, ev, New Hashtable From {{"ItemCode", "udsItem"}}, "udsItem", Nothing, Function(uid As String, value As String) CStr(Nothing), New ArrayList From {"I9"}, "", "I9"))
+        f.DataSources.UserDataSources.Item("udsItem").ValueEx = ""
+        mtxU.AddRow()
+        Assert.Equal(Res("exDupCFL"), Assert.Throws(Of Exception)(Sub() f.Items.Item("mtxU").ChooseFromList(Chosen("ItemCode", "I9"), "Item", 2)).Message)
     End Sub
 End Class

@@ -387,6 +387,7 @@ Partial Public Module B1
             ' Cleared even after an error, so the platform's own handling of this event never
             ' runs.
             BubbleEvent = False
+            sqlHelper.Disconnect()
         End Try
     End Sub
 

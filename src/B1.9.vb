@@ -185,6 +185,10 @@ Partial Public Module B1
         Catch ex As Exception
             connTemp.RollbackSTransaction()
             Throw ex
+        Finally
+            ' Closes this save's own connection; a transaction still open (nothing to log) is
+            ' rolled back by it.
+            connTemp.Disconnect()
         End Try
     End Sub
 

@@ -129,12 +129,12 @@ Partial Public Module B1
                 Dim lineID As Integer = parts(1)
                 Dim fieldName As String = parts(2)
 
-                ' Entries are deduplicated by field name alone, so only the first entry per field
-                ' is logged, even when the same field name appears on another line or table.
-                If arr.Contains(fieldName) Then
+                ' Entries are deduplicated by table, line and field, so a field changed on several
+                ' lines or tables is logged once for each of them.
+                If arr.Contains(s) Then
                     Continue For
                 End If
-                arr.Add(fieldName)
+                arr.Add(s)
 
                 If fieldName = "" Then
                     Continue For

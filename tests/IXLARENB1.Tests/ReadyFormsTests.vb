@@ -231,23 +231,29 @@ Public Class ReadyFormsTests
            "Delete From OUDO Where Code = N'IXLHDR'", "Insert Into OUDO (Code, Name, TableName) Values (N'IXLHDR', N'Header', N'IXLHDR')",
            "Delete From CUFD Where TableID = N'@IXLHDR'", "Insert Into CUFD (TableID, FieldID, AliasID, Descr) Values (N'@IXLHDR', 0, N'Status', N'Status')",
            "Delete From OUTB Where TableName = N'IXLHDR'", "Insert Into OUTB (TableName, Descr) Values (N'IXLHDR', N'Header')")
+        Db("@IXLLIN", "DocEntry int NOT NULL, LineId int, U_Kind nvarchar(1)", "Delete From [@IXLLIN]", "Insert Into [@IXLLIN] Values (1, 1, N'A'), (1, 2, N'A')")
         Dim pwd = SqlServerStandIn.Settings.SaPassword
         Dim open = Function(docEntry As Integer)
                        Dim f = B1.form_loadFromXML(<Application><forms><action type="add"><form FormType="TST58" uid="x" ObjectType="IXLHDR">
-                                                       <datasources><dbdatasources><action type="add"><datasource tablename="@IXLHDR"/></action></dbdatasources></datasources>
+                                                       <datasources><dbdatasources><action type="add"><datasource tablename="@IXLHDR"/><datasource tablename="@IXLLIN"/></action></dbdatasources></datasources>
                                                        <items><action type="add"><item uid="1" type="4"/><item uid="cmbStatus" type="113"><specific>
                                                            <ValidValues><action type="add"><ValidValue value="O" description="Open"/><ValidValue value="C" description="Closed"/></action></ValidValues>
                                                            <databind databound="1" table="@IXLHDR" alias="U_Status"/>
                                                        </specific></item><item uid="txtNote" type="16"><specific><databind databound="1" table="@IXLHDR" alias="U_Note"/></specific></item>
+                                                       <item uid="mtx" type="127"><specific><columns><action type="add"><column uid="U_Kind" type="113"><databind databound="1" table="@IXLLIN" alias="U_Kind"/>
+                                                           <ValidValues><action type="add"><ValidValue value="A" description="Alpha"/><ValidValue value="B" description="Beta"/></action></ValidValues></column></action></columns></specific></item>
                                                        </action></items></form></action></forms></Application>.ToString())
                        Dim conditions As UI.Conditions = app.CreateObject(UI.BoCreatableObjectType.cot_Conditions)
                        Dim c = conditions.Add()
                        c.Alias = "DocEntry" : c.Operation = UI.BoConditionOperation.co_EQUAL : c.CondVal = docEntry.ToString()
                        f.DataSources.DBDataSources.Item("@IXLHDR").Query(conditions)
+                       f.DataSources.DBDataSources.Item("@IXLLIN").Query(conditions)
+                       DirectCast(f.Items.Item("mtx").Specific, UI.Matrix).LoadFromDataSource()
                        B1.Handle_Changelog_Initialize(f)
                        Return f
                    End Function
         B1.eventListener.addItemEventListenerAfter("TST58", "cmbStatus", UI.BoEventTypes.et_COMBO_SELECT, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
+        B1.eventListener.addItemEventListenerAfter("TST58", "mtx", UI.BoEventTypes.et_COMBO_SELECT, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
         B1.eventListener.addItemEventListenerAfter("TST58", "*", UI.BoEventTypes.et_LOST_FOCUS, Sub(ByRef f As UI.Form, ByRef e As UI.ItemEvent) B1.Handle_Changelog_Tracking_Changes(f, e, True))
         B1.eventListener.addDataEventListenerBefore("TST58", UI.BoEventTypes.et_FORM_DATA_UPDATE, Sub(ByRef f As UI.Form, ByRef e As UI.BusinessObjectInfo, ByRef bubble As Boolean) B1.Handle_Changelog_Save_Changes(f, pwd))
         B1.eventListener.addMenuEventListenerBefore("4876", Sub(ByRef e As UI.MenuEvent) B1.Handle_Changelog_Form(app.Forms.ActiveForm, True, pwd))
@@ -259,10 +265,16 @@ Public Class ReadyFormsTests
         DirectCast(doc.Items.Item("txtNote").Specific, UI.EditText).Value = "b"
         doc.ActiveItem = "cmbStatus"
         Assert.Equal("@IXLHDR,-1,U_Status;@IXLHDR,-1,U_Note", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
+        ' The same column changed on two lines of the matrix.
+        Dim mtx As UI.Matrix = doc.Items.Item("mtx").Specific
+        DirectCast(mtx.Columns.Item("U_Kind").Cells.Item(1).Specific, UI.ComboBox).Select("B")
+        DirectCast(mtx.Columns.Item("U_Kind").Cells.Item(2).Specific, UI.ComboBox).Select("B")
+        mtx.FlushToDataSource()
         doc.ActiveItem = "txtNote"
         doc.Items.Item("1").Click()
         Assert.Equal("", doc.DataSources.UserDataSources.Item("ChangeLog").ValueEx)
         Assert.Equal({"U_Note: a > b", "U_Status: O > C"}, B1.Run_StringVector_Query("Select Field + ': ' + OldVal + ' > ' + NewVal From onClick_SBO_Changelog Where [Table] = N'@IXLHDR' And DocEntry = 1 And LineID = -1 Order By Field"))
+        Assert.Equal({"1: A > B", "2: A > B"}, B1.Run_StringVector_Query("Select Cast(LineID As nvarchar) + ': ' + OldVal + ' > ' + NewVal From onClick_SBO_Changelog Where [Table] = N'@IXLLIN' And DocEntry = 1 Order By LineID"))
 
         doc.Select()
         app.ActivateMenuItem("4876")

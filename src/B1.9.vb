@@ -305,7 +305,7 @@ Partial Public Module B1
                 para &= ", "
             End If
             ' para stays Nothing for an empty array, and LogHelper turns that into an empty field.
-            para &= p.ToString()
+            para &= Convert.ToString(p)
         Next
 
         LogHelper("F", FunctionName, "", "", "", "", para, Message)

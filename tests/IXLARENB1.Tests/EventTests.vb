@@ -50,6 +50,9 @@ Public Class EventTests
                           """D"",""et_FORM_DATA_ADD"",""A"",""TSTE"",""" & f.UniqueID & """,""XEVT"",""[Success] [Key=]"",""""",
                           """A"",""aet_ShutDown"","""","""","""","""","""",""""",
                           """F"",""Order_Create"","""","""","""","""",""C1, 3"","""""}, logged.Skip(logged.Count - 5))
+            ' A call with an argument left out (Nothing) is logged too.
+            B1.FunctionLog("Order_Create", New Object() {Nothing, 3})
+            Assert.EndsWith("""F"",""Order_Create"","""","""","""","""","", 3"",""""", File.ReadAllLines(logFile).Last())
             Assert.EndsWith(" J04 done", File.ReadAllLines(String.Format("log-{0:yyyy-MM-dd}.txt", Date.Now)).Last())
         Finally
             Environment.CurrentDirectory = home

@@ -14,7 +14,7 @@ Partial Public Module B1
     ''' </summary>
     Public Sub Handle_CFL_For_Matrix_Column_After(ByRef form As SAPbouiCOM.Form, ByRef itemEvent As SAPbouiCOM.ItemEvent, ByVal ColumnsToCopy As Collections.Hashtable, ByVal MainColumn As Object, Optional ByVal Query As String = Nothing, Optional ByRef VerifyBeforeAdding As Verify_Before_Add_To_CFL_Delegate = Nothing, Optional ByRef DupArray As ArrayList = Nothing, Optional ByVal StrCFL As String = Nothing, Optional ByVal NewStrCFL As String = Nothing)
         Dim oRS As SAPbobsCOM.Recordset = Nothing
-        Dim Verify As Boolean = False
+        Dim Verify As Boolean = VerifyBeforeAdding IsNot Nothing
 
         Try
             form.Freeze(True)
@@ -70,13 +70,19 @@ Partial Public Module B1
 
                 Dim oMatrixRowCount As Integer = mtx.RowCount
 
-                If Verify Then
+                If Verify AndAlso Not DupArray Is Nothing Then
                     If (ValueOldCFL = "" Or (Not ColumnsToCopy.ContainsValue(ValueOldCFL))) And DupArray.Contains(NewStrCFL) Then
                         Throw New Exception(String.Format(My.Resources.Resources.exDupCFL))
                     End If
                 End If
 
                 If Verify Then
+                    ' Nothing lets the pick go ahead; any other string cancels it with that message.
+                    Dim RV As String = VerifyBeforeAdding(form.UniqueID, NewStrCFL)
+                    If RV IsNot Nothing Then Throw New Exception(RV)
+                End If
+
+                If Verify AndAlso Not DupArray Is Nothing Then
                     If Not DupArray.Contains(NewStrCFL) Then
                         DupArray.Add(NewStrCFL)
                     End If
@@ -125,7 +131,7 @@ Partial Public Module B1
                             sValue = oDTResult.GetValue(sKey, i).ToString
                             sQuery = sQuery.Replace("[[" & sKey & "]]", TSQL_Escape(sValue))
                         Next
-                        oRS = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                        If oRS Is Nothing Then oRS = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                         oRS.DoQuery(sQuery)
 
                     End If
@@ -135,10 +141,12 @@ Partial Public Module B1
                         lineNumber = itemEvent.Row - 1
                     Else
                         If i < oDTResult.Rows.Count Then
+                            Dim lastLineId As Integer = 0
+                            Int32.TryParse(dbDs.GetValue(LineIDColumn, dbDs.Size - 1).Trim, lastLineId)
                             dbDs.InsertRecord(dbDs.Size)
-                            ' The new record is numbered with the new size. If Size becomes 5,
-                            ' the LineId is "5".
-                            dbDs.SetValue(LineIDColumn, dbDs.Size - 1, dbDs.Size.ToString)
+                            ' The new record is numbered above both the new size and the last used
+                            ' number. With Size 5 and last LineId 7, the LineId is "8".
+                            dbDs.SetValue(LineIDColumn, dbDs.Size - 1, Max(lastLineId + 1, dbDs.Size).ToString)
 
                             For Each key As String In ColumnsToCopy.Keys
                                 Dim columnB As String = ColumnsToCopy(key).ToString
@@ -379,6 +387,7 @@ Partial Public Module B1
             ' Cleared even after an error, so the platform's own handling of this event never
             ' runs.
             BubbleEvent = False
+            sqlHelper.Disconnect()
         End Try
     End Sub
 

@@ -129,12 +129,12 @@ Partial Public Module B1
                 Dim lineID As Integer = parts(1)
                 Dim fieldName As String = parts(2)
 
-                ' Entries are deduplicated by field name alone, so only the first entry per field
-                ' is logged, even when the same field name appears on another line or table.
-                If arr.Contains(fieldName) Then
+                ' Entries are deduplicated by table, line and field, so a field changed on several
+                ' lines or tables is logged once for each of them.
+                If arr.Contains(s) Then
                     Continue For
                 End If
-                arr.Add(fieldName)
+                arr.Add(s)
 
                 If fieldName = "" Then
                     Continue For
@@ -185,6 +185,10 @@ Partial Public Module B1
         Catch ex As Exception
             connTemp.RollbackSTransaction()
             Throw ex
+        Finally
+            ' Closes this save's own connection; a transaction still open (nothing to log) is
+            ' rolled back by it.
+            connTemp.Disconnect()
         End Try
     End Sub
 
@@ -301,7 +305,7 @@ Partial Public Module B1
                 para &= ", "
             End If
             ' para stays Nothing for an empty array, and LogHelper turns that into an empty field.
-            para &= p.ToString()
+            para &= Convert.ToString(p)
         Next
 
         LogHelper("F", FunctionName, "", "", "", "", para, Message)

@@ -197,6 +197,11 @@ Public Class ClientDataTests
         Assert.Equal({"I1", "I1", ""}, Enumerable.Range(0, 3).Select(Function(r) lines.GetValue("U_Item", r)))
         Assert.Equal("3", lines.GetValue("LineId", 2))
         Assert.Equal(3, Matrix.RowCount)
+        ' With one line selected the new record goes there, and the custom action gets that record.
+        Dim actedOn = -1
+        Matrix.Columns.Item("LineId").Cells.Item(2).Click()
+        B1.Handle_Add_Row_After(f, "mtx", "@LINES", CustomAction:=Sub(uid As String, record As Integer) actedOn = record)
+        Assert.Equal(1, actedOn)
         B1.Matrix_Remove_All_Rows(Matrix)
         Assert.Equal(0, Matrix.RowCount)
     End Sub
@@ -296,6 +301,11 @@ Public Class ClientDataTests
         f.Items.Item("mtx").ChooseFromList(Chosen("ItemCode", "I7", "I8"), "U_Item", 3)
         Assert.Equal({"I1", "I2", "I7", "I8", ""}, Enumerable.Range(1, 5).Select(Function(r) B1.Matrix_Get_Cell_Value(Matrix, r, "U_Item")))
         Assert.Equal("5", lines.GetValue("LineId", 4))
+        ' After a line is deleted, picked lines still get line ids not yet used.
+        lines.RemoveRecord(1)
+        Matrix.LoadFromDataSource()
+        f.Items.Item("mtx").ChooseFromList(Chosen("ItemCode", "I5", "I6"), "U_Item", 4)
+        Assert.Equal({"1", "3", "4", "5", "6", "7"}, Enumerable.Range(0, 6).Select(Function(r) lines.GetValue("LineId", r)))
         f.Items.Item("grd").ChooseFromList(Chosen("ItemCode", "X1", "X2"), "Code", 1)
         Assert.Equal({"A1", "X1", "A3", "X2"}, Enumerable.Range(0, 4).Select(Function(r) CStr(Grid.DataTable.GetValue("Code", r))))
         Assert.Equal(4, Grid.DataTable.GetValue("#", 3))
@@ -309,5 +319,12 @@ Public Class ClientDataTests
         mtxU.AddRow()
         f.Items.Item("mtxU").ChooseFromList(pick, "Item", 1)
         Assert.Equal({"I9", "Nine"}, {B1.Matrix_Get_Cell_Value(mtxU, 1, "Item"), f.DataSources.UserDataSources.Item("udsName").ValueEx})
+
+        ' With a verify delegate and the list of chosen items, an item chosen on another line is refused.
+        B1.eventListener.removeListeners()
+        B1.eventListener.addItemEventListenerAfter("TSTD", "mtxU", UI.BoEventTypes.et_CHOOSE_FROM_LIST, Sub(ByRef form As UI.Form, ByRef ev As UI.ItemEvent) B1.Handle_CFL_For_Matrix_Column_After(form, ev, New Hashtable From {{"ItemCode", "udsItem"}}, "udsItem", Nothing, Function(uid As String, value As String) CStr(Nothing), New ArrayList From {"I9"}, "", "I9"))
+        f.DataSources.UserDataSources.Item("udsItem").ValueEx = ""
+        mtxU.AddRow()
+        Assert.Equal(Res("exDupCFL"), Assert.Throws(Of Exception)(Sub() f.Items.Item("mtxU").ChooseFromList(Chosen("ItemCode", "I9"), "Item", 2)).Message)
     End Sub
 End Class

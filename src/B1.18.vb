@@ -104,29 +104,33 @@ Partial Public Module B1
             Dim col1Index As Object
             Dim col2Index As Object
             Dim oEditTextCol As SAPbouiCOM.EditTextColumn
+            Dim dataRow As Integer
 
             grd = CType(_form.Items.Item("grdData").Specific, SAPbouiCOM.Grid)
             ' A key without a colon is a plain linked column, so the link press goes ahead without
             ' any swapping.
             If _linkedButtons.Contains(itemEvent.ColUID) Then Exit Sub
             For Each colUID As String In _linkedButtons.Keys
-                If colUID.StartsWith(itemEvent.ColUID) Then
+                col1Index = colUID.Split(":"c)(0)
+                ' Numeric parts become Integer so GetValue and Columns.Item look the column up
+                ' by position rather than by a column named "3".
+                If IsNumeric(col1Index) Then col1Index = CInt(col1Index)
+                ' Only the pair whose first column is the pressed column itself matches.
+                If colUID.Contains(":") AndAlso grd.Columns.Item(col1Index).UniqueID = itemEvent.ColUID Then
+                    col2Index = colUID.Split(":"c)(1)
+                    If IsNumeric(col2Index) Then col2Index = CInt(col2Index)
+                    ' The grid row differs from the data table row when the grid is collapsed.
+                    dataRow = grd.GetDataTableRowIndex(itemEvent.Row)
+                    col1 = grd.DataTable.GetValue(col1Index, dataRow).ToString.Trim
+                    col2 = grd.DataTable.GetValue(col2Index, dataRow).ToString.Trim
+                    linkedButtonColName = grd.DataTable.GetValue(_linkedButtons.Item(colUID), dataRow).ToString.Trim
                     ' The form stays frozen through the link press; handleGridLinkedButton
                     ' releases it once the values are swapped back.
                     form.Freeze(True)
-                    col1Index = colUID.Split(":"c)(0)
-                    col2Index = colUID.Split(":"c)(1)
-                    ' Numeric parts become Integer so GetValue and Columns.Item look the column up
-                    ' by position rather than by a column named "3".
-                    If IsNumeric(col1Index) Then col1Index = CInt(col1Index)
-                    If IsNumeric(col2Index) Then col2Index = CInt(col2Index)
-                    col1 = grd.DataTable.GetValue(col1Index, itemEvent.Row).ToString.Trim
-                    col2 = grd.DataTable.GetValue(col2Index, itemEvent.Row).ToString.Trim
-                    linkedButtonColName = grd.DataTable.GetValue(_linkedButtons.Item(colUID), itemEvent.Row).ToString.Trim
                     ' The two values swap for the length of the link press, so the arrow on the
                     ' first column opens the value from the second column.
-                    grd.DataTable.SetValue(col1Index, itemEvent.Row, col2)
-                    grd.DataTable.SetValue(col2Index, itemEvent.Row, col1)
+                    grd.DataTable.SetValue(col1Index, dataRow, col2)
+                    grd.DataTable.SetValue(col2Index, dataRow, col1)
                     oEditTextCol = grd.Columns.Item(col1Index)
                     ' The linked object type is read from this row's own column, so each row can
                     ' link to a different object.
@@ -141,17 +145,25 @@ Partial Public Module B1
             Dim col1 As String
             Dim col2 As String
             Dim colUID As String
+            Dim col1Index As Object
+            Dim col2Index As Object
+            Dim dataRow As Integer
 
             grd = CType(_form.Items.Item("grdData").Specific, SAPbouiCOM.Grid)
             If _linkedButtons.Contains(itemEvent.ColUID) Then Exit Sub
             For Each colUID In _linkedButtons.Keys
+                col1Index = colUID.Split(":"c)(0)
+                If IsNumeric(col1Index) Then col1Index = CInt(col1Index)
                 ' The same pair as in handleGridLinkedButtonBefore matches here, so swapping again
                 ' restores the row's original values.
-                If colUID.StartsWith(itemEvent.ColUID) Then
-                    col1 = grd.DataTable.GetValue(colUID.Split(":"c)(0), itemEvent.Row).ToString.Trim
-                    col2 = grd.DataTable.GetValue(colUID.Split(":"c)(1), itemEvent.Row).ToString.Trim
-                    grd.DataTable.SetValue(colUID.Split(":"c)(0), itemEvent.Row, col2)
-                    grd.DataTable.SetValue(colUID.Split(":"c)(1), itemEvent.Row, col1)
+                If colUID.Contains(":") AndAlso grd.Columns.Item(col1Index).UniqueID = itemEvent.ColUID Then
+                    col2Index = colUID.Split(":"c)(1)
+                    If IsNumeric(col2Index) Then col2Index = CInt(col2Index)
+                    dataRow = grd.GetDataTableRowIndex(itemEvent.Row)
+                    col1 = grd.DataTable.GetValue(col1Index, dataRow).ToString.Trim
+                    col2 = grd.DataTable.GetValue(col2Index, dataRow).ToString.Trim
+                    grd.DataTable.SetValue(col1Index, dataRow, col2)
+                    grd.DataTable.SetValue(col2Index, dataRow, col1)
                     form.Freeze(False)
                     Exit For
                 End If

@@ -29,20 +29,27 @@ Public Class ReadyFormsTests
 
     <Fact>
     Public Sub J53_simple_udo_adds_saves_and_removes_rows_of_a_user_table()
-        Db("@IXLUDO", "DocEntry int NOT NULL, U_Name nvarchar(50)", "Delete From [@IXLUDO]",
-           "Insert Into [@IXLUDO] Values (1, N'Ann'), (2, N'Bob')", "Delete From CUFD Where TableID = N'@IXLUDO'",
-           "Insert Into CUFD (TableID, FieldID, AliasID, Descr) Values (N'@IXLUDO', 0, N'Name', N'Name')",
+        Db("@IXLUDO", "DocEntry int NOT NULL, U_Name nvarchar(50), U_Doc nvarchar(10), U_Type nvarchar(10)", "Delete From [@IXLUDO]",
+           "Insert Into [@IXLUDO] Values (1, N'Ann', N'11', N'17'), (2, N'Bob', N'22', N'13')", "Delete From CUFD Where TableID = N'@IXLUDO'",
+           "Insert Into CUFD (TableID, FieldID, AliasID, Descr) Values (N'@IXLUDO', 0, N'Name', N'Name'), (N'@IXLUDO', 1, N'Doc', N'Doc'), (N'@IXLUDO', 2, N'Type', N'Type')",
            "Delete From OUTB Where TableName = N'IXLUDO'", "Insert Into OUTB (TableName, Descr) Values (N'IXLUDO', N'Names')")
         Dim u As New B1.simpleUDO("@IXLUDO", B1.simpleUDO.selections.multipleSelection)
         u.addEditTextColumn("U_Name")
+        u.addEditTextColumn("U_Doc")
+        u.addComboBoxColumn("U_Type", "Select N'13', N'Invoice' Union All Select N'17', N'Order'")
         u.addLinkedButton(UI.BoLinkedObject.lf_BusinessPartner, "Name")
+        u.addLinkedButton("Type", 3, 0)
         Dim f = u.openForm()
         Dim g = Grid(f, "grdData")
         Dim name As UI.EditTextColumn = g.Columns.Item("Name")
+        Dim doc As UI.EditTextColumn = g.Columns.Item("Doc")
         Assert.Equal("Names", f.Title)
         Assert.Equal(2, g.DataTable.Rows.Count)
         name.PressLink(1)
         Assert.Equal("2:Bob", app.LinkOpened)
+        ' The pair given by column positions: the arrow on Doc opens the row's Type by its key "#".
+        doc.PressLink(1)
+        Assert.Equal({"13:2", "22", "False"}, {app.LinkOpened, CStr(g.DataTable.GetValue("Doc", 1)), CStr(f.Frozen)})
 
         f.Items.Item("btnRemRow").Click()
         Assert.Contains(Res("exNoRowsSelected"), app.LastMessageBoxText)
@@ -66,6 +73,11 @@ Public Class ReadyFormsTests
         Assert.Equal({"Bo", "Cid"}, B1.Run_StringVector_Query("Select U_Name From [@IXLUDO] Order By DocEntry"))
         Assert.Equal(2, B1.Run_Scalar_Query("Select Max(DocEntry) From [@IXLUDO]"))
         Assert.Equal(2, g.DataTable.Rows.Count)
+
+        ' Grouped by "#", grid rows 1 and 3 show data rows 0 and 1.
+        f.Items.Item("btnIncCol").Click()
+        DirectCast(g.Columns.Item("Doc"), UI.EditTextColumn).PressLink(1)
+        Assert.Equal({"13:1", "22"}, {app.LinkOpened, CStr(g.DataTable.GetValue("Doc", 0))})
     End Sub
 
     <Fact>

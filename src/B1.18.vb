@@ -176,10 +176,10 @@ Partial Public Module B1
 
             myGrid = _form.Items.Item("grdData").Specific
             If Not itemEvent.ItemChanged Then Exit Sub
-            action = myGrid.DataTable.GetValue("Action", itemEvent.Row).ToString.Trim
+            action = myGrid.DataTable.GetValue("Action", myGrid.GetDataTableRowIndex(itemEvent.Row)).ToString.Trim
             ' A row still marked "A" stays "A", so an edited new row is inserted rather than
             ' updated.
-            If action <> "A" Then myGrid.DataTable.SetValue("Action", itemEvent.Row, "U")
+            If action <> "A" Then myGrid.DataTable.SetValue("Action", myGrid.GetDataTableRowIndex(itemEvent.Row), "U")
 
         End Sub
 
@@ -189,10 +189,10 @@ Partial Public Module B1
 
             myGrid = _form.Items.Item("grdData").Specific
             If Not itemEvent.ItemChanged Then Exit Sub
-            action = myGrid.DataTable.GetValue("Action", itemEvent.Row).ToString.Trim
+            action = myGrid.DataTable.GetValue("Action", myGrid.GetDataTableRowIndex(itemEvent.Row)).ToString.Trim
             ' A row still marked "A" stays "A", so an edited new row is inserted rather than
             ' updated.
-            If action <> "A" Then myGrid.DataTable.SetValue("Action", itemEvent.Row, "U")
+            If action <> "A" Then myGrid.DataTable.SetValue("Action", myGrid.GetDataTableRowIndex(itemEvent.Row), "U")
         End Sub
 
         Public Sub handleGridCFL(ByRef form As SAPbouiCOM.Form, ByRef itemEvent As SAPbouiCOM.ItemEvent)

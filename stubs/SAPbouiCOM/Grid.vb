@@ -317,6 +317,17 @@ Namespace SAPbouiCOM
         End Property
 
         Public Property DisplayType As BoComboDisplayType = BoComboDisplayType.cdt_Value
+
+        ''' <summary>
+        ''' Picks a valid value in a cell (grid row rowIndex) as a user does: et_COMBO_SELECT before
+        ''' and after, with ColUID and Row; a changed value puts a form in OK mode into update mode.
+        ''' </summary>
+        Public Sub SetSelectedValue(rowIndex As Integer, newVal As ValidValue)
+            Dim form = _grid.Item.Form, dataRow = _grid.GetDataTableRowIndex(rowIndex)
+            If dataRow < 0 Then Throw Host.Fail("Grid - Invalid row (" & rowIndex & ")")
+            form.App.PerformItemAction(form, BoEventTypes.et_COMBO_SELECT, _grid.Item.UniqueID, Sub() _grid.DataTable.SetValue(UniqueID, dataRow, newVal.Value),
+                                       UniqueID, rowIndex, CStr(_grid.DataTable.GetValue(UniqueID, dataRow)) <> newVal.Value)
+        End Sub
     End Class
 
     ''' <summary>A grid column of check boxes.</summary>

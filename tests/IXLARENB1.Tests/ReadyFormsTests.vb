@@ -78,6 +78,12 @@ Public Class ReadyFormsTests
         f.Items.Item("btnIncCol").Click()
         DirectCast(g.Columns.Item("Doc"), UI.EditTextColumn).PressLink(1)
         Assert.Equal({"13:1", "22"}, {app.LinkOpened, CStr(g.DataTable.GetValue("Doc", 0))})
+        Dim type As UI.ComboBoxColumn = g.Columns.Item("Type")
+        type.SetSelectedValue(1, type.ValidValues.Item("17"))
+        f.Items.Item("1").Click()
+        name.SetText(3, "Cy")
+        f.Items.Item("1").Click()
+        Assert.Equal({"Bo,17", "Cy,"}, B1.Run_StringVector_Query("Select U_Name + N',' + IsNull(U_Type, N'') From [@IXLUDO] Order By DocEntry"))
     End Sub
 
     <Fact>

@@ -63,7 +63,8 @@ Partial Public Module B1
             ' is reloaded only after commit, so its "#" values match the new keys.
             com.StartTransaction()
 
-            Run_Query(query, False)
+            ' Selected rows that are all new have nothing to delete; the reload drops them.
+            If rowsList.Count > 0 Then Run_Query(query, False)
             table_recalculateDocEntry(_tableName)
 
             com.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)

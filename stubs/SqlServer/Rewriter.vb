@@ -419,6 +419,14 @@ Namespace SqlServerStandIn
             AtEachToken(tokens, AddressOf TopToLimit)
             Concatenation(tokens, 0, tokens.Count)
             AtEachToken(tokens, AddressOf SelectAliases)
+            AtEachToken(tokens, AddressOf EmptyInList)
+        End Sub
+
+        ''' <summary>SQL Server refuses an empty IN list, which SQLite would take.</summary>
+        Private Sub EmptyInList(tokens As List(Of Token), i As Integer)
+            If tokens(i).IsWord("IN") AndAlso i + 2 < tokens.Count AndAlso tokens(i + 1).IsSymbol("(") AndAlso tokens(i + 2).IsSymbol(")") Then
+                Throw New EngineException("Incorrect syntax near ')'.", 102)
+            End If
         End Sub
 
         ''' <summary>Applies a rule at every position; the rule may change the tokens from its position on.</summary>

@@ -74,6 +74,13 @@ Public Class ReadyFormsTests
         Assert.Equal(2, B1.Run_Scalar_Query("Select Max(DocEntry) From [@IXLUDO]"))
         Assert.Equal(2, g.DataTable.Rows.Count)
 
+        ' Removing only a new, unsaved row drops it and leaves the table as it is.
+        f.Items.Item("btnAddRow").Click()
+        g.Columns.Item("#").Click(2)
+        app.AnswerNextMessageBox(1)
+        f.Items.Item("btnRemRow").Click()
+        Assert.Equal({"2", "Bo,Cid"}, {CStr(g.DataTable.Rows.Count), String.Join(",", B1.Run_StringVector_Query("Select U_Name From [@IXLUDO] Order By DocEntry"))})
+
         ' Grouped by "#", grid rows 1 and 3 show data rows 0 and 1.
         f.Items.Item("btnIncCol").Click()
         DirectCast(g.Columns.Item("Doc"), UI.EditTextColumn).PressLink(1)

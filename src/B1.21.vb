@@ -296,6 +296,7 @@ Public Class itemGenerator
             ' The template object is released before the transaction starts, and its XML is kept
             ' as a string.
             releaseBusinessObject(ITM)
+            ITM = Nothing
 
             If wrapInTransaction Then com.StartTransaction()
 
@@ -370,6 +371,8 @@ Public Class itemGenerator
                         Throw New Exception(String.Format(My.Resources.Resources.exErrorImportingOITM, ITM.ItemCode, com.GetLastErrorDescription()))
                     End If
                     generated = generated + 1
+                    releaseBusinessObject(ITM)
+                    ITM = Nothing
 NextRx:
                 Next
                 ' Commits only when this call asked for the transaction and it is still open. Any
@@ -381,6 +384,8 @@ NextRx:
                 Throw
             End Try
         Finally
+            ' An item object left by a failure is released here.
+            releaseBusinessObject(ITM)
             ' The temporary file is kept when DebugMode is set.
             If Not DebugMode AndAlso File.Exists(fullXMLPath) Then File.Delete(fullXMLPath)
         End Try

@@ -409,6 +409,8 @@ Partial Public Module B1
                         Throw New Exception("OSPP not found")
                     End If
                     If oSpecialPrices.Remove <> 0 Then Throw New Exception(B1.com.GetLastErrorDescription)
+                    B1.releaseBusinessObject(oSpecialPrices)
+                    oSpecialPrices = Nothing
                 Next
             Finally
                 B1.releaseBusinessObject(oSpecialPrices)

@@ -151,13 +151,13 @@ nextIteration:
                             startRowToInsert = grid.DataTable.Rows.Count
                     End Select
 
-                    ' An empty destination gets its first row here. A data source bound to a
-                    ' matrix gets none at this point.
+                    ' An empty destination gets its first row here.
                     If startRowToInsert = 0 Then
 
                         Select Case ei._defaultDestinationType
                             Case DataDestinationType.matrixViaDBDataSource
-
+                                dst.InsertRecord(0)
+                                startRowToInsert = dst.Size
                             Case DataDestinationType.matrixViaUserDataSources, DataDestinationType.matrixViaCells         '' If matrix has no data then import first row of data in the first row of the matrix
                                 mat.AddRow(1)
                                 startRowToInsert = mat.RowCount
@@ -297,9 +297,9 @@ nextIteration:
                                             dbs.SetValue(columnName, startRowToInsert - 1, value)
                                             mat.LoadFromDataSource()
                                         Case ColumnDataType.userDataSource
-                                            mat.SetLineData(startRowToInsert)
-                                            f.DataSources.UserDataSources.Item(datasourceColumnAlias(columnName)).ValueEx = value
                                             mat.GetLineData(startRowToInsert)
+                                            f.DataSources.UserDataSources.Item(datasourceColumnAlias(columnName)).ValueEx = value
+                                            mat.SetLineData(startRowToInsert)
                                         Case ColumnDataType.button
                                             Throw New Exception("Excel importer error 20101")
                                     End Select
@@ -315,9 +315,9 @@ nextIteration:
                                             dst.SetValue(columnName, startRowToInsert - 1, value)
                                         Case ColumnDataType.userDataSource
                                             mat.LoadFromDataSource()
-                                            mat.SetLineData(startRowToInsert)
-                                            f.DataSources.UserDataSources.Item(datasourceColumnAlias(columnName)).ValueEx = value
                                             mat.GetLineData(startRowToInsert)
+                                            f.DataSources.UserDataSources.Item(datasourceColumnAlias(columnName)).ValueEx = value
+                                            mat.SetLineData(startRowToInsert)
                                             mat.FlushToDataSource()
                                         Case ColumnDataType.button
                                             Throw New Exception("Excel importer error 20103")

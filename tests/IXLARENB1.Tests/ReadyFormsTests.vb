@@ -188,7 +188,15 @@ Public Class ReadyFormsTests
             ei.availableColumns.add("U_Qty", "Quantity", B1.ColumnDataType.datasource)
             ei.mainColumn = "U_ItemCode"
             Import(ei, file, "U_ItemCode", "U_Qty")
-            Assert.Equal("X9,;A1,3;B2,5;,", String.Join(";", Enumerable.Range(0, lines.Size).Select(Function(r) lines.GetValue("U_ItemCode", r) & "," & lines.GetValue("U_Qty", r))))
+            Dim records = Function() String.Join(";", Enumerable.Range(0, lines.Size).Select(Function(r) lines.GetValue("U_ItemCode", r) & "," & lines.GetValue("U_Qty", r)))
+            Assert.Equal("X9,;A1,3;B2,5;,", records())
+            lines.Clear()
+            Import(ei, file, "U_ItemCode", "U_Qty")
+            Assert.Equal("A1,3;B2,5;,", records())
+
+            Dim uds As UI.Matrix = dest.Items.Item("mtxUDS").Specific
+            Import(importer(B1.DataDestinationType.matrixViaCells, "mtxUDS", B1.ColumnDataType.userDataSource), file, "ItemCode", "Qty")
+            Assert.Equal("A1,3;B2,5", String.Join(";", {3, 4}.Select(Function(r) B1.Matrix_Get_Cell_Value(uds, r, "ItemCode") & "," & B1.Matrix_Get_Cell_Value(uds, r, "Qty"))))
         Finally
             app.FontHeight = 10
         End Try

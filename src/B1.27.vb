@@ -348,13 +348,15 @@ Partial Module B1
             Dim grid As SAPbouiCOM.Grid = _form.Items.Item("grdData").Specific
             Dim value1 As String, value2 As String
             Dim key As String
-            Dim column1 As String, column2 As String
+            Dim column1 As Object, column2 As Object
 
             If _linkedButtons.Contains(itemEvent.ColUID) Then Exit Sub
             For Each key In _linkedButtons.Keys
                 If key.StartsWith(itemEvent.ColUID) Then
                     column1 = key.Split(":"c)(0)
                     column2 = key.Split(":"c)(1)
+                    If IsNumeric(column1) Then column1 = CInt(column1)
+                    If IsNumeric(column2) Then column2 = CInt(column2)
                     value1 = grid.DataTable.GetValue(column1, itemEvent.Row).ToString.Trim
                     value2 = grid.DataTable.GetValue(column2, itemEvent.Row).ToString.Trim
                     ' This repeats the swap from the before-event, which restores the row's

@@ -210,6 +210,7 @@ Public Class ReadyFormsTests
            "Insert Into RDR1 (DocEntry, LineNum, ItemCode, Dscription, Quantity, PriceBefDi, Price, DiscPrcnt, OpenQty, LineStatus) Values (9561, 0, N'A1', N'Bolt', 4, 8, 7, 12.5, 4, 'O')")
         Dim chains As New B1.documentLinesChainsClass() With {.defaultSourceObject = 17, .defaultDestinationObject = -1}
         Dim f = chains.openNewForm()
+        chains.addLinkedButton(Res("ctDocumentType"), Res("ctOpenQuantity"), 2)
         DirectCast(f.Items.Item("CCode").Specific, UI.EditText).Value = "IXC1"
         f.Items.Item("btnFetch").Click()
         Dim g = Grid(f, "grdData")
@@ -218,6 +219,8 @@ Public Class ReadyFormsTests
         Assert.Equal({8.0, 8.0}, {g.DataTable.GetValue(Res("ctPriceBeforeDiscount"), 0), g.DataTable.GetValue(Res("ctNewPriceBeforeDiscount"), 0)})
         DirectCast(g.Columns.Item(Res("ctDocNum")), UI.EditTextColumn).PressLink(0)
         Assert.Equal({"17:9561", "61"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctDocNum"), 0))})
+        DirectCast(g.Columns.Item(Res("ctOpenQuantity")), UI.EditTextColumn).PressLink(0)
+        Assert.Equal({"17:9561", "4"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctOpenQuantity"), 0))})
         Assert.Equal({"13", "15"}, DirectCast(f.Items.Item("DstType").Specific, UI.ComboBox).ValidValues.Cast(Of UI.ValidValue).Select(Function(v) v.Value).OrderBy(Function(v) v))
 
         Dim noType = Assert.Throws(Of Exception)(Sub() f.Items.Item("btnCreate").Click())

@@ -471,7 +471,7 @@ Partial Public Module B1
             End Set
         End Property
 
-        Private _defaultSourceObject As Integer = 0
+        Private _defaultSourceObject As Integer = -1
 
         Public Property defaultSourceObject() As Integer
             Get
@@ -486,7 +486,7 @@ Partial Public Module B1
             End Set
         End Property
 
-        Private _defaultDestinationObject As Integer = 0
+        Private _defaultDestinationObject As Integer = -1
 
         Public Property defaultDestinationObject() As Integer
             Get

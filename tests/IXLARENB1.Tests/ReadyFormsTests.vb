@@ -221,6 +221,9 @@ Public Class ReadyFormsTests
         Assert.Equal({"17:9561", "61"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctDocNum"), 0))})
         DirectCast(g.Columns.Item(Res("ctOpenQuantity")), UI.EditTextColumn).PressLink(0)
         Assert.Equal({"17:9561", "4"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctOpenQuantity"), 0))})
+        Dim plain = New B1.documentLinesChainsClass().openNewForm()
+        Assert.Equal({"True", ""}, {CStr(plain.Visible), DirectCast(plain.Items.Item("SrcType").Specific, UI.ComboBox).Value})
+        plain.Close()
         Assert.Equal({"13", "15"}, DirectCast(f.Items.Item("DstType").Specific, UI.ComboBox).ValidValues.Cast(Of UI.ValidValue).Select(Function(v) v.Value).OrderBy(Function(v) v))
 
         Dim noType = Assert.Throws(Of Exception)(Sub() f.Items.Item("btnCreate").Click())

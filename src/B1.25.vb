@@ -392,8 +392,9 @@ Partial Public Module B1
                     If grd.DataTable.IsEmpty Then
 
                         If _noQueryResultsAction = actionUponEmptryQuery.doNothing Then
-                            ' Returning from inside the Try still runs the Finally block,
-                            ' which shows the grid item.
+                            ' As for notifyUser, but without the message.
+                            _form.Close()
+                            _form = Nothing
                             Return Nothing 'no changes to controls, etc.
                         ElseIf _noQueryResultsAction = actionUponEmptryQuery.notifyUser Then
                             ' Setting _form to Nothing makes the Finally block skip the wait
@@ -505,7 +506,7 @@ Partial Public Module B1
                 Next
 
             Finally
-                ' _form is Nothing only after the notifyUser path has closed the form.
+                ' _form is Nothing only after the doNothing or notifyUser path has closed the form.
                 If Not _form Is Nothing Then
                     itmData.Visible = True
 

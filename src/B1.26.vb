@@ -76,6 +76,8 @@ Partial Public Module B1
             Catch ex As Exception
 
                 form.Freeze(False)
+                bubbleEvent = False
+                Msg(ex.Message)
 
             End Try
 

@@ -80,7 +80,7 @@ Partial Module B1
                              My.Resources.ctNewPriceBeforeDiscount, _
                              My.Resources.ctNewDiscount, _
                              My.Resources.ctNewQuantity, _
-                             Main.Unsplit(whereStatement, " and "))
+                             Main.Unsplit(whereStatement, " and ").Replace("{", "{{").Replace("}", "}}"))
 
                 ' SrcType must hold a numeric object code, or CInt throws. The lines table name
                 ' comes from the header table name, e.g. "ORDR" gives "RDR" & "1" = "RDR1".
@@ -314,7 +314,8 @@ Partial Module B1
                 If key.StartsWith(itemEvent.ColUID) Then
                     Try
                         ' The freeze is released by handleGridLinkedButton after the link opens.
-                        ' The Catch only releases it if this preparation fails.
+                        ' If this preparation fails, the Catch releases it, cancels the link and
+                        ' shows the error.
                         form.Freeze(True)
                         Dim column1 As Object, column2 As Object
                         Dim value1 As String, value2 As String
@@ -339,6 +340,8 @@ Partial Module B1
                         y.LinkedObjectType = linkedObject
                     Catch ex As Exception
                         form.Freeze(False)
+                        bubbleEvent = False
+                        Msg(ex.Message)
                     End Try
                     Exit For
                 End If

@@ -76,6 +76,8 @@ Partial Public Module B1
             Catch ex As Exception
 
                 form.Freeze(False)
+                bubbleEvent = False
+                Msg(ex.Message)
 
             End Try
 
@@ -471,7 +473,7 @@ Partial Public Module B1
             End Set
         End Property
 
-        Private _defaultSourceObject As Integer = 0
+        Private _defaultSourceObject As Integer = -1
 
         Public Property defaultSourceObject() As Integer
             Get
@@ -486,7 +488,7 @@ Partial Public Module B1
             End Set
         End Property
 
-        Private _defaultDestinationObject As Integer = 0
+        Private _defaultDestinationObject As Integer = -1
 
         Public Property defaultDestinationObject() As Integer
             Get

@@ -213,7 +213,15 @@ Public Class ReadyFormsTests
             ei.availableColumns.add("U_Qty", "Quantity", B1.ColumnDataType.datasource)
             ei.mainColumn = "U_ItemCode"
             Import(ei, file, "U_ItemCode", "U_Qty")
-            Assert.Equal("X9,;A1,3;B2,5;,", String.Join(";", Enumerable.Range(0, lines.Size).Select(Function(r) lines.GetValue("U_ItemCode", r) & "," & lines.GetValue("U_Qty", r))))
+            Dim records = Function() String.Join(";", Enumerable.Range(0, lines.Size).Select(Function(r) lines.GetValue("U_ItemCode", r) & "," & lines.GetValue("U_Qty", r)))
+            Assert.Equal("X9,;A1,3;B2,5;,", records())
+            lines.Clear()
+            Import(ei, file, "U_ItemCode", "U_Qty")
+            Assert.Equal("A1,3;B2,5;,", records())
+
+            Dim uds As UI.Matrix = dest.Items.Item("mtxUDS").Specific
+            Import(importer(B1.DataDestinationType.matrixViaCells, "mtxUDS", B1.ColumnDataType.userDataSource), file, "ItemCode", "Qty")
+            Assert.Equal("A1,3;B2,5", String.Join(";", {3, 4}.Select(Function(r) B1.Matrix_Get_Cell_Value(uds, r, "ItemCode") & "," & B1.Matrix_Get_Cell_Value(uds, r, "Qty"))))
         Finally
             app.FontHeight = 10
         End Try
@@ -227,6 +235,7 @@ Public Class ReadyFormsTests
            "Insert Into RDR1 (DocEntry, LineNum, ItemCode, Dscription, Quantity, PriceBefDi, Price, DiscPrcnt, OpenQty, LineStatus) Values (9561, 0, N'A1', N'Bolt', 4, 8, 7, 12.5, 4, 'O')")
         Dim chains As New B1.documentLinesChainsClass() With {.defaultSourceObject = 17, .defaultDestinationObject = -1}
         Dim f = chains.openNewForm()
+        chains.addLinkedButton(Res("ctDocumentType"), Res("ctOpenQuantity"), 2)
         DirectCast(f.Items.Item("CCode").Specific, UI.EditText).Value = "IXC1"
         f.Items.Item("btnFetch").Click()
         Dim g = Grid(f, "grdData")
@@ -235,6 +244,11 @@ Public Class ReadyFormsTests
         Assert.Equal({8.0, 8.0}, {g.DataTable.GetValue(Res("ctPriceBeforeDiscount"), 0), g.DataTable.GetValue(Res("ctNewPriceBeforeDiscount"), 0)})
         DirectCast(g.Columns.Item(Res("ctDocNum")), UI.EditTextColumn).PressLink(0)
         Assert.Equal({"17:9561", "61"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctDocNum"), 0))})
+        DirectCast(g.Columns.Item(Res("ctOpenQuantity")), UI.EditTextColumn).PressLink(0)
+        Assert.Equal({"17:9561", "4"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctOpenQuantity"), 0))})
+        Dim plain = New B1.documentLinesChainsClass().openNewForm()
+        Assert.Equal({"True", ""}, {CStr(plain.Visible), DirectCast(plain.Items.Item("SrcType").Specific, UI.ComboBox).Value})
+        plain.Close()
         Assert.Equal({"13", "15"}, DirectCast(f.Items.Item("DstType").Specific, UI.ComboBox).ValidValues.Cast(Of UI.ValidValue).Select(Function(v) v.Value).OrderBy(Function(v) v))
 
         Dim noType = Assert.Throws(Of Exception)(Sub() f.Items.Item("btnCreate").Click())

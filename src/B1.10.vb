@@ -778,7 +778,7 @@ Partial Public Module B1
 
         CmpSer = com.GetCompanyService
 
-        ' The month-name template gives the month's name. Unlisted templates fall back to
+        ' The month-name template is mapped to a numeric month. Unlisted templates fall back to
         ' day/month/year.
         Select Case CmpSer.GetAdminInfo.DateTemplate
             Case BoDateTemplate.dt_CCYYMMDD
@@ -788,7 +788,7 @@ Partial Public Module B1
             Case BoDateTemplate.dt_DDMMYY
                 Return "dd/MM/yy"
             Case BoDateTemplate.dt_DDMonthYYYY
-                Return "dd/MMMM/yyyy"
+                Return "dd/MM/yyyy"
             Case BoDateTemplate.dt_MMDDCCYY
                 Return "MM/dd/yyyy"
             Case BoDateTemplate.dt_MMDDYY

@@ -320,19 +320,21 @@ Partial Module B1
                         Dim column1 As Object, column2 As Object
                         Dim value1 As String, value2 As String
                         Dim linkedObject As String
+                        ' The grid row differs from the data table row when the grid is collapsed or sorted.
+                        Dim dataRow As Integer = grid.GetDataTableRowIndex(itemEvent.Row)
                         column1 = key.Split(":"c)(0)
                         column2 = key.Split(":"c)(1)
                         ' Numeric key parts address the data table column by index instead of by
                         ' name.
                         If IsNumeric(column1) Then column1 = CInt(column1)
                         If IsNumeric(column2) Then column2 = CInt(column2)
-                        value1 = grid.DataTable.GetValue(column1, itemEvent.Row).ToString.Trim
-                        value2 = grid.DataTable.GetValue(column2, itemEvent.Row).ToString.Trim
-                        linkedObject = grid.DataTable.GetValue(_linkedButtons(key), itemEvent.Row).ToString.Trim
+                        value1 = grid.DataTable.GetValue(column1, dataRow).ToString.Trim
+                        value2 = grid.DataTable.GetValue(column2, dataRow).ToString.Trim
+                        linkedObject = grid.DataTable.GetValue(_linkedButtons(key), dataRow).ToString.Trim
                         ' The two cell values are swapped so the clicked column holds the value
                         ' the link should open. The after-event swaps them back.
-                        grid.DataTable.SetValue(column1, itemEvent.Row, value2)
-                        grid.DataTable.SetValue(column2, itemEvent.Row, value1)
+                        grid.DataTable.SetValue(column1, dataRow, value2)
+                        grid.DataTable.SetValue(column2, dataRow, value1)
 
                         Dim y As SAPbouiCOM.EditTextColumn = grid.Columns.Item(column1)
                         ' The object type to open is read per row from the column that
@@ -352,6 +354,7 @@ Partial Module B1
             Dim value1 As String, value2 As String
             Dim key As String
             Dim column1 As Object, column2 As Object
+            Dim dataRow As Integer
 
             If _linkedButtons.Contains(itemEvent.ColUID) Then Exit Sub
             For Each key In _linkedButtons.Keys
@@ -360,12 +363,13 @@ Partial Module B1
                     column2 = key.Split(":"c)(1)
                     If IsNumeric(column1) Then column1 = CInt(column1)
                     If IsNumeric(column2) Then column2 = CInt(column2)
-                    value1 = grid.DataTable.GetValue(column1, itemEvent.Row).ToString.Trim
-                    value2 = grid.DataTable.GetValue(column2, itemEvent.Row).ToString.Trim
+                    dataRow = grid.GetDataTableRowIndex(itemEvent.Row)
+                    value1 = grid.DataTable.GetValue(column1, dataRow).ToString.Trim
+                    value2 = grid.DataTable.GetValue(column2, dataRow).ToString.Trim
                     ' This repeats the swap from the before-event, which restores the row's
                     ' original values.
-                    grid.DataTable.SetValue(column1, itemEvent.Row, value2)
-                    grid.DataTable.SetValue(column2, itemEvent.Row, value1)
+                    grid.DataTable.SetValue(column1, dataRow, value2)
+                    grid.DataTable.SetValue(column2, dataRow, value1)
 
                     form.Freeze(False)
                     Exit For

@@ -242,6 +242,11 @@ Public Class ReadyFormsTests
         Assert.True(f.Items.Item("grdData").Visible)
         Assert.Equal(1, g.DataTable.Rows.Count)
         Assert.Equal({8.0, 8.0}, {g.DataTable.GetValue(Res("ctPriceBeforeDiscount"), 0), g.DataTable.GetValue(Res("ctNewPriceBeforeDiscount"), 0)})
+        ' On the grid grouped one level, grid row 1 is the order's line.
+        g.CollapseLevel = 1
+        DirectCast(g.Columns.Item(Res("ctDocNum")), UI.EditTextColumn).PressLink(1)
+        Assert.Equal({"17:9561", "61"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctDocNum"), 0))})
+        g.CollapseLevel = 0
         DirectCast(g.Columns.Item(Res("ctDocNum")), UI.EditTextColumn).PressLink(0)
         Assert.Equal({"17:9561", "61"}, {app.LinkOpened, CStr(g.DataTable.GetValue(Res("ctDocNum"), 0))})
         DirectCast(g.Columns.Item(Res("ctOpenQuantity")), UI.EditTextColumn).PressLink(0)

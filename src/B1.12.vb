@@ -1,6 +1,4 @@
 Imports IXLAREN.Library
-Imports sapbouisc = SAPbouiCOM
-Imports sapbobsc = SAPbobsCOM
 Partial Public Module B1
 
     Public Sub Card_Add_Activity(ByVal cardCode As String, ByVal activity As SAPbobsCOM.BoActivities, ByVal activityType As Integer, ByVal activityNotes As String)
@@ -24,9 +22,9 @@ Partial Public Module B1
 
 
     Function Card_Get_ForeignName(ByVal CardCode As String) As String
-        Dim obj As sapbobsc.BusinessPartners = Nothing
+        Dim obj As SAPbobsCOM.BusinessPartners = Nothing
         Try
-            obj = com.GetBusinessObject(sapbobsc.BoObjectTypes.oBusinessPartners)
+            obj = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
             Dim positiveResult As Boolean = obj.GetByKey(CardCode)
             ' GetByKey returns False for an unknown code. This becomes a resource-formatted
             ' not-found message naming the code.
@@ -43,9 +41,9 @@ Partial Public Module B1
 
 
     Sub Card_Set_PriceList(ByVal CardCode As String, ByVal priceList As Integer)
-        Dim obj As sapbobsc.BusinessPartners = Nothing
+        Dim obj As SAPbobsCOM.BusinessPartners = Nothing
         Try
-            obj = com.GetBusinessObject(sapbobsc.BoObjectTypes.oBusinessPartners)
+            obj = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
             Dim positiveResult As Boolean = obj.GetByKey(CardCode)
             If Not positiveResult Then Throw New Exception(String.Format(My.Resources.exNonexistentCard, CardCode))
             ' The new price list number is only stored once Update returns 0. Otherwise the
@@ -63,9 +61,9 @@ Partial Public Module B1
     ''' Hace un update al businessPartner seteandole un nuevo nombre
     ''' </summary>
     Sub Card_Set_Name(ByVal CardCode As String, ByVal CardName As String)
-        Dim obj As sapbobsc.BusinessPartners = Nothing
+        Dim obj As SAPbobsCOM.BusinessPartners = Nothing
         Try
-            obj = com.GetBusinessObject(sapbobsc.BoObjectTypes.oBusinessPartners)
+            obj = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
             Dim positiveResult As Boolean = obj.GetByKey(CardCode)
             If Not positiveResult Then Throw New Exception(String.Format(My.Resources.exNonexistentCard, CardCode))
             obj.CardName = CardName
@@ -78,9 +76,9 @@ Partial Public Module B1
 
 
     Sub Card_Set_ForeignName(ByVal CardCode As String, ByVal ForeignName As String)
-        Dim obj As sapbobsc.BusinessPartners = Nothing
+        Dim obj As SAPbobsCOM.BusinessPartners = Nothing
         Try
-            obj = com.GetBusinessObject(sapbobsc.BoObjectTypes.oBusinessPartners)
+            obj = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
             Dim positiveResult As Boolean = obj.GetByKey(CardCode)
             If Not positiveResult Then Throw New Exception(String.Format(My.Resources.exNonexistentCard, CardCode))
             obj.CardForeignName = ForeignName
@@ -93,10 +91,10 @@ Partial Public Module B1
 
 
     Sub Card_Create(ByVal CardCode As String, ByVal CardType As SAPbobsCOM.BoCardTypes, ByVal Name As String, ByVal ForeignName As String, Optional ByVal GroupCode As Integer = -1)
-        Dim obj As sapbobsc.BusinessPartners = Nothing
+        Dim obj As SAPbobsCOM.BusinessPartners = Nothing
 
         Try
-            obj = com.GetBusinessObject(sapbobsc.BoObjectTypes.oBusinessPartners)
+            obj = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
             ' Add fails if CardCode already exists. The error text comes from
             ' CompanyLastErrorString.
             obj.CardCode = CardCode
@@ -117,11 +115,11 @@ Partial Public Module B1
 
 
     Function Currency_Get_Rate(ByVal Currency As String, ByVal ValueDate As Date) As Double
-        Dim rs As sapbobsc.Recordset = Nothing
-        Dim sbobob As sapbobsc.SBObob = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
+        Dim sbobob As SAPbobsCOM.SBObob = Nothing
         Try
-            sbobob = com.GetBusinessObject(sapbobsc.BoObjectTypes.BoBridge)
-            rs = com.GetBusinessObject(sapbobsc.BoObjectTypes.BoRecordset)
+            sbobob = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
+            rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             ' GetCurrencyRate returns its own recordset whose first field holds the rate, so the
             ' one created above is released before rs takes it.
             releaseBusinessObject(rs)
@@ -143,9 +141,9 @@ Partial Public Module B1
 
 
     Sub Currency_Set_Rate(ByVal Currency As String, ByVal ValueDate As Date, ByVal Rate As Double)
-        Dim sbobob As sapbobsc.SBObob = Nothing
+        Dim sbobob As SAPbobsCOM.SBObob = Nothing
         Try
-            sbobob = com.GetBusinessObject(sapbobsc.BoObjectTypes.BoBridge)
+            sbobob = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
             sbobob.SetCurrencyRate(Currency, ValueDate, Rate, False)
 
         Finally
@@ -159,7 +157,7 @@ Partial Public Module B1
 
 
     Function JournalEntry_GetNumber(ByVal TransId As Integer) As Integer
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
             rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim sqlquery As String = String.Format("Select T0.Number From OJDT T0 Where T0.TransId = N'{0}' ", TransId)
@@ -178,7 +176,7 @@ Partial Public Module B1
     ''' Ref1 must identify exactly one journal entry. No match and several matches both throw.
     ''' </summary>
     Function JournalEntry_Get_By_Reference1(ByVal Reference1 As String) As Integer
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
 
         Try
             rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -217,7 +215,7 @@ Partial Public Module B1
     ''' can appear on entries with different dates.
     ''' </summary>
     Function JournalEntry_Get_By_Reference1(ByVal Reference1 As String, ByVal ReferenceDate As Date) As Integer
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
 
         Try
             rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -249,7 +247,7 @@ Partial Public Module B1
     End Function
 
     Function JournalEntry_Get_TransCode_By_Number(ByVal Number As Integer) As String
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
             rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim sqlquery As String = String.Format("Select T0.TransCode From OJDT T0 Where T0.Number = {0} ", Number)
@@ -267,7 +265,7 @@ Partial Public Module B1
     End Function
 
     Function JournalEntry_Get_TransCode_By_TransId(ByVal TransId As Integer) As String
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
             rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim sqlquery As String = String.Format("Select T0.TransCode From OJDT T0 Where T0.TransId = {0} ", TransId)
@@ -283,10 +281,10 @@ Partial Public Module B1
     End Function
 
     Function PriceList_Get_Name(ByVal PriceListNumber As String) As String
-        Dim obj As sapbobsc.PriceLists = Nothing
+        Dim obj As SAPbobsCOM.PriceLists = Nothing
 
         Try
-            obj = com.GetBusinessObject(sapbobsc.BoObjectTypes.oPriceLists)
+            obj = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPriceLists)
             If Not obj.GetByKey(PriceListNumber) Then Throw New Exception(String.Format(My.Resources.exNonexistentPriceList, PriceListNumber))
             Return obj.PriceListName
 
@@ -341,7 +339,7 @@ Partial Public Module B1
     ''' of the first row read.
     ''' </summary>
     Function BusinessObject_Get_DocEntry(ByVal TableName As String, ByVal DocNum As Integer) As Integer
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
 
         Try
             rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -362,7 +360,7 @@ Partial Public Module B1
     End Function
 
     Sub BusinessObject_Increase_AutoKey(ByVal UDO_Code As String, Optional ByVal Amount As Integer = 1)
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
             rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             ' Placeholder {1} is Amount and {0} is the code. With the default Amount of 1, an
@@ -379,9 +377,9 @@ Partial Public Module B1
 
 
     Function BusinessObject_Get_Next_DocEntry(ByVal UDO_Code As String) As Integer
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
-            rs = com.GetBusinessObject(sapbobsc.BoObjectTypes.BoRecordset)
+            rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim sqlquery = String.Format("Select AutoKey From ONNM Where ObjectCode = N'{0}'", TSQL_Escape(UDO_Code))
             RecSet_DoQuery_Extended(rs, sqlquery)
 
@@ -396,7 +394,7 @@ Partial Public Module B1
     End Function
 
 
-    Function BusinessObject_Get_Next_DocEntry(ByVal UDO_Form As sapbouisc.Form) As Integer
+    Function BusinessObject_Get_Next_DocEntry(ByVal UDO_Form As SAPbouiCOM.Form) As Integer
         ' This takes the next number from the form's business object rather than from ONNM,
         ' using the object's type.
         Return UDO_Form.BusinessObject.GetNextSerialNumber("0", UDO_Form.BusinessObject.Type)
@@ -507,17 +505,17 @@ Partial Public Module B1
             If Not obj.GetByKey(DocEntry) Then Throw New Exception(String.Format(My.Resources.exDocWithDocEntryNotFound, DocEntry))
             If obj.SaveDraftToDocument() <> 0 Then Throw New Exception(GetLastErrorDescription())
             If obj.Remove() <> 0 Then Throw New Exception(GetLastErrorDescription())
-            com.EndTransaction(sapbobsc.BoWfTransOpt.wf_Commit)
+            com.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
         Finally
             ' A commit on the success path ends the transaction, so this rollback only runs
             ' when an exception is thrown after StartTransaction. Any document saved from the
             ' draft is then undone along with the removal.
-            If com.InTransaction Then com.EndTransaction(sapbobsc.BoWfTransOpt.wf_RollBack)
+            If com.InTransaction Then com.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             releaseBusinessObject(obj)
         End Try
     End Function
 
-    Function Document_Get_Docnum(ByVal docEntry As Integer, ByVal documentType As sapbobsc.BoObjectTypes) As Integer
+    Function Document_Get_Docnum(ByVal docEntry As Integer, ByVal documentType As SAPbobsCOM.BoObjectTypes) As Integer
         ' The object type is mapped to its table through objects, then the table-name overload
         ' does the lookup.
         Dim tableName = objects.item(documentType).tableName
@@ -526,7 +524,7 @@ Partial Public Module B1
 
 
     Function Document_Get_Docnum(ByVal docEntry As Integer, ByVal tableName As String) As Integer
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
 
         Try
             ' DocNum is read by DocEntry. An unknown DocEntry throws exNonexistentKey naming
@@ -555,7 +553,7 @@ Partial Public Module B1
 
         Try
             Dim sqlquery = String.Format("Select DocEntry From {0} Where DocNum = {1} ", TableName, DocNum)
-            rs = com.GetBusinessObject(sapbobsc.BoObjectTypes.BoRecordset)
+            rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             RecSet_DoQuery_Extended(rs, sqlquery)
 
             'Validate
@@ -570,11 +568,11 @@ Partial Public Module B1
 
 
     Function Document_Get_Currency(ByVal DocEntry As Integer, ByVal TableName As String) As String
-        Dim rs As sapbobsc.Recordset = Nothing
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
             ' DocCur is returned as text. An unknown DocEntry throws exNonexistentKey.
             Dim sqlquery = String.Format("Select DocCur From {0} Where DocEntry = {1} ", TableName, DocEntry)
-            rs = com.GetBusinessObject(sapbobsc.BoObjectTypes.BoRecordset)
+            rs = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             RecSet_DoQuery_Extended(rs, sqlquery)
 
             'Validate

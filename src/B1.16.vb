@@ -1,5 +1,5 @@
-Imports sapbobsCOM
-Imports sapbouiCOM
+Imports SAPbobsCOM
+Imports SAPbouiCOM
 Imports IXLAREN.Library
 
 Partial Public Module B1
@@ -7,7 +7,7 @@ Partial Public Module B1
 #Region "User tables"
 
     Public Sub userTables_remove(ByRef Tables As ArrayList, _
-                                 Optional ByRef ProgressBar As sapbouiCOM.ProgressBar = Nothing, _
+                                 Optional ByRef ProgressBar As SAPbouiCOM.ProgressBar = Nothing, _
                                  Optional ByVal TotalProgress As Double = 0)
 
         Dim tableDef As Hashtable
@@ -160,7 +160,7 @@ Partial Public Module B1
     ''' as they are, even if their definition differs.
     ''' </summary>
     Public Sub userFields_Add(ByRef fields As ArrayList, _
-                              ByRef ProgressBar As sapbouiCOM.ProgressBar, _
+                              ByRef ProgressBar As SAPbouiCOM.ProgressBar, _
                               ByVal TotalProgress As Double)
 
         Dim fieldDef As Hashtable
@@ -311,7 +311,7 @@ Partial Public Module B1
     ''' Removes each listed field that exists; fields that are not found are skipped.
     ''' </summary>
     Public Sub userFields_remove(ByRef Fields As ArrayList, _
-                                Optional ByRef ProgressBar As sapbouiCOM.ProgressBar = Nothing, _
+                                Optional ByRef ProgressBar As SAPbouiCOM.ProgressBar = Nothing, _
                                 Optional ByVal TotalProgress As Double = 0)
 
         Dim fieldDef As Hashtable

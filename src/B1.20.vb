@@ -6,7 +6,7 @@ Imports Microsoft.Office.Interop
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 
-Partial Public Module [B1]
+Partial Public Module B1
 #Region "B1 - Manager"
     Partial Public Class eventListener
 

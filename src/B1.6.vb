@@ -1,6 +1,6 @@
 Imports SAPbouiCOM
 
-Partial Public Module [B1]
+Partial Public Module B1
 
     '**********************************************************************************
     '   Function   :    Matrix_Get_Cell_as_Formatted_String()

@@ -49,7 +49,7 @@ Partial Public Module B1
                 If _columns.ContainsKey(itemEvent.ColUID) Then
 
                     Dim column As columnClass = _columns(itemEvent.ColUID)
-                    If _columns(itemEvent.ColUID)._linkType = 2 Then
+                    If _columns(itemEvent.ColUID)._linkType = columnClass.linkTypes.dynamic Then
 
                         ' The link button opens the document whose key is in the clicked cell, but
                         ' this cell shows DocNum. So DocEntry is written into the cell for the
@@ -100,7 +100,7 @@ Partial Public Module B1
                     ' This is the after-action half of the swap made in
                     ' handleGridLinkedButtonBefore. It writes the saved DocNum back over the
                     ' DocEntry placed in the cell, so the grid shows the document number again.
-                    If _columns(itemEvent.ColUID)._linkType = 2 Then grdData.DataTable.SetValue(itemEvent.ColUID, row, form.DataSources.UserDataSources.Item("lnkDocNum").ValueEx)
+                    If _columns(itemEvent.ColUID)._linkType = columnClass.linkTypes.dynamic Then grdData.DataTable.SetValue(itemEvent.ColUID, row, form.DataSources.UserDataSources.Item("lnkDocNum").ValueEx)
 
                 End If
 
@@ -196,7 +196,7 @@ Partial Public Module B1
                 dynamic = 2
             End Enum
 
-            Friend _linkType As Integer = 0 ' 0 - no link, 1 - regular link, 2 - bind to column object type and DocEntry.
+            Friend _linkType As Integer = linkTypes.none ' 0 - no link, 1 - regular link, 2 - bind to column object type and DocEntry.
             Friend _linkObject As SAPbouiCOM.BoLinkedObject
             Friend _linkObjectColumn, _linkDocEntryColumn As Object
             Friend _validValuesQuery As String = Nothing
@@ -264,8 +264,8 @@ Partial Public Module B1
             Public ReadOnly Property linkObject() As SAPbouiCOM.BoLinkedObject
                 Get
 
-                    If _linkType = 0 Then Throw New Exception("Column was not linked")
-                    If _linkType = 2 Then Throw New Exception("Column has special link")
+                    If _linkType = linkTypes.none Then Throw New Exception("Column was not linked")
+                    If _linkType = linkTypes.dynamic Then Throw New Exception("Column has special link")
 
                     Return _linkObject
 
@@ -278,7 +278,7 @@ Partial Public Module B1
             ''' </summary>
             Public Sub setLink(ByVal docEntryColumn As Object, ByVal objectTypecolumn As Object)
 
-                _linkType = 2
+                _linkType = linkTypes.dynamic
                 _linkObjectColumn = objectTypecolumn
                 _linkDocEntryColumn = docEntryColumn
 
@@ -290,7 +290,7 @@ Partial Public Module B1
             ''' </summary>
             Public Sub setLink(ByVal linkedObject As SAPbouiCOM.BoLinkedObject)
 
-                _linkType = 1
+                _linkType = linkTypes.predefined
                 _linkObject = linkedObject
 
             End Sub

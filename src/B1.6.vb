@@ -532,7 +532,7 @@ Partial Public Module B1
     '   Function   :    CFL_Add_Conditions()
     '   Descriptoin:    Adds to the CFL Condition
     '**********************************************************************************
-    Sub CFL_Add_Conditions(ByRef Form As SAPbouiCOM.Form, ByVal CFLUID As String, ByVal FieldAlias As String, ByVal Operation As BoConditionOperation, Optional ByVal Value As String = Nothing, Optional ByVal Relationship As BoConditionRelationship = CType(98, BoConditionRelationship))
+    Sub CFL_Add_Conditions(ByRef Form As SAPbouiCOM.Form, ByVal CFLUID As String, ByVal FieldAlias As String, ByVal Operation As BoConditionOperation, Optional ByVal Value As String = Nothing, Optional ByVal Relationship As BoConditionRelationship = BoConditionRelationship.cr_AND)
         Dim CFL As SAPbouiCOM.ChooseFromList
         Dim BrowseBPSCond As SAPbouiCOM.Conditions
         Dim loBPCond As SAPbouiCOM.Condition

@@ -20,7 +20,7 @@ Partial Public Module B1
         Dim connectionResult As Long
         Dim SBOServerConnectionString As String
         Dim DIErrorDescription As String
-        Dim SBOErrorDescription As String
+        Dim databaseName As String
 
         If _diConnectionType = sboConnectType.singleSignOn Then
             'Connect the DI using SBO Login Context
@@ -70,9 +70,9 @@ Partial Public Module B1
                 ' so no Connect call is made here.
                 _com = DirectCast(app.Company.GetDICompany(), SAPbobsCOM.Company)
             Catch ex As Exception
-                SBOErrorDescription = app.Company.DatabaseName
+                databaseName = app.Company.DatabaseName
 
-                Throw New Exception(String.Format("Error connecting using multiple-addons: {0}, {1}", SBOErrorDescription, ex.Message))
+                Throw New Exception(String.Format("Error connecting using multiple-addons: {0}, {1}", databaseName, ex.Message))
             End Try
 
         End If
@@ -270,7 +270,7 @@ Partial Public Module B1
     ''' <remarks></remarks>
     Private Sub loadBatchActions(ByVal XMLContent As String, Optional ByRef translations As MyHash = Nothing, Optional ByVal featuresListToKeep As String = Nothing)
         Dim D_batchActions As XmlDocument
-        Dim DA_RemovedNodes As String()
+        Dim featuresToKeep As String()
         Dim E As Exception
 
         If translations IsNot Nothing Then Main.Process_Tags(XMLContent, translations)
@@ -281,8 +281,8 @@ Partial Public Module B1
         ' Nothing or "*" keeps every feature. Otherwise the comma-separated names are passed to
         ' removeFeaturesFromXML.
         If featuresListToKeep IsNot Nothing AndAlso featuresListToKeep <> "*" Then
-            DA_RemovedNodes = featuresListToKeep.Split(CChar(","))
-            Main.removeFeaturesFromXML(D_batchActions, D_batchActions.DocumentElement, DA_RemovedNodes)
+            featuresToKeep = featuresListToKeep.Split(CChar(","))
+            Main.removeFeaturesFromXML(D_batchActions, D_batchActions.DocumentElement, featuresToKeep)
         End If
 
         Try
@@ -364,7 +364,7 @@ Partial Public Module B1
         Dim formDocument As XmlDocument
         formDocument = New XmlDocument
 
-        Dim xmlCursor As System.Drawing.Point
+        Dim cursorPosition As System.Drawing.Point
 
         Try
             formDocument.LoadXml(formXMLContent)
@@ -414,7 +414,6 @@ Partial Public Module B1
                 userModulePermissions = Connected_User_Get_Permissions(tmpForm.TypeEx)
                 If userModulePermissions IsNot Nothing Then
                     Dim currentFormTypeEx As String
-                    Dim allPermissionsParts() As String
                     Dim currentPermission() As String
                     Dim itemKey As String
                     Dim itemValue As String
@@ -434,7 +433,7 @@ Partial Public Module B1
                             ' An entry keyed by the form's own TypeEx stores its value in the
                             ' form's "UserPerm" user data source, so the form XML must define that
                             ' data source.
-                            CType(tmpForm.DataSources.UserDataSources.Item("UserPerm"), SAPbouiCOM.UserDataSource).ValueEx = currentPermission(1)
+                            tmpForm.DataSources.UserDataSources.Item("UserPerm").ValueEx = currentPermission(1)
                         ElseIf currentPermission(0).Length > currentFormTypeEx.Length Then
                             ' Any other entry whose key is longer than TypeEx is read as TypeEx,
                             ' one separator character, then the item UID. For example,
@@ -462,7 +461,7 @@ Partial Public Module B1
             ' a 400-high form give Top = (1000 - 80 - 400) \ 2 = 260.
             tmpForm.Top = (app.Desktop.Height - 80 - tmpForm.Height) \ 2
 
-            xmlCursor = System.Windows.Forms.Cursor.Position
+            cursorPosition = System.Windows.Forms.Cursor.Position
             Return tmpForm
         Finally
             ' Runs on success and on failure, so the next call never reuses the ID tried here.
@@ -563,8 +562,6 @@ Partial Public Module B1
     Public Function queryAsHash(ByVal query As String) As queryResultClass
         Dim result As New queryResultClass
         Dim rsFrom As SAPbobsCOM.Recordset = Nothing
-        Dim toProcess As New ArrayList
-        Dim processed As New ArrayList
         Dim currentRow As Integer
         Dim currentCol As Integer
 

@@ -101,9 +101,7 @@ Partial Public Module B1
 
         sqlStr = String.Format("Select CardCode From OCRD Where E_Mail = N'{0}' ", TSQL_Escape(email))
 
-        Dim TempVectorArray As Object() = Run_Vector_Query(sqlStr)
-
-        Card_Get_Codes_By_email = TempVectorArray
+        Card_Get_Codes_By_email = Run_Vector_Query(sqlStr)
 
     End Function
 
@@ -560,7 +558,7 @@ Partial Public Module B1
     Sub Item_Pricelist_Get_Hirarchy_Special_Price(ByVal ItemCode As String, ByVal ValueDate As Date, ByRef Price As Double, ByRef Currency As String, ByVal PriceList As Integer)
 
         Dim SP As SAPbobsCOM.SpecialPrices = Nothing
-        Dim LineNum As String = Nothing
+        Dim priceListKey As String = Nothing
 
         Try
 
@@ -571,8 +569,8 @@ Partial Public Module B1
             SP = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oSpecialPrices)
             ' The price list is used as the second key as "*" plus its number, e.g. price list 3
             ' gives "*3".
-            LineNum = "*" & PriceList.ToString
-            If Not SP.GetByKey(ItemCode, LineNum) Then
+            priceListKey = "*" & PriceList.ToString
+            If Not SP.GetByKey(ItemCode, priceListKey) Then
                 Throw New Exception(String.Format(My.Resources.exNonexistentSPP, PriceList, ItemCode))
             ElseIf SP.SpecialPricesDataAreas.Count = 0 Then
                 Throw New Exception(String.Format(My.Resources.exNonexistentSPP1, PriceList, ItemCode))

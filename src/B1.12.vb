@@ -35,7 +35,7 @@ Partial Public Module B1
         Finally
             ' The COM object is released explicitly and a collection is forced so the DI API
             ' frees it right away instead of waiting for the finalizer.
-            If (Not (obj) Is Nothing) Then releaseBusinessObject(obj) : obj = Nothing : System.GC.Collect()
+            If obj IsNot Nothing Then releaseBusinessObject(obj) : obj = Nothing : System.GC.Collect()
         End Try
     End Function
 

@@ -484,15 +484,15 @@ Partial Public Module B1
         Dim ETM As SAPbouiCOM.EditText = Form.Items.Item(EditTextUID).Specific
         Dim ret As String = ETM.Value
         Dim dataBoundFieldType As BoFieldsType = BoFieldsType.ft_AlphaNumeric
-        Dim jet As SAPbouiCOM.BoDataType
+        Dim userDataType As SAPbouiCOM.BoDataType
 
         If ETM.DataBind.TableName <> "" Then
             ' For DB-bound fields the type comes from the data source field definition.
             dataBoundFieldType = Form.DataSources.DBDataSources.Item(ETM.DataBind.TableName).Fields.Item(ETM.DataBind.Alias).Type
         ElseIf ETM.DataBind.Alias <> "" Then
             ' Of the user data source types, only dt_DATE is treated as a date.
-            jet = Form.DataSources.UserDataSources.Item(ETM.DataBind.Alias).DataType
-            If jet = SAPbouiCOM.BoDataType.dt_DATE Then
+            userDataType = Form.DataSources.UserDataSources.Item(ETM.DataBind.Alias).DataType
+            If userDataType = SAPbouiCOM.BoDataType.dt_DATE Then
                 dataBoundFieldType = BoFieldsType.ft_Date
             Else
                 dataBoundFieldType = BoFieldsType.ft_AlphaNumeric

@@ -85,8 +85,7 @@ Partial Public Module B1
         Dim hours As Integer
         Dim minutes As Integer = sboTime Mod 100
         hours = sboTime \ 100
-        Dim result As Date = sboDate.AddHours(hours).AddMinutes(minutes)
-        Return result
+        Return sboDate.AddHours(hours).AddMinutes(minutes)
     End Function 'sboDateAndTimeAsDotNetDateAndTime
 
     Public Sub assertItemCannotBeChanged(ByRef itemEvent As SAPbouiCOM.ItemEvent)
@@ -148,8 +147,7 @@ Partial Public Module B1
 
     Public ReadOnly Property account(ByVal accountCode As String) As accountClass
         Get
-            Dim result As New accountClass(accountCode)
-            Return result
+            Return New accountClass(accountCode)
         End Get
     End Property 'account
 

@@ -228,7 +228,6 @@ Partial Public Module B1
                             End If
 
                             document.Lines.Quantity = CDbl(IIf(createNegative, -1, 1)) * currentQuantity
-                            Dim itemTotal As Double = document.Lines.Quantity
                             If Not currentFreeText Is Nothing Then document.Lines.FreeText = currentFreeText
                             If Not currentLineSlpCode Is Nothing Then document.Lines.SalesPersonCode = str2int(currentLineSlpCode, "SalesPersonCode")
                             If Not currentSerialNum Is Nothing Then document.Lines.SerialNum = currentSerialNum

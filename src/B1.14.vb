@@ -137,7 +137,7 @@ Partial Public Module B1
             Case BoObjectTypes.oJournalEntries
                 ' JOURNAL ENTRIES SKIP THE LOOKUP, AND THE NUMBER PASSED IN IS RETURNED AS THE
                 ' KEY.
-                Return Trim(documentNumber).ToString
+                Return Trim(documentNumber)
             Case Else
                 Dim query As String = String.Format("Select DocEntry from {0} Where DocNum = {1}", objects.Item(objectType).tableName, documentNumber)
                 Return Run_Scalar_Query(query)
@@ -242,8 +242,7 @@ Partial Public Module B1
             Dim query As String = String.Format("Select IsNull( (  Select Max(LineId)  From [{0}] Where DocEntry = {1} ), 0 ) + 1 ", Table, Table_Parse_DocEntry(DocEntry))
             RecSet_DoQuery_Extended(rs, query)
 
-            Dim NewLineId As Long = rs.Fields.Item(0).Value
-            Return NewLineId
+            Return rs.Fields.Item(0).Value
 
         Finally
             releaseBusinessObject(rs)

@@ -267,7 +267,6 @@ Partial Public Module B1
 
     Public Function User_Object_Exists(ByVal Code As String) As Boolean
         Dim UserObject As SAPbobsCOM.UserObjectsMD = Nothing
-        Dim Return_Value As String = Nothing
         Dim ret As Boolean
 
         Try
@@ -305,14 +304,14 @@ Partial Public Module B1
         Dim obj As XmlNode
         For Each obj In objects
 
-            Dim forms As Hashtable
-            forms = New Hashtable
+            Dim properties As Hashtable
+            properties = New Hashtable
 
             Dim attrib As XmlAttribute
             For Each attrib In obj.Attributes
                 ' Hashtable.Add throws on a duplicate key. A sub-node named like an attribute
                 ' of the same object, or a repeated sub-node, fails here or below.
-                forms.Add(attrib.Name, User_Object_Translate_Attribute(attrib.Name, attrib.Value))
+                properties.Add(attrib.Name, User_Object_Translate_Attribute(attrib.Name, attrib.Value))
             Next
 
             If obj.HasChildNodes Then
@@ -323,17 +322,17 @@ Partial Public Module B1
                     If subNode.Name = "ChildTables" Then
                         If subNode.HasChildNodes Then
                             Dim ChildTablesContent As String = Nothing
-                            Dim attrib2 As XmlNode
-                            For Each attrib2 In subNode.ChildNodes
-                                If attrib2.NodeType = XmlNodeType.Comment Then Continue For
+                            Dim entryNode As XmlNode
+                            For Each entryNode In subNode.ChildNodes
+                                If entryNode.NodeType = XmlNodeType.Comment Then Continue For
                                 Dim name As String = Nothing
                                 Dim LogTable As String = Nothing
-                                Dim attrib3 As XmlAttribute
-                                For Each attrib3 In attrib2.Attributes
-                                    If attrib3.Name = "Name" Then
-                                        name = attrib3.Value
-                                    ElseIf attrib3.Name = "LogTableName" Then
-                                        LogTable = attrib3.Value
+                                Dim entryAttrib As XmlAttribute
+                                For Each entryAttrib In entryNode.Attributes
+                                    If entryAttrib.Name = "Name" Then
+                                        name = entryAttrib.Value
+                                    ElseIf entryAttrib.Name = "LogTableName" Then
+                                        LogTable = entryAttrib.Value
                                     End If
                                 Next
                                 If name Is Nothing Then Throw New Exception("No Name specified for child table in object definition")
@@ -350,22 +349,22 @@ Partial Public Module B1
                             ' An element with no children adds no key. One holding only
                             ' comments adds the key with Nothing, and userObjects_Add treats
                             ' both the same way.
-                            forms.Add(subNode.Name, ChildTablesContent)
+                            properties.Add(subNode.Name, ChildTablesContent)
                         End If
 
                     ElseIf subNode.Name = "FormColumns" Or subNode.Name = "FindColumns" Then
                         If subNode.HasChildNodes Then
                             Dim coloumnsTxt As String = Nothing
-                            Dim attrib2 As XmlNode
-                            For Each attrib2 In subNode.ChildNodes
-                                If attrib2.NodeType = XmlNodeType.Comment Then Continue For
+                            Dim entryNode As XmlNode
+                            For Each entryNode In subNode.ChildNodes
+                                If entryNode.NodeType = XmlNodeType.Comment Then Continue For
                                 Dim name As String = Nothing, description As String = Nothing
-                                Dim attrib3 As XmlAttribute
-                                For Each attrib3 In attrib2.Attributes
-                                    If attrib3.Name = "Name" Then
-                                        name = attrib3.Value
-                                    ElseIf attrib3.Name = "Desc" Then
-                                        description = attrib3.Value
+                                Dim entryAttrib As XmlAttribute
+                                For Each entryAttrib In entryNode.Attributes
+                                    If entryAttrib.Name = "Name" Then
+                                        name = entryAttrib.Value
+                                    ElseIf entryAttrib.Name = "Desc" Then
+                                        description = entryAttrib.Value
                                     End If
                                 Next
                                 ' Every column needs a Name, while Desc is optional and leaves
@@ -378,7 +377,7 @@ Partial Public Module B1
                                     coloumnsTxt &= ";" & name & "," & description
                                 End If
                             Next
-                            forms.Add(subNode.Name, coloumnsTxt)
+                            properties.Add(subNode.Name, coloumnsTxt)
                         End If
                     Else
                         Throw New Exception("Field Subnode unsupported: " & subNode.Name)
@@ -386,7 +385,7 @@ Partial Public Module B1
                 Next
             End If
 
-            userObjects_loadFromXml.Add(forms)
+            userObjects_loadFromXml.Add(properties)
 
         Next
     End Function

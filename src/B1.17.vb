@@ -83,11 +83,11 @@ Partial Public Module B1
     Function User_Fields_Get_ValidValues(ByVal TableName As String, ByVal FieldName As String) As Hashtable
         Dim RetVal As New Hashtable
         Dim uFieldMD As SAPbobsCOM.UserFieldsMD = Nothing
-        Dim f As Integer
+        Dim fieldId As Integer
         Try
-            If (Not User_Field_Get_FieldID(TableName, FieldName, f)) Then Throw New Exception(String.Format(My.Resources.exNonexistentFieldinTable, FieldName, TableName))
+            If (Not User_Field_Get_FieldID(TableName, FieldName, fieldId)) Then Throw New Exception(String.Format(My.Resources.exNonexistentFieldinTable, FieldName, TableName))
             uFieldMD = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            If (Not uFieldMD.GetByKey(TableName, f)) Then Throw New Exception(String.Format(My.Resources.exNonexistentFieldinTable, FieldName, TableName))
+            If (Not uFieldMD.GetByKey(TableName, fieldId)) Then Throw New Exception(String.Format(My.Resources.exNonexistentFieldinTable, FieldName, TableName))
             For i As Integer = 0 To uFieldMD.ValidValues.Count - 1
                 uFieldMD.ValidValues.SetCurrentLine(i)
                 ' Valid values become keys, so a value listed twice makes Add throw.
@@ -119,9 +119,9 @@ Partial Public Module B1
         ' The list keeps document order.
         Dim permissions As XmlNodeList = xmldoc.SelectNodes("/Root/Permissions/*")
         For Each permissionNode As XmlNode In permissions
-            Dim d As New Hashtable
+            Dim permissionDef As New Hashtable
             For Each attrib As XmlAttribute In permissionNode.Attributes
-                d.Add(attrib.Name, User_Permission_Translate_Attribute(attrib.Name, attrib.Value))
+                permissionDef.Add(attrib.Name, User_Permission_Translate_Attribute(attrib.Name, attrib.Value))
             Next
             If (permissionNode.HasChildNodes) Then
                 For Each permissionParam As XmlNode In permissionNode.ChildNodes
@@ -148,19 +148,19 @@ Partial Public Module B1
                         Next
                         ' A second Forms node under the same permission makes Add throw on the
                         ' duplicate key.
-                        d.Add(permissionParam.Name, FormList)
+                        permissionDef.Add(permissionParam.Name, FormList)
                     Else
                         Throw New Exception("Permission subnode unsupported: " & permissionParam.Name)
                     End If
                 Next
             End If
-            RetVal.Add(d)
+            RetVal.Add(permissionDef)
         Next permissionNode
         Return RetVal
     End Function
 
     Sub userPermissions_Remove(ByRef permissions As ArrayList, Optional ByRef progressBar As SAPbouiCOM.ProgressBar = Nothing, Optional ByVal totalProgress As Double = 0)
-        Dim B As SAPbobsCOM.UserPermissionTree = Nothing
+        Dim permissionTree As SAPbobsCOM.UserPermissionTree = Nothing
         Dim permission As Hashtable
         Dim progressInc As Double, progressValue As Double
         If (progressBar IsNot Nothing) Then
@@ -180,13 +180,13 @@ Partial Public Module B1
                 progressBar.Text = "Removing Permission " & permission("Name").ToString
             End If
             Try
-                B = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree)
+                permissionTree = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree)
                 ' An ID that is not in the database is skipped. Continue For still runs the
                 ' Finally, but progress is not advanced for it.
-                If (Not B.GetByKey(permission("ID").ToString)) Then Continue For
-                If (Not B.Remove() = 0) Then Throw New Exception(CompanyLastErrorString)
+                If (Not permissionTree.GetByKey(permission("ID").ToString)) Then Continue For
+                If (Not permissionTree.Remove() = 0) Then Throw New Exception(CompanyLastErrorString)
             Finally
-                releaseBusinessObject(B)
+                releaseBusinessObject(permissionTree)
             End Try
             If (progressBar IsNot Nothing) Then
                 progressValue += progressInc
@@ -197,7 +197,7 @@ Partial Public Module B1
     End Sub 'userPermissions_Remove
 
     Sub userPermissions_Add(ByRef Permissions As ArrayList, Optional ByRef ProgressBar As SAPbouiCOM.ProgressBar = Nothing, Optional ByVal TotalProgress As Double = 0)
-        Dim B As SAPbobsCOM.UserPermissionTree = Nothing
+        Dim permissionTree As SAPbobsCOM.UserPermissionTree = Nothing
         Try
             Dim progressInc As Double, progressValue As Double
             If (ProgressBar IsNot Nothing) Then
@@ -218,36 +218,36 @@ Partial Public Module B1
                     ProgressBar.Text = "Adding Permission " & permission("Name").ToString
                 End If
                 Try
-                    releaseBusinessObject(B)
-                    B = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree)
+                    releaseBusinessObject(permissionTree)
+                    permissionTree = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree)
                     ' An ID that already exists is skipped without changes. Progress has already
                     ' been advanced for it, so the bar still reaches its total.
-                    If (B.GetByKey(permission("ID").ToString)) Then Continue For
-                    B.PermissionID = permission("ID").ToString
-                    B.Name = permission("Name").ToString
+                    If (permissionTree.GetByKey(permission("ID").ToString)) Then Continue For
+                    permissionTree.PermissionID = permission("ID").ToString
+                    permissionTree.Name = permission("Name").ToString
                     ' Expects the enum already produced by User_Permission_Translate_Attribute,
                     ' not the raw XML text.
-                    B.Options = permission("Options")
-                    If (permission.Contains("ParentID")) Then B.ParentID = permission("ParentID").ToString
-                    If (permission.Contains("IsItem")) Then B.IsItem = permission("IsItem")
+                    permissionTree.Options = permission("Options")
+                    If (permission.Contains("ParentID")) Then permissionTree.ParentID = permission("ParentID").ToString
+                    If (permission.Contains("IsItem")) Then permissionTree.IsItem = permission("IsItem")
                     If (permission.Contains("Forms")) Then
                         Dim forms As String = permission("Forms").ToString
                         ' Splits on ";" to match the join in userPermissions_loadFromXml. Each
                         ' form type becomes its own UserPermissionForms line.
                         Dim formsArray() As String = forms.Split(";")
                         For Each form As String In formsArray
-                            B.UserPermissionForms.FormType = form
-                            B.UserPermissionForms.Add()
+                            permissionTree.UserPermissionForms.FormType = form
+                            permissionTree.UserPermissionForms.Add()
                         Next
                     End If
-                    If (Not B.Add() = 0) Then Throw New Exception(CompanyLastErrorString)
+                    If (Not permissionTree.Add() = 0) Then Throw New Exception(CompanyLastErrorString)
                 Finally
-                    releaseBusinessObject(B)
+                    releaseBusinessObject(permissionTree)
                 End Try
             Next permission
         Finally
-            ' Covers an exception raised before the inner Try has taken over B.
-            releaseBusinessObject(B)
+            ' Covers an exception raised before the inner Try has taken over permissionTree.
+            releaseBusinessObject(permissionTree)
         End Try
     End Sub
 
@@ -435,8 +435,7 @@ Partial Public Module B1
                 S = sqlReader.Item(ii).ToString
                 ' Date columns are written as yyyy-MM-dd so the output does not depend on culture.
                 If sqlReader.GetFieldType(ii) Is GetType(Date) Then
-                    Dim d As Date = CType(sqlReader.GetDateTime(ii), Date)
-                    S = d.ToString("yyyy-MM-dd")
+                    S = sqlReader.GetDateTime(ii).ToString("yyyy-MM-dd")
                 End If
             End If
             Retval &= ("""" & S.Replace("""", """""") & """")

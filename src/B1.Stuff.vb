@@ -74,17 +74,15 @@ Partial Public Module B1
 
     End Function
     Public Function SQL_Exists(ByVal Query As String) As Boolean
-        Dim recSet2 As SAPbobsCOM.Recordset = Nothing
+        Dim recSet As SAPbobsCOM.Recordset = Nothing
         Try
             If sql Is Nothing Then
-                recSet2 = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                recSet = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 ' The wrapper returns exactly one row when the inner query yields any row and none
                 ' otherwise, so a RecordCount of 1 means "exists" whatever columns or row count
                 ' the inner query has.
-                Dim X As String = "Select 1,2,3 Where Exists(" & Query & ")"
-                RecSet_DoQuery_Extended(recSet2, X)
-                Dim recCount As Integer = recSet2.RecordCount
-                Return recCount = 1
+                RecSet_DoQuery_Extended(recSet, "Select 1,2,3 Where Exists(" & Query & ")")
+                Return recSet.RecordCount = 1
             Else
                 ' With a direct SQL connection the query itself is run and its rows counted, so
                 ' every row of a large result is fetched just to answer yes or no.
@@ -92,20 +90,20 @@ Partial Public Module B1
                 Return q.totalRows > 0
             End If
         Finally
-            releaseBusinessObject(recSet2)
+            releaseBusinessObject(recSet)
         End Try
     End Function
     Public Sub SQL_Delete_Function(ByVal FunctionName As String)
-        Dim recSet2 As SAPbobsCOM.Recordset = Nothing
+        Dim recSet As SAPbobsCOM.Recordset = Nothing
         Try
-            recSet2 = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            Dim X As String
+            recSet = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            Dim query As String
             ' Each use needs its own escaping: doubled single quotes inside the string literal,
             ' and a doubled ] inside the bracketed identifier.
-            X = String.Format("IF EXISTS ( SELECT 1 FROM INFORMATION_SCHEMA.ROUTINES WHERE ROUTINE_NAME = '{0}' AND ROUTINE_SCHEMA = 'dbo' AND ROUTINE_TYPE = 'FUNCTION' ) BEGIN DROP FUNCTION dbo.[{1}] END ", Replace(FunctionName, "'", "''"), Replace(FunctionName, "]", "]]"))
-            RecSet_DoQuery_Extended(recSet2, X)
+            query = String.Format("IF EXISTS ( SELECT 1 FROM INFORMATION_SCHEMA.ROUTINES WHERE ROUTINE_NAME = '{0}' AND ROUTINE_SCHEMA = 'dbo' AND ROUTINE_TYPE = 'FUNCTION' ) BEGIN DROP FUNCTION dbo.[{1}] END ", Replace(FunctionName, "'", "''"), Replace(FunctionName, "]", "]]"))
+            RecSet_DoQuery_Extended(recSet, query)
         Finally
-            releaseBusinessObject(recSet2)
+            releaseBusinessObject(recSet)
         End Try
     End Sub
     Public Function SQL_Simple_Query(ByVal Table As String, ByVal SelectField As String, ByVal WhereField As String, ByVal WhereValue As Object) As Object
@@ -255,7 +253,7 @@ Partial Public Module B1
             ' opened.
             If recSet.RecordCount = 0 Then Throw New Exception(My.Resources.exEmptyReport)
             Dim Titles As String = Nothing
-            Dim X As String
+            Dim cell As String
             Dim Linha As String
             For i As Integer = 0 To recSet.Fields.Count - 1
                 ' Titles are written unquoted, while every value is quoted.
@@ -266,10 +264,10 @@ Partial Public Module B1
             '-- Escrever o restante do relatório em CSV no arquivo:
             Do While Not recSet.EoF
                 Linha = Nothing
-                For Me0 As Integer = 0 To recSet.Fields.Count - 1
+                For col As Integer = 0 To recSet.Fields.Count - 1
                     ' Embedded quotes are doubled for CSV, so ab"c is written as "ab""c".
-                    X = recSet.Fields.Item(Me0).Value.ToString.Replace("""", """""")
-                    If Linha Is Nothing Then Linha = """" & X & """" Else Linha &= ",""" & X & """"
+                    cell = recSet.Fields.Item(col).Value.ToString.Replace("""", """""")
+                    If Linha Is Nothing Then Linha = """" & cell & """" Else Linha &= ",""" & cell & """"
                 Next
                 Linha &= vbCrLf
                 IO.File.AppendAllText(FN, Linha, Encoding.UTF8)
@@ -283,7 +281,7 @@ Partial Public Module B1
     End Sub
     Public Function Run_Query_Into_CSV_String(ByVal query As String, Optional ByVal includeColumnTitles As Boolean = True) As String
         Dim recSet As SAPbobsCOM.Recordset = Nothing
-        Dim X As String
+        Dim cell As String
         Dim Linha As String
         Dim csv As String = ""
         Try
@@ -302,9 +300,9 @@ Partial Public Module B1
             '-- Escrever o restante do relatório em CSV no arquivo:
             Do While Not recSet.EoF
                 Linha = Nothing
-                For Me0 As Integer = 0 To recSet.Fields.Count - 1
-                    X = recSet.Fields.Item(Me0).Value.ToString.Replace("""", """""")
-                    If Linha Is Nothing Then Linha = """" & X & """" Else Linha &= ",""" & X & """"
+                For col As Integer = 0 To recSet.Fields.Count - 1
+                    cell = recSet.Fields.Item(col).Value.ToString.Replace("""", """""")
+                    If Linha Is Nothing Then Linha = """" & cell & """" Else Linha &= ",""" & cell & """"
                 Next
                 Linha &= vbCrLf
                 csv &= Linha
@@ -423,7 +421,6 @@ Partial Public Module B1
             ' simpleUDO. Add throws if that UniqueID is already registered.
             _forms.Add(_form.UniqueID, Me)
             '-- Put Grid in selection mode
-            Dim itemGrid As SAPbouiCOM.Item = _form.Items.Item("grdData")
             Dim grd As SAPbouiCOM.Grid = _form.Items.Item("grdData").Specific
             Select Case _selection
                 Case selections.noSelection : grd.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_None

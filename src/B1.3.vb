@@ -136,7 +136,7 @@ Partial Public Module B1
     ''' <returns>The grid's row data with each one of the column's content separated by the seperation charachter/s.</returns>
     ''' <remarks>Please note that the row has to be the GRID row and NOT the dataTable row!</remarks>
     Public Function Grid_Get_Row(ByVal Grid As SAPbouiCOM.Grid, ByVal Row As Integer, Optional ByVal Seperator As String = ", ") As String
-        Dim Title As String = Nothing
+        Dim RowText As String = Nothing
         Dim value As Object
         Dim Str_Value As String
         Dim i As Integer
@@ -152,15 +152,15 @@ Partial Public Module B1
                 value = Grid.DataTable.GetValue(i, Grid.GetDataTableRowIndex(Row))
                 Str_Value = ""
                 If value IsNot Nothing Then Str_Value = value.ToString
-                If Title Is Nothing Then
-                    Title = Str_Value
+                If RowText Is Nothing Then
+                    RowText = Str_Value
                 Else
-                    Title &= Seperator & Str_Value
+                    RowText &= Seperator & Str_Value
                 End If
             End If
         Next i
 
-        Return Title
+        Return RowText
     End Function
 
     ''' <summary>
@@ -171,9 +171,8 @@ Partial Public Module B1
     ''' <returns>The sum of the numbers in the column. If value is a String value, then NaN will be returned.</returns>
     ''' <remarks></remarks>
     Public Function Grid_Sum_Column(ByRef Grid As SAPbouiCOM.Grid, ByVal Column As Object) As Double
-        Dim tempNum As Double = 0
+        Dim Total As Double = 0
         Dim i As Integer
-        Dim Temp_double As Double
 
         ' Only these three column types give NaN. Every other type is summed through CDbl.
         If Grid.DataTable.Columns.Item(Column).Type = SAPbouiCOM.BoFieldsType.ft_AlphaNumeric Then Return Double.NaN
@@ -184,10 +183,9 @@ Partial Public Module B1
         ' Every data table row is summed, whether or not the grid shows it. An empty table gives
         ' 0.
         For i = 0 To Grid.DataTable.Rows.Count - 1
-            Temp_double = CDbl(Grid.DataTable.GetValue(Column, i))
-            tempNum += Temp_double
+            Total += CDbl(Grid.DataTable.GetValue(Column, i))
         Next
-        Return tempNum
+        Return Total
     End Function
 
     ''' <summary>
@@ -341,12 +339,12 @@ Partial Public Module B1
     ''' <remarks>This is the replacement for "DBDataSource_2_String"</remarks>
     Public Function DBDataSource_Convert_Column_to_List(ByRef DBDS As SAPbouiCOM.DBDataSource, ByVal Column As Object, Optional ByVal ignoreEmptyValues As Boolean = True, Optional ByVal Prefix As String = Nothing, Optional ByVal postfix As String = Nothing) As ArrayList
         Dim result As New ArrayList
-        Dim num As Integer = DBDS.Size
+        Dim size As Integer = DBDS.Size
         Dim i As Integer
         Dim tempString As String
         Dim SBO_ID As String
 
-        For i = 0 To num - 1
+        For i = 0 To size - 1
             SBO_ID = DBDS.GetValue(Column, i).Trim
             ' The empty test is on the trimmed value, before the prefix and postfix are added. A
             ' Nothing prefix or postfix adds nothing.
@@ -546,15 +544,11 @@ Partial Public Module B1
     ''' <remarks></remarks>
     Public Function DBDataSource_Search(ByRef DBDataSource As SAPbouiCOM.DBDataSource, ByVal Column1 As Object, ByVal Value1 As Object, Optional ByVal Column2 As Object = Nothing, Optional ByVal Value2 As Object = Nothing) As Integer
         Dim i As Integer
-        Dim tempString As String
-        Dim STR_Value As String
 
         For i = 0 To DBDataSource.Size - 1
-            tempString = DBDataSource.GetValue(Column1, i).Trim
             If DBDataSource_Compare_Values(DBDataSource.GetValue(Column1, i).Trim, Value1) Then
                 ' When either Column2 or Value2 is missing, a first-column match is enough.
                 If Column2 Is Nothing Or Value2 Is Nothing Then Return i
-                STR_Value = DBDataSource.GetValue(Column2, i).Trim
                 If DBDataSource_Compare_Values(DBDataSource.GetValue(Column2, i).Trim, Value2) Then Return i
             End If
         Next

@@ -135,19 +135,19 @@ Partial Public Module B1
     '                   Seperator - Defaults to ", ".  Value seperates the titles returned.
     '**********************************************************************************
     Function Matrix_Get_Title(ByRef Matrix As SAPbouiCOM.Matrix, Optional ByVal Seperator As String = ", ") As String
-        Dim _Item As String = Nothing
-        For _Column As Integer = 0 To Matrix.Columns.Count - 1
-            Dim Column As SAPbouiCOM.Column = Matrix.Columns.Item(_Column)
+        Dim Title As String = Nothing
+        For ColumnIndex As Integer = 0 To Matrix.Columns.Count - 1
+            Dim Column As SAPbouiCOM.Column = Matrix.Columns.Item(ColumnIndex)
             If Not Column.Visible Then Continue For
             ' Separators only appear between titles. When no column is visible, the result is
             ' Nothing, not "".
-            If _Item Is Nothing Then
-                _Item = Column.Title
+            If Title Is Nothing Then
+                Title = Column.Title
             Else
-                _Item = _Item & Seperator & Column.Title
+                Title = Title & Seperator & Column.Title
             End If
         Next
-        Return _Item
+        Return Title
     End Function
 #End Region
 
@@ -161,22 +161,22 @@ Partial Public Module B1
     '                   Seperator - Defaults to ", ".  Value seperates the data returned.
     '**********************************************************************************
     Function Matrix_Get_Row(ByRef Form As SAPbouiCOM.Form, ByRef Matrix As SAPbouiCOM.Matrix, ByVal Row As Integer, Optional ByVal Seperator As String = ", ") As String
-        Dim _Item As String = Nothing
-        For _Column As Integer = 0 To Matrix.Columns.Count - 1
-            Dim Column As SAPbouiCOM.Column = Matrix.Columns.Item(_Column)
+        Dim RowText As String = Nothing
+        For ColumnIndex As Integer = 0 To Matrix.Columns.Count - 1
+            Dim Column As SAPbouiCOM.Column = Matrix.Columns.Item(ColumnIndex)
             ' This uses the same visibility filter and column order as Matrix_Get_Title, so
             ' values line up with the titles. For example, "Item, Qty" pairs with "A1, 3".
             If Not Column.Visible Then Continue For
             ' The loop index is passed, not a UID, so hidden columns still count towards the
             ' position.
-            Dim CellValue As String = Matrix_Get_Cell_as_Formatted_String(Form, Matrix, Row, _Column)
-            If _Item Is Nothing Then
-                _Item = CellValue
+            Dim CellValue As String = Matrix_Get_Cell_as_Formatted_String(Form, Matrix, Row, ColumnIndex)
+            If RowText Is Nothing Then
+                RowText = CellValue
             Else
-                _Item = _Item & Seperator & CellValue
+                RowText = RowText & Seperator & CellValue
             End If
         Next
-        Return _Item
+        Return RowText
     End Function
 
     '**********************************************************************************
@@ -345,7 +345,6 @@ Partial Public Module B1
             End If
 
             Dim Matrix As SAPbouiCOM.Matrix = CType(Form.Items.Item(ItemEvent.ItemUID).Specific, SAPbouiCOM.Matrix)
-            Dim ColUID As String = ItemEvent.ColUID
             Dim DataSource As String = Matrix.Columns.Item(ItemEvent.ColUID).DataBind.Alias
             Dim TableName As String = Matrix.Columns.Item(ItemEvent.ColUID).DataBind.TableName
 
@@ -386,13 +385,13 @@ Partial Public Module B1
     '   Descriptoin:    Sets the Matrix cell value
     '**********************************************************************************
     Sub Matrix_Set_Cell_Value(ByRef Matrix As SAPbouiCOM.Matrix, ByVal Column As Object, ByVal Row As Integer, ByVal Value As String)
-        Dim _Column As SAPbouiCOM.Column
+        Dim MatrixColumn As SAPbouiCOM.Column
 
-        _Column = Matrix.Columns.Item(Column)
+        MatrixColumn = Matrix.Columns.Item(Column)
         ' A non-editable column is rejected before any cell is touched.
-        If _Column.Editable Then
+        If MatrixColumn.Editable Then
             Try
-                Select Case _Column.Type
+                Select Case MatrixColumn.Type
                     Case SAPbouiCOM.BoFormItemTypes.it_EDIT, SAPbouiCOM.BoFormItemTypes.it_LINKED_BUTTON
                         CType(Matrix.GetCellSpecific(Column, Row), SAPbouiCOM.EditText).Value = Value
                     Case SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX
@@ -406,10 +405,10 @@ Partial Public Module B1
             Catch ex As Exception
                 ' Every failure, including the unsupported type above, is rethrown with the
                 ' column title, row and value so the message identifies the cell.
-                Throw New Exception(String.Format(My.Resources.Resources.exMatrixCellCannotBeModified, _Column.Title, Row, Value, ex.Message))
+                Throw New Exception(String.Format(My.Resources.Resources.exMatrixCellCannotBeModified, MatrixColumn.Title, Row, Value, ex.Message))
             End Try
         Else
-            Throw New Exception(String.Format(My.Resources.Resources.exMatrixCellCannotBeEdited, _Column.Title))
+            Throw New Exception(String.Format(My.Resources.Resources.exMatrixCellCannotBeEdited, MatrixColumn.Title))
         End If
     End Sub
 

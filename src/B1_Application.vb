@@ -9,25 +9,25 @@ Partial Public Module B1
     '********************************************************************************
     Public Sub openForm(ByVal formType As SAPbouiCOM.BoLinkedObject, ByVal ParamArray parameters() As Object)
         Dim strMenuID As String = Nothing
-        Dim intCount1 As Integer = 0
-        Dim intCount2 As Integer = 0
+        Dim intDocNum As Integer = 0
+        Dim intRowNum As Integer = 0
         Select Case formType
             Case SAPbouiCOM.BoLinkedObject.lf_Order
                 strMenuID = "2050"
-                If parameters.Length > 0 Then intCount1 = parameters(0)
-                If parameters.Length > 1 Then intCount2 = parameters(1)
+                If parameters.Length > 0 Then intDocNum = parameters(0)
+                If parameters.Length > 1 Then intRowNum = parameters(1)
             Case SAPbouiCOM.BoLinkedObject.lf_PurchaseInvoice
                 strMenuID = "2308"
-                If parameters.Length > 0 Then intCount1 = parameters(0)
-                If parameters.Length > 1 Then intCount2 = parameters(1)
+                If parameters.Length > 0 Then intDocNum = parameters(0)
+                If parameters.Length > 1 Then intRowNum = parameters(1)
             Case SAPbouiCOM.BoLinkedObject.lf_PurchaseInvoiceCreditMemo
                 strMenuID = "2309"
-                If parameters.Length > 0 Then intCount1 = parameters(0)
-                If parameters.Length > 1 Then intCount2 = parameters(1)
+                If parameters.Length > 0 Then intDocNum = parameters(0)
+                If parameters.Length > 1 Then intRowNum = parameters(1)
             Case SAPbouiCOM.BoLinkedObject.lf_DeliveryNotes
                 strMenuID = "2051"
-                If parameters.Length > 0 Then intCount1 = parameters(0)
-                If parameters.Length > 1 Then intCount2 = parameters(1)
+                If parameters.Length > 0 Then intDocNum = parameters(0)
+                If parameters.Length > 1 Then intRowNum = parameters(1)
             Case Else
                 Throw New Exception("IXLAREN.B1.openForm(): formType not supported")
         End Select
@@ -35,7 +35,7 @@ Partial Public Module B1
         ' A zero first parameter, or none, only opens the empty form through its menu. A parameter
         ' that cannot convert to Integer has already thrown at the assignment, before the menu was
         ' activated.
-        If intCount1 <> 0 Then
+        If intDocNum <> 0 Then
             ' ActiveForm is taken to be the form the menu activation just opened.
             Dim objForm As SAPbouiCOM.Form = B1.app.Forms.ActiveForm
 
@@ -46,14 +46,14 @@ Partial Public Module B1
                 ' The form is switched to find mode before the number is written into item "8",
                 ' and item "1" is clicked only after that.
                 objForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
-                CType(objForm.Items.Item("8").Specific, SAPbouiCOM.EditText).Value = intCount1.ToString
+                CType(objForm.Items.Item("8").Specific, SAPbouiCOM.EditText).Value = intDocNum.ToString
                 objForm.Items.Item("1").Click()
 
                 ' Only a positive second parameter clicks a matrix row. Zero or negative leaves
                 ' matrix "38" untouched.
-                If intCount2 > 0 Then
+                If intRowNum > 0 Then
                     Dim objMatrix As SAPbouiCOM.Matrix = objForm.Items.Item("38").Specific
-                    objMatrix.Columns.Item(0).Cells.Item(intCount2).Click()
+                    objMatrix.Columns.Item(0).Cells.Item(intRowNum).Click()
                 End If
             Finally
                 objForm.Freeze(False)
@@ -351,8 +351,7 @@ Partial Public Module B1
         ' before it.
         If messageBoxHeader IsNot Nothing Then Header = messageBoxHeader & vbCrLf & "~~~~~~~~~~~~~~~~" & vbCrLf
         ' Always formatted, even with no arguments, so a literal brace in Message must be doubled.
-        Dim Msg As String = String.Format(Message, Arguments)
-        Message = Header & Msg
+        Message = Header & String.Format(Message, Arguments)
         B1.app.MessageBox(Message, 1, My.Resources.sContinue)
     End Sub
 

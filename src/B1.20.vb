@@ -24,69 +24,69 @@ Partial Public Module B1
             ' registries. Before and after handlers share one list because the filter is per event
             ' type and form, not per BeforeAction.
             Dim eventTypes As New MyHash
-            For Each thceventType As BoEventTypes In _handlersItemAfter.Keys
-                Dim ecAfter As ArrayList
+            For Each eventType As BoEventTypes In _handlersItemAfter.Keys
+                Dim formTypes As ArrayList
 
-                If eventTypes.Contains(thceventType) Then
-                    ecAfter = eventTypes.Item(thceventType)
+                If eventTypes.Contains(eventType) Then
+                    formTypes = eventTypes.Item(eventType)
                 Else
-                    ecAfter = New ArrayList
-                    eventTypes.Update(thceventType, ecAfter)
+                    formTypes = New ArrayList
+                    eventTypes.Update(eventType, formTypes)
                 End If
 
-                For Each formType As String In DirectCast(_handlersItemAfter.Item(thceventType), MyHash).Keys
+                For Each formType As String In DirectCast(_handlersItemAfter.Item(eventType), MyHash).Keys
                     ' Several registries can list the same form type under one event type, and
                     ' Contains keeps the list free of duplicates.
-                    If Not ecAfter.Contains(formType) Then
-                        ecAfter.Add(formType)
+                    If Not formTypes.Contains(formType) Then
+                        formTypes.Add(formType)
                     End If
                 Next
             Next
 
-            For Each thcEventType As BoEventTypes In _handlersItemBefore.Keys
-                Dim ecBefore As ArrayList
-                If eventTypes.Contains(thcEventType) Then
-                    ecBefore = eventTypes.Item(thcEventType)
+            For Each eventType As BoEventTypes In _handlersItemBefore.Keys
+                Dim formTypes As ArrayList
+                If eventTypes.Contains(eventType) Then
+                    formTypes = eventTypes.Item(eventType)
                 Else
-                    ecBefore = New ArrayList
-                    eventTypes.Update(thcEventType, ecBefore)
+                    formTypes = New ArrayList
+                    eventTypes.Update(eventType, formTypes)
                 End If
 
-                For Each formType As String In DirectCast(_handlersItemBefore.Item(thcEventType), MyHash).Keys
-                    If Not ecBefore.Contains(formType) Then
-                        ecBefore.Add(formType)
+                For Each formType As String In DirectCast(_handlersItemBefore.Item(eventType), MyHash).Keys
+                    If Not formTypes.Contains(formType) Then
+                        formTypes.Add(formType)
                     End If
                 Next
             Next
 
-            For Each thcEventType As BoEventTypes In _handlersDataBefore.Keys
-                Dim ecBefore As ArrayList
-                If eventTypes.Contains(thcEventType) Then
-                    ecBefore = eventTypes.Item(thcEventType)
+            For Each eventType As BoEventTypes In _handlersDataBefore.Keys
+                Dim formTypes As ArrayList
+                If eventTypes.Contains(eventType) Then
+                    formTypes = eventTypes.Item(eventType)
                 Else
-                    ecBefore = New ArrayList
-                    eventTypes.Update(thcEventType, ecBefore)
+                    formTypes = New ArrayList
+                    eventTypes.Update(eventType, formTypes)
                 End If
 
-                For Each formType As String In DirectCast(_handlersDataBefore.Item(thcEventType), MyHash).Keys
-                    If Not ecBefore.Contains(formType) Then
-                        ecBefore.Add(formType)
+                For Each formType As String In DirectCast(_handlersDataBefore.Item(eventType), MyHash).Keys
+                    If Not formTypes.Contains(formType) Then
+                        formTypes.Add(formType)
                     End If
                 Next
             Next
 
-            For Each thcEventType As BoEventTypes In _handlersDataAfter.Keys
-                Dim ecBefore As ArrayList
-                If eventTypes.Contains(thcEventType) Then
-                    ecBefore = eventTypes.Item(thcEventType)
+            For Each eventType As BoEventTypes In _handlersDataAfter.Keys
+                Dim formTypes As ArrayList
+                If eventTypes.Contains(eventType) Then
+                    formTypes = eventTypes.Item(eventType)
                 Else
-                    ecBefore = New ArrayList
-                    eventTypes.Update(thcEventType, ecBefore)
+                    formTypes = New ArrayList
+                    eventTypes.Update(eventType, formTypes)
                 End If
 
-                For Each formType As String In DirectCast(_handlersDataAfter.Item(thcEventType), MyHash).Keys
-                    If Not ecBefore.Contains(formType) Then
-                        ecBefore.Add(formType)
+                For Each formType As String In DirectCast(_handlersDataAfter.Item(eventType), MyHash).Keys
+                    If Not formTypes.Contains(formType) Then
+                        formTypes.Add(formType)
                     End If
                 Next
             Next
@@ -94,10 +94,10 @@ Partial Public Module B1
 
             ' One filter per event type, admitting only the form types collected above. Events
             ' from other forms are not delivered to this add-on.
-            For Each blah As BoEventTypes In eventTypes.Keys
-                Dim bleh As EventFilter = eventFilters.Add(blah)
-                For Each formType As String In DirectCast(eventTypes.Item(blah), ArrayList)
-                    bleh.AddEx(formType)
+            For Each eventType As BoEventTypes In eventTypes.Keys
+                Dim filter As EventFilter = eventFilters.Add(eventType)
+                For Each formType As String In DirectCast(eventTypes.Item(eventType), ArrayList)
+                    filter.AddEx(formType)
                 Next
             Next
 

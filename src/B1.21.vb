@@ -216,10 +216,10 @@ Public Class itemGenerator
 
             Dim codeList As New itemInfoList
             Dim rulesCount As Integer = itemsCreationRules.Count
-            Dim mustIncrementOthersAndContinue As Boolean = False
+            Dim allRulesAtLastValue As Boolean = False
             Do
-                Dim li As creationRuleClass = itemsCreationRules.Item(1)
-                li.getNextValue()
+                Dim creationRule As creationRuleClass = itemsCreationRules.Item(1)
+                creationRule.getNextValue()
 
                 Dim newitem As New itemInfoClass
                 newitem.itemCode = itemInfo.itemCode
@@ -231,11 +231,11 @@ Public Class itemGenerator
                 ' Adding a generated code that is already in the list throws, for example when a
                 ' template text does not occur in the item code and every code comes out the same.
                 codeList.Add(newitem.itemCode, newitem)
-                mustIncrementOthersAndContinue = True
+                allRulesAtLastValue = True
                 For i As Integer = 1 To rulesCount
-                    li = itemsCreationRules.Item(i)
-                    If Not li.isAtLastValue() Then
-                        mustIncrementOthersAndContinue = False
+                    creationRule = itemsCreationRules.Item(i)
+                    If Not creationRule.isAtLastValue() Then
+                        allRulesAtLastValue = False
                         Exit For
                     End If
                 Next
@@ -244,18 +244,18 @@ Public Class itemGenerator
                 ' Carry step: each rule already at its last value is cleared so that it restarts
                 ' at firstValue, and the next rule is advanced by one. This stops at the first
                 ' rule that still has values left.
-                If Not mustIncrementOthersAndContinue Then
+                If Not allRulesAtLastValue Then
                     If rulesCount > 1 Then
                         For i As Integer = 1 To (rulesCount - 1)
-                            li = itemsCreationRules.Item(i)
-                            If Not li.isAtLastValue() Then Exit For 'Can be continued
+                            creationRule = itemsCreationRules.Item(i)
+                            If Not creationRule.isAtLastValue() Then Exit For 'Can be continued
                             'Look for the next...
-                            li.clearCurrentValue()
+                            creationRule.clearCurrentValue()
 
-                            Dim nextLi As creationRuleClass = itemsCreationRules.Item(i + 1)
-                            If Not nextLi.isAtLastValue() Then
+                            Dim nextCreationRule As creationRuleClass = itemsCreationRules.Item(i + 1)
+                            If Not nextCreationRule.isAtLastValue() Then
                                 'next value is not last: increment
-                                nextLi.getNextValue()
+                                nextCreationRule.getNextValue()
                                 Exit For
                             Else
                                 ' just redo the loop
@@ -263,7 +263,7 @@ Public Class itemGenerator
                         Next
                     End If
                 End If
-            Loop Until mustIncrementOthersAndContinue
+            Loop Until allRulesAtLastValue
             ' return 
             Return codeList
         Finally
@@ -300,22 +300,20 @@ Public Class itemGenerator
 
             If wrapInTransaction Then com.StartTransaction()
 
-
-            Dim newItemsList As New itemInfoList
             Try
-                For Each rx As itemInfoClass In itemsList.Values
+                For Each itemInfo As itemInfoClass In itemsList.Values
                     ' Existing codes are skipped without being counted.
-                    If (skipExistingItems AndAlso (item(rx.itemCode).exists)) Then GoTo NextRx
+                    If (skipExistingItems AndAlso (item(itemInfo.itemCode).exists)) Then GoTo NextItemInfo
                     ' Load blank document
                     xdoc.LoadXml(xmlString)
 
                     ' change item code
                     For Each childNode As XmlNode In xdoc.SelectNodes("/BOM/BO/ITM1/row/ItemCode")
-                        childNode.InnerText = rx.itemCode
+                        childNode.InnerText = itemInfo.itemCode
                     Next
 
                     For Each childNode As XmlNode In xdoc.SelectNodes("/BOM/BO/OITW/row/ItemCode")
-                        childNode.InnerText = rx.itemCode
+                        childNode.InnerText = itemInfo.itemCode
                     Next
 
                     ' Change Item Code
@@ -324,25 +322,25 @@ Public Class itemGenerator
                     End If
 
                     Dim row As XmlNode = xdoc.SelectSingleNode("/BOM/BO/OITM/row")
-                    row.SelectSingleNode("ItemCode").InnerText = rx.itemCode
+                    row.SelectSingleNode("ItemCode").InnerText = itemInfo.itemCode
                     ' Primary Details
-                    row.SelectSingleNode("ItemName").InnerText = rx.itemName
+                    row.SelectSingleNode("ItemName").InnerText = itemInfo.itemName
                     ' These keys are added to moreFields here. A caller that has already set
                     ' FrgnName, CodeBars or U_Father, or that passes the same list twice, gets an
                     ' exception.
-                    rx.moreFields.Add("FrgnName", rx.frgnName)
-                    rx.moreFields.Add("CodeBars", rx.barCode)
-                    rx.moreFields.Add("U_Father", templateItemCode)
-                    For Each fieldname As String In rx.moreFields.Keys
+                    itemInfo.moreFields.Add("FrgnName", itemInfo.frgnName)
+                    itemInfo.moreFields.Add("CodeBars", itemInfo.barCode)
+                    itemInfo.moreFields.Add("U_Father", templateItemCode)
+                    For Each fieldname As String In itemInfo.moreFields.Keys
                         Dim xpath As String = String.Format("/BOM/BO/OITM/row/{0}", fieldname)
                         ' Fields missing from the template row are created and appended at the end
                         ' of the row.
                         If xdoc.SelectSingleNode(xpath) Is Nothing Then
                             Dim xField As XmlElement = xdoc.CreateElement(fieldname)
-                            xField.InnerText = rx.moreFields.Item(fieldname)
+                            xField.InnerText = itemInfo.moreFields.Item(fieldname)
                             xdoc.SelectSingleNode("/BOM/BO/OITM/row").AppendChild(xField)
                         Else
-                            xdoc.SelectSingleNode(xpath).InnerText = rx.moreFields.Item(fieldname)
+                            xdoc.SelectSingleNode(xpath).InnerText = itemInfo.moreFields.Item(fieldname)
                         End If
                     Next
 
@@ -373,7 +371,7 @@ Public Class itemGenerator
                     generated = generated + 1
                     releaseBusinessObject(ITM)
                     ITM = Nothing
-NextRx:
+NextItemInfo:
                 Next
                 ' Commits only when this call asked for the transaction and it is still open. Any
                 ' exception rolls everything back and is rethrown.

@@ -55,9 +55,7 @@ Partial Public Module B1
 
             Dim Mtx As SAPbouiCOM.Matrix = Form.Items.Item(MatrixUID).Specific
             Dim DBD As SAPbouiCOM.DBDataSource = Form.DataSources.DBDataSources.Item(DBDataSourceUID)
-            Dim LastRow As Integer = Mtx.RowCount
 
-            Dim DBDataSize As Integer = DBD.Size
             Dim SelectedRow As Integer = -1
 
             ' Only a single selected row inserts at that position. No selection or several
@@ -88,9 +86,9 @@ Partial Public Module B1
             ' always appended.
             Dim MatrixRowValue As String = "not empty"
 
-            Dim LineNumCol As Object = Matrix_Preference_Get(Form, MatrixUID, MatrixPreferenceKey.MainColumn)
-            If LineNumCol IsNot Nothing Then
-                MatrixRowValue = DBD.GetValue(LineNumCol, (DBD.Size - 1)).Trim
+            Dim mainColumn As Object = Matrix_Preference_Get(Form, MatrixUID, MatrixPreferenceKey.MainColumn)
+            If mainColumn IsNot Nothing Then
+                MatrixRowValue = DBD.GetValue(mainColumn, (DBD.Size - 1)).Trim
             End If
 
             If SelectedRow = -1 Then
@@ -164,16 +162,16 @@ Partial Public Module B1
 
             End If
 
-            Dim DefaultColumnAfterSave As Object = Matrix_Preference_Get(Form, MatrixUID, MatrixPreferenceKey.ColumnToClickInNewRow)
-            If DefaultColumnAfterSave Is Nothing Then
-                If LineNumCol IsNot Nothing AndAlso AdededRowNumber + 1 > 0 Then
-                    Mtx.Columns.Item(LineNumCol).Cells.Item(AdededRowNumber + 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+            Dim columnToClick As Object = Matrix_Preference_Get(Form, MatrixUID, MatrixPreferenceKey.ColumnToClickInNewRow)
+            If columnToClick Is Nothing Then
+                If mainColumn IsNot Nothing AndAlso AdededRowNumber + 1 > 0 Then
+                    Mtx.Columns.Item(mainColumn).Cells.Item(AdededRowNumber + 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                 End If
-            ElseIf DefaultColumnAfterSave IsNot "" Then
+            ElseIf columnToClick IsNot "" Then
                 ' AdededRowNumber is -1 when nothing was added. The +1 converts the record
                 ' index back to a 1-based matrix row.
                 If AdededRowNumber + 1 > 0 Then
-                    Mtx.Columns.Item(DefaultColumnAfterSave).Cells.Item(AdededRowNumber + 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    Mtx.Columns.Item(columnToClick).Cells.Item(AdededRowNumber + 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                 End If
             End If
 
@@ -195,7 +193,6 @@ Partial Public Module B1
         If ItemEvent Is Nothing OrElse ItemEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then
 
             Dim Mtx As SAPbouiCOM.Matrix = Form.Items.Item(MatrixUID).Specific
-            Dim LastRow As Integer = Mtx.RowCount
 
             Dim SelectedRow As Integer = -1
 
@@ -345,7 +342,7 @@ Partial Public Module B1
 
                 Mtx.LoadFromDataSource()
 
-                If Not SimpleCustomAction Is Nothing = True Then
+                If SimpleCustomAction IsNot Nothing Then
                     SimpleCustomAction(Form.UniqueID)
                 End If
 
@@ -509,7 +506,6 @@ Partial Public Module B1
             Else
 
                 Dim SelectedGridRows As ArrayList = New ArrayList
-                Dim isProcessing As Boolean = False
 
                 For i As Integer = 0 To Grd.Rows.SelectedRows.Count - 1
 

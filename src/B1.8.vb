@@ -62,13 +62,11 @@ Partial Public Module B1
                 End If
 
                 For Each key As String In ColumnsToCopy.Keys
-                    Dim columnA = oDTResult.GetValue(key, 0).ToString
-                    Dim columnB = ColumnsToCopy(key).ToString
+                    Dim pickedValue = oDTResult.GetValue(key, 0).ToString
+                    Dim targetColumn = ColumnsToCopy(key).ToString
 
-                    form.DataSources.UserDataSources.Item(columnB).ValueEx = columnA
+                    form.DataSources.UserDataSources.Item(targetColumn).ValueEx = pickedValue
                 Next
-
-                Dim oMatrixRowCount As Integer = mtx.RowCount
 
                 If Verify AndAlso Not DupArray Is Nothing Then
                     If (ValueOldCFL = "" Or (Not ColumnsToCopy.ContainsValue(ValueOldCFL))) And DupArray.Contains(NewStrCFL) Then
@@ -149,10 +147,10 @@ Partial Public Module B1
                             dbDs.SetValue(LineIDColumn, dbDs.Size - 1, Max(lastLineId + 1, dbDs.Size).ToString)
 
                             For Each key As String In ColumnsToCopy.Keys
-                                Dim columnB As String = ColumnsToCopy(key).ToString
-                                Dim columnA As String = oDTResult.GetValue(key, i).ToString
+                                Dim targetColumn As String = ColumnsToCopy(key).ToString
+                                Dim pickedValue As String = oDTResult.GetValue(key, i).ToString
 
-                                dbDs.SetValue(columnB, dbDs.Size - 1, columnA)
+                                dbDs.SetValue(targetColumn, dbDs.Size - 1, pickedValue)
                             Next
                             ' Appended records are filled here and keep lineNumber -1, so they
                             ' skip the copy below.
@@ -164,27 +162,27 @@ Partial Public Module B1
                             End If
 
                         Else
-                            Dim ValorMCMMATRIZ As String = ""
+                            Dim mainColumnValue As String = ""
                             If Not MainColumn Is Nothing Then
-                                ValorMCMMATRIZ = dbDs.GetValue(MainColumn, dbDs.Size - 1).Trim
+                                mainColumnValue = dbDs.GetValue(MainColumn, dbDs.Size - 1).Trim
                             End If
 
                             ' A blank line is added only when the last line's main column is
                             ' filled, so repeated picks do not stack empty lines.
-                            If ValorMCMMATRIZ <> "" Then
+                            If mainColumnValue <> "" Then
                                 'Obtener el ultimo docEntry
                                 Dim ultimoDocEntryStr As String = dbDs.GetValue(LineIDColumn, dbDs.Size - 1).Trim
-                                Dim i_End As Integer = dbDs.Size + 1
+                                Dim newLineId As Integer = dbDs.Size + 1
                                 Dim tmpUltimoDocEntry As Integer = 0
                                 If Int32.TryParse(ultimoDocEntryStr, tmpUltimoDocEntry) Then
                                     ' The number stays above both the row count and the last
                                     ' used one. With Size 4 and last LineId 7, the new LineId
                                     ' is 8.
-                                    i_End = Max(tmpUltimoDocEntry + 1, i_End)
+                                    newLineId = Max(tmpUltimoDocEntry + 1, newLineId)
                                 End If
 
                                 dbDs.InsertRecord(dbDs.Size)
-                                dbDs.SetValue(LineIDColumn, dbDs.Size - 1, i_End.ToString)
+                                dbDs.SetValue(LineIDColumn, dbDs.Size - 1, newLineId.ToString)
                             End If
                         End If
                     End If
@@ -194,10 +192,10 @@ Partial Public Module B1
                     'Columnas Adicionales
                     'Copiar Los Campos Adicionales
                     For Each key As String In ColumnsToCopy.Keys
-                        Dim columnB As String = ColumnsToCopy(key).ToString
-                        Dim columnA As String = oDTResult.GetValue(key, i).ToString
+                        Dim targetColumn As String = ColumnsToCopy(key).ToString
+                        Dim pickedValue As String = oDTResult.GetValue(key, i).ToString
 
-                        dbDs.SetValue(columnB, lineNumber, columnA)
+                        dbDs.SetValue(targetColumn, lineNumber, pickedValue)
                     Next
 
                     'Valores adicionales y personalizados
@@ -296,10 +294,10 @@ Partial Public Module B1
                 'Columnas Adicionales
                 'Copiar Los Campos Adicionales
                 For Each key As String In ColumnsToCopy.Keys
-                    Dim columnB As String = ColumnsToCopy(key).ToString
-                    Dim columnA As String = oDTResult.GetValue(key, i).ToString
+                    Dim targetColumn As String = ColumnsToCopy(key).ToString
+                    Dim pickedValue As String = oDTResult.GetValue(key, i).ToString
 
-                    grid.DataTable.SetValue(columnB, lineNumber, columnA)
+                    grid.DataTable.SetValue(targetColumn, lineNumber, pickedValue)
                 Next
 
                 If Not Query Is Nothing AndAlso Not rs.EoF Then
@@ -328,7 +326,7 @@ Partial Public Module B1
     ''' </summary>
     Public Sub Handle_Changelog_Form(ByRef OriginalForm As SAPbouiCOM.Form, ByRef BubbleEvent As Boolean, ByVal SQL_sa_Password As String)
         Dim sChangeLog As String
-        Dim changeLogReportName As String
+        Dim logTable As String
 
         Try
             ' Forms not set up by Handle_Changelog_Initialize lack this data source and are
@@ -339,9 +337,9 @@ Partial Public Module B1
         End Try
         Dim sqlHelper As New SQL(com.Server, com.CompanyDB, False, "sa", SQL_sa_Password)
 
-        changeLogReportName = String.Format("onClick_SBO_Changelog", Now())
+        logTable = String.Format("onClick_SBO_Changelog", Now())
         ' The log table is created from the resource script the first time it is missing.
-        If Not sqlHelper.TableExists(changeLogReportName) Then sqlHelper.ExecuteNonQuery(My.Resources.Resources.create_changelog_table, 60)
+        If Not sqlHelper.TableExists(logTable) Then sqlHelper.ExecuteNonQuery(My.Resources.Resources.create_changelog_table, 60)
 
 
         Try
@@ -365,7 +363,7 @@ Partial Public Module B1
             ' message is shown.
             If Not Integer.TryParse(DOCENTRY, docEntryNumber) Then DOCENTRY = "NULL"
             'Sacar DocNum segun DocEntry
-            strsql = System.String.Format("Select [{10}] = T2.Descr, [{3}]  = Case T0.[LineID] When -1 then NULL Else T0.[LineId] End, [{4}]  = T0.[Date], [{5}]  = Convert(nvarchar, T0.[Date], 108), [{6}]  = T3.Descr, [{7}]  = T0.[OldVal], [{8}]  = T0.[NewVal], [{9}]  = T0.[User] From            [{12}]  T0 Left Join  OUTB    T2 on '@' + T2.TableName = T0.[Table] Left Join  CUFD    T3 on T3.TableID = T0.[Table] and T3.AliasID = Substring(T0.Field, 3, Len(T0.Field)) Where T0.DB = N'{0}' and ( T0.[Table] in ( ( Select '@' + S0.TableName From   UDO1 S0 Where  S0.Code = N'{11}' ) ) or T0.[Table] = N'{1}' ) and T0.DocEntry = {2}  ", DBName.Replace("'", "''"), coltablename.Replace("'", "''"), DOCENTRY, My.Resources.Resources.ctLine, My.Resources.Resources.ctDate, My.Resources.Resources.ctTime, My.Resources.Resources.ctField, My.Resources.Resources.ctOldValue, My.Resources.Resources.ctNewValue, My.Resources.Resources.ctUserName, My.Resources.Resources.ctTable, sObjType.Replace("'", "''"), changeLogReportName)
+            strsql = System.String.Format("Select [{10}] = T2.Descr, [{3}]  = Case T0.[LineID] When -1 then NULL Else T0.[LineId] End, [{4}]  = T0.[Date], [{5}]  = Convert(nvarchar, T0.[Date], 108), [{6}]  = T3.Descr, [{7}]  = T0.[OldVal], [{8}]  = T0.[NewVal], [{9}]  = T0.[User] From            [{12}]  T0 Left Join  OUTB    T2 on '@' + T2.TableName = T0.[Table] Left Join  CUFD    T3 on T3.TableID = T0.[Table] and T3.AliasID = Substring(T0.Field, 3, Len(T0.Field)) Where T0.DB = N'{0}' and ( T0.[Table] in ( ( Select '@' + S0.TableName From   UDO1 S0 Where  S0.Code = N'{11}' ) ) or T0.[Table] = N'{1}' ) and T0.DocEntry = {2}  ", DBName.Replace("'", "''"), coltablename.Replace("'", "''"), DOCENTRY, My.Resources.Resources.ctLine, My.Resources.Resources.ctDate, My.Resources.Resources.ctTime, My.Resources.Resources.ctField, My.Resources.Resources.ctOldValue, My.Resources.Resources.ctNewValue, My.Resources.Resources.ctUserName, My.Resources.Resources.ctTable, sObjType.Replace("'", "''"), logTable)
 
             If Not SQL_Exists(strsql) Then Throw New System.Exception(My.Resources.Resources.sNoChanges)
             ' The ordering is appended only after the existence check, for display.

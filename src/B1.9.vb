@@ -34,8 +34,8 @@ Partial Public Module B1
                     alias_name = CType(oItem.Specific, ComboBox).DataBind.Alias
                     table_name = CType(oItem.Specific, ComboBox).DataBind.TableName
                 Case BoFormItemTypes.it_MATRIX
-                    alias_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.Alias
-                    table_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.TableName
+                    alias_name = CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID).DataBind.Alias
+                    table_name = CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID).DataBind.TableName
                     lineid = (ItemEvent.Row - 1).ToString()
             End Select
         ElseIf Not ItemEvent.ItemChanged Then
@@ -54,8 +54,8 @@ Partial Public Module B1
                     alias_name = CType(oItem.Specific, ComboBox).DataBind.Alias
                     table_name = CType(oItem.Specific, ComboBox).DataBind.TableName
                 Case BoFormItemTypes.it_MATRIX
-                    alias_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.Alias
-                    table_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.TableName
+                    alias_name = CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID).DataBind.Alias
+                    table_name = CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID).DataBind.TableName
                     lineid = (ItemEvent.Row - 1).ToString()
             End Select
         ElseIf ItemEvent.EventType = BoEventTypes.et_COMBO_SELECT Then
@@ -64,8 +64,8 @@ Partial Public Module B1
                     alias_name = CType(oItem.Specific, ComboBox).DataBind.Alias
                     table_name = CType(oItem.Specific, ComboBox).DataBind.TableName
                 Case BoFormItemTypes.it_MATRIX
-                    alias_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.Alias
-                    table_name = CType(CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID), SAPbouiCOM.Column).DataBind.TableName
+                    alias_name = CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID).DataBind.Alias
+                    table_name = CType(oItem.Specific, SAPbouiCOM.Matrix).Columns.Item(ItemEvent.ColUID).DataBind.TableName
                     lineid = (ItemEvent.Row - 1).ToString()
             End Select
         End If
@@ -74,12 +74,12 @@ Partial Public Module B1
             ' Each entry is "table,line,field" and entries are joined by ";", e.g.
             ' "@HDR,-1,U_Status;@LINES,2,U_Qty". Line -1 marks a header field. Repeated edits
             ' append duplicates, which are dropped at save time.
-            Dim changeDelimeter As String = table_name.Trim() & "," & lineid & "," & alias_name.Trim()
+            Dim changeEntry As String = table_name.Trim() & "," & lineid & "," & alias_name.Trim()
             changeLog = Form.DataSources.UserDataSources.Item("ChangeLog").ValueEx.Trim()
             If changeLog = "" Then
-                changeLog = changeDelimeter
+                changeLog = changeEntry
             Else
-                changeLog &= ";" & changeDelimeter
+                changeLog &= ";" & changeEntry
             End If
 
             Form.DataSources.UserDataSources.Item("ChangeLog").ValueEx = changeLog
@@ -361,8 +361,7 @@ Partial Public Module B1
     End Sub
 
     Public Sub EventLog(ByRef EventType As BoAppEventTypes, Optional ByVal Message As String = Nothing)
-        Dim info As String = Nothing
-        LogHelper("A", EventType.ToString(), "", "", "", "", info, Message)
+        LogHelper("A", EventType.ToString(), "", "", "", "", Nothing, Message)
     End Sub
 
     Private Sub LogHelper(ByVal EventType As String, _
@@ -387,8 +386,8 @@ Partial Public Module B1
         System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(path))
         ' Every field is quoted and embedded quotes are doubled, so commas and quotes in messages
         ' keep the CSV columns intact.
-        Dim replaceQcoutes As String = """{0:yyyy-MM-dd HH:mm:ss}"",""{1}"",""{2}"",""{3}"",""{4}"",""{5}"",""{6}"",""{7}"",""{8}""" & vbNewLine
-        Dim line As String = String.Format(replaceQcoutes, _
+        Dim csvLineFormat As String = """{0:yyyy-MM-dd HH:mm:ss}"",""{1}"",""{2}"",""{3}"",""{4}"",""{5}"",""{6}"",""{7}"",""{8}""" & vbNewLine
+        Dim line As String = String.Format(csvLineFormat, _
                                            DateTime.Now, _
                                            EventType.Replace("""", """"""), _
                                            EventSubType.Replace("""", """"""), _
@@ -401,7 +400,7 @@ Partial Public Module B1
 
         ' The header row is written only when the day's file is first created.
         If Not System.IO.File.Exists(path) Then
-            Dim head As String = String.Format(replaceQcoutes, _
+            Dim head As String = String.Format(csvLineFormat, _
                                                "Time", "Event Type", "Event Sub Type", "Before", "Form Type", "Form ID", "Item ID", "Info", "Message")
             System.IO.File.AppendAllText(path, head, System.Text.Encoding.UTF8)
         End If

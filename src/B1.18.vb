@@ -247,16 +247,16 @@ Partial Public Module B1
                     If col.type = fieldType.comboBox Then
                         myGrid.Columns.Item(col.fieldDescription).Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
                         CType(myGrid.Columns.Item(col.fieldDescription), SAPbouiCOM.ComboBoxColumn).DisplayType = SAPbouiCOM.BoComboDisplayType.cdt_Description
-                        Combobox_Fill(CType(myGrid.Columns.Item(col.fieldDescription), SAPbouiCOM.GridColumn), col.queryForValidValues)
+                        Combobox_Fill(myGrid.Columns.Item(col.fieldDescription), col.queryForValidValues)
                     End If
                 Next
 
                 Make_All_Columns_Sortable(myGrid, True)
 
                 ' "#" holds the DocEntry key used by updates, so it must not be edited.
-                CType(myGrid.Columns.Item("#"), SAPbouiCOM.GridColumn).Editable = False
+                myGrid.Columns.Item("#").Editable = False
                 ' Action is bookkeeping for handle1 and is never shown.
-                CType(myGrid.Columns.Item("Action"), SAPbouiCOM.GridColumn).Visible = False
+                myGrid.Columns.Item("Action").Visible = False
                 myGrid.AutoResizeColumns()
 
                 ' The collapse level kept in _currentCollapseLevel is applied again after the
@@ -289,7 +289,7 @@ Partial Public Module B1
             Dim colNames As ArrayList
             Dim action As String
             Dim myGrid As SAPbouiCOM.Grid
-            Dim tmpVal1 As String
+            Dim cellValue As String
 
             myGrid = _form.Items.Item("grdData").Specific
             ' Nothing is saved unless the form is in update mode, which handlebtnAddRow sets.
@@ -312,17 +312,17 @@ Partial Public Module B1
                     ' 8 and 9.
                     values.Add(String.Format("(Select isnull(max(docentry),0)+1 from [{0}])", _tableName))
                     For Each col As _column In _columns
-                        tmpVal1 = myGrid.DataTable.GetValue(col.fieldDescription, rowIndex).ToString.Trim
+                        cellValue = myGrid.DataTable.GetValue(col.fieldDescription, rowIndex).ToString.Trim
                         ' Values are stored as Unicode strings, with single quotes doubled. For
                         ' example, O'Neil becomes N'O''Neil'.
-                        values.Add(String.Format("N'{0}'", tmpVal1.Replace("'", "''")))
+                        values.Add(String.Format("N'{0}'", cellValue.Replace("'", "''")))
                     Next
                     sql &= String.Format("Insert into [{0}] ({1}) Values ({2}) ;", _tableName, Unsplit(colNames, ",", Nothing, Nothing), Unsplit(values, ",", Nothing, Nothing))
                 ElseIf action = "U" Then
                     sql &= String.Format("Update [{0}] Set ", _tableName)
                     For Each col As _column In _columns
-                        tmpVal1 = myGrid.DataTable.GetValue(col.fieldDescription, rowIndex).ToString.Trim
-                        sql &= String.Format("{0} = N'{1}',", col.fieldName, tmpVal1.Replace("'", "''"))
+                        cellValue = myGrid.DataTable.GetValue(col.fieldDescription, rowIndex).ToString.Trim
+                        sql &= String.Format("{0} = N'{1}',", col.fieldName, cellValue.Replace("'", "''"))
                     Next
                     ' This drops the comma left after the last column.
                     sql = sql.Substring(0, Len(sql) - 1)

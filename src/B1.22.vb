@@ -58,7 +58,6 @@ Partial Public Module B1
 
         Public Sub setMinInventory(ByVal minimumLevel As Double)
             Dim oItem As SAPbobsCOM.Items = Nothing
-            Dim result As New ArrayList()
 
             Try
                 oItem = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oItems)
@@ -75,7 +74,6 @@ Partial Public Module B1
         End Sub
         Public Sub setDesiredInventory(ByVal desiredInventory As Double)
             Dim oItem As SAPbobsCOM.Items = Nothing
-            Dim result As New ArrayList()
 
             Try
                 oItem = com.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oItems)

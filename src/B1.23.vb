@@ -304,8 +304,8 @@ Partial Public Module B1
             Dim itemUID As String
 
             'Find instance of ICFLImport object
-            For Each formUDI As String In _forms.Keys
-                If formUDI = formUID Then
+            For Each trackedFormUID As String In _forms.Keys
+                If trackedFormUID = formUID Then
                     ICFLImport = _forms.Item(formUID)
                     Exit For
                 End If

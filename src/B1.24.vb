@@ -32,7 +32,7 @@ Partial Public Module B1
                 If Not ei.QueryToRunAfterImport Is Nothing OrElse ei._defaultDestinationType = DataDestinationType.tableInTheDataBase Then SQLConection = New SQL(com.Server, com.CompanyDB, ei._SQLtrusted, ei._SQLuser, ei._SQLpassword)
 
                 '' Initialize columns
-                Dim NoCols As New SortedList
+                Dim columnMapping As New SortedList
                 ' matData is the mapping matrix, one row per spreadsheet column with its screen
                 ' field.
                 Dim m As SAPbouiCOM.Matrix = CType(form.Items.Item("matData").Specific, SAPbouiCOM.Matrix)
@@ -78,7 +78,7 @@ Partial Public Module B1
                 End Select
 
 
-                Dim xlFirstRow As Integer
+                Dim xlRow As Integer
                 Dim columnName As String
                 Dim field As String
                 ' The loop below stops at this row number.
@@ -87,43 +87,43 @@ Partial Public Module B1
                     ' GetLineData copies mapping row l into the bound user data sources, which is
                     ' the only way "Column" and "Field" can be read below.
                     m.GetLineData(l)
-                    columnName = CType(form.DataSources.UserDataSources.Item("Column").ValueEx, String).Trim
+                    columnName = form.DataSources.UserDataSources.Item("Column").ValueEx.Trim
                     If columnName = "" Then GoTo nextIteration
-                    field = CType(form.DataSources.UserDataSources.Item("Field").ValueEx, String).Trim
+                    field = form.DataSources.UserDataSources.Item("Field").ValueEx.Trim
                     If field = "" Then GoTo nextIteration
                     If field = "x" Then GoTo nextIteration
                     ' A later mapping row for the same spreadsheet column replaces an earlier one.
                     ' A field of "x" leaves the column unmapped.
-                    If NoCols.Contains(columnName) Then NoCols.Remove(columnName)
-                    NoCols.Add(columnName, field)
+                    If columnMapping.Contains(columnName) Then columnMapping.Remove(columnName)
+                    columnMapping.Add(columnName, field)
 nextIteration:
                 Next
 
-                Dim colName As String, strCelAux As String
-                Dim upCol As String
+                Dim colName As String, udsAlias As String
+                Dim updateKeyValue As String
                 Dim uCols As SortedList
 
                 '' if matrix is not nothing then find the aliases and the table names
                 If Not mat Is Nothing Then
-                    For Each colName In NoCols.Values
+                    For Each colName In columnMapping.Values
                         ' Only columns bound to a user data source are recorded: bound, with no
                         ' table name. Their alias is the user data source ID written to later.
                         If mat.Columns.Item(colName).DataBind.DataBound = False Then Continue For
                         If Not mat.Columns.Item(colName).DataBind.TableName Is Nothing Then Continue For
-                        strCelAux = mat.Columns.Item(colName).DataBind.Alias
-                        If Not strCelAux = "" Then
+                        udsAlias = mat.Columns.Item(colName).DataBind.Alias
+                        If Not udsAlias = "" Then
                             ' Add throws if the same screen column is mapped from two spreadsheet
                             ' columns, or also has a default value.
-                            datasourceColumnAlias.Add(colName, strCelAux)
+                            datasourceColumnAlias.Add(colName, udsAlias)
                         End If
                     Next
                     For Each key As String In defaultValuesSl.Keys
                         Dim realColName As String = key.Split(New String() {"DEF::"}, StringSplitOptions.RemoveEmptyEntries)(0)
                         If mat.Columns.Item(realColName).DataBind.DataBound = False Then Continue For
                         If Not mat.Columns.Item(realColName).DataBind.TableName Is Nothing Then Continue For
-                        strCelAux = mat.Columns.Item(realColName).DataBind.Alias
-                        If Not strCelAux = "" Then
-                            datasourceColumnAlias.Add(realColName, strCelAux)
+                        udsAlias = mat.Columns.Item(realColName).DataBind.Alias
+                        If Not udsAlias = "" Then
+                            datasourceColumnAlias.Add(realColName, udsAlias)
                         End If
 
                     Next
@@ -132,7 +132,7 @@ nextIteration:
                 ' written to the screen are not rolled back with it.
                 If Not SQLConection Is Nothing Then SQLConection.BeginTransaction()
                 ' Rows above this number, e.g. headers, are never read.
-                xlFirstRow = Main.str2int(form.DataSources.UserDataSources.Item("FirstRow").ValueEx, "First row in Excel file", Nothing)
+                xlRow = Main.str2int(form.DataSources.UserDataSources.Item("FirstRow").ValueEx, "First row in Excel file", Nothing)
 
 
                 '' Begin Import
@@ -202,34 +202,34 @@ nextIteration:
 
                     End If
 
-                    While xlFirstRow <= excelRows                   '' While there are rows in the excel file
+                    While xlRow <= excelRows                   '' While there are rows in the excel file
 
                         uCols = New SortedList
                         For Each key As String In defaultValuesSl.Keys
                             uCols.Add(key, defaultValuesSl(key))
                         Next
 
-                        upCol = Nothing
-                        For Each colID As String In NoCols.Keys
-                            Dim OneColkeyData As Object = CType(xlSheet.Cells(xlFirstRow, colID), Microsoft.Office.Interop.Excel.Range).Value
-                            Dim strichspl As String = ""
+                        updateKeyValue = Nothing
+                        For Each colID As String In columnMapping.Keys
+                            Dim cellValue As Object = CType(xlSheet.Cells(xlRow, colID), Microsoft.Office.Interop.Excel.Range).Value
+                            Dim cellText As String = ""
                             ' The implicit conversion uses the en-US culture set above, so a
                             ' numeric cell holding one and a half becomes "1.5", not "1,5".
-                            If Not OneColkeyData Is Nothing Then strichspl = OneColkeyData
+                            If Not cellValue Is Nothing Then cellText = cellValue
                             ' ignoringColumns holds screen field names, so it is looked up by the
                             ' mapped field, not by the spreadsheet column letter.
-                            If strichspl = "" AndAlso Not ei.ignoringColumns Is Nothing AndAlso Array.IndexOf(ei.ignoringColumns, CType(NoCols.Item(colID), String)) > -1 Then
-                                xlFirstRow += 1
+                            If cellText = "" AndAlso Not ei.ignoringColumns Is Nothing AndAlso Array.IndexOf(ei.ignoringColumns, CType(columnMapping.Item(colID), String)) > -1 Then
+                                xlRow += 1
                                 ' An empty cell in an ignoring column skips the whole spreadsheet
                                 ' row. The jump bypasses the increment of startRowToInsert, so the
                                 ' next spreadsheet row goes into the same screen row.
                                 GoTo upperWhile
                             End If
 
-                            Dim key As String = colID & "::" & CType(NoCols.Item(colID), String)
-                            Dim value As String = strichspl
-                            If ((TypeOf OneColkeyData Is DateTime)) Then
-                                Dim aux As DateTime = OneColkeyData
+                            Dim key As String = colID & "::" & CType(columnMapping.Item(colID), String)
+                            Dim value As String = cellText
+                            If ((TypeOf cellValue Is DateTime)) Then
+                                Dim aux As DateTime = cellValue
                                 ' Dates are written as eight digits, year then month then day,
                                 ' with no separators.
                                 value = aux.ToString("yyyyMMdd")
@@ -238,20 +238,20 @@ nextIteration:
                             If uCols.Contains(key) Then Throw New Exception(String.Format("Column {0} is defined more than once", colID))
                             uCols.Add(key, value)
 
-                            If updateColumn AndAlso ei.columnForUpdatingInsteadOfAdding = CType(NoCols.Item(colID), String) Then upCol = value
+                            If updateColumn AndAlso ei.columnForUpdatingInsteadOfAdding = CType(columnMapping.Item(colID), String) Then updateKeyValue = value
 
                         Next
 
 
-                        ' upCol is set only when update mode is checked and a spreadsheet column
+                        ' updateKeyValue is set only when update mode is checked and a spreadsheet column
                         ' maps to columnForUpdatingInsteadOfAdding. An empty cell still sets it,
                         ' to "".
-                        If Not upCol Is Nothing Then
+                        If Not updateKeyValue Is Nothing Then
 
                             ' Updating existing rows is handled only for matrixViaCells; every
                             ' other destination throws once a key value is present.
                             If ei._defaultDestinationType = DataDestinationType.matrixViaCells Then
-                                Dim auxRowIndex As Integer = Matrix_Search(mat, ei.columnForUpdatingInsteadOfAdding, upCol, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                Dim auxRowIndex As Integer = Matrix_Search(mat, ei.columnForUpdatingInsteadOfAdding, updateKeyValue, Nothing, Nothing, Nothing, Nothing, Nothing)
                                 ' A found row is overwritten. Otherwise the row goes after the
                                 ' existing ones, once trailing rows with an empty main column are
                                 ' removed.
@@ -278,7 +278,7 @@ nextIteration:
                             ' "DEF::code" and "B::code" both yield "code". Because they are
                             ' distinct keys, a default and a spreadsheet value for the same field
                             ' are both written, and the one later in the list's key order wins.
-                            columnName = CType(columnName, String).Split(New String() {"::"}, StringSplitOptions.RemoveEmptyEntries)(1)
+                            columnName = columnName.Split(New String() {"::"}, StringSplitOptions.RemoveEmptyEntries)(1)
                             Select Case ei._defaultDestinationType
                                 Case DataDestinationType.matrixViaCells
                                     Select Case ei.availableColumns(columnName).dataType
@@ -383,7 +383,7 @@ nextIteration:
                             End Select
                         Next
 
-                        If xlFirstRow <= excelRows Then
+                        If xlRow <= excelRows Then
                             Select Case ei._defaultDestinationType
                                 Case DataDestinationType.grid
                                     grid.DataTable.Rows.Add(1)
@@ -403,7 +403,7 @@ nextIteration:
                                     mat.AddRow(1)
                             End Select
                         End If
-                        xlFirstRow += 1
+                        xlRow += 1
                         startRowToInsert += 1
 upperWhile:
                     End While

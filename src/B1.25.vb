@@ -46,10 +46,8 @@ Partial Public Module B1
                 Dim result(_availableColumns.Count - 1, 1) As String
                 Dim i As Integer = 0
                 For Each ci As columnInfo In _availableColumns.Values
-                    Dim identifer As String = ci.identifier
-                    Dim description As String = ci.description
-                    result(i, 0) = identifer
-                    result(i, 1) = description
+                    result(i, 0) = ci.identifier
+                    result(i, 1) = ci.description
                     i = i + 1
                 Next
 
@@ -468,7 +466,7 @@ Partial Public Module B1
                     ' not an edit text column and the cast fails.
                     Try
                         If _columns.Item(colName).hasTotals Then
-                            CType(CType(grd.Columns.Item(colName), SAPbouiCOM.EditTextColumn).ColumnSetting, SAPbouiCOM.ColumnSetting).SumType = SAPbouiCOM.BoColumnSumType.bst_Auto
+                            CType(grd.Columns.Item(colName), SAPbouiCOM.EditTextColumn).ColumnSetting.SumType = SAPbouiCOM.BoColumnSumType.bst_Auto
                         End If
                     Catch ex As Exception
 
@@ -487,21 +485,21 @@ Partial Public Module B1
                 'buttons
                 'add buttons from right to left below the data grid
 
-                Dim posLeft As Int32 = 5
-                ' Despite its name, posTop holds a horizontal position: the right edge of the
+                Dim buttonSpacing As Int32 = 5
+                ' posRight is a horizontal position: it starts at the right edge of the
                 ' grid. Buttons are placed right to left. Example: grid Left 5 and Width 600,
                 ' button widths 100 give the first button Left 505 and the second Left 400.
-                Dim posTop As Integer = _form.Items.Item("grdData").Left + _form.Items.Item("grdData").Width
+                Dim posRight As Integer = _form.Items.Item("grdData").Left + _form.Items.Item("grdData").Width
                 Dim posBottom As Integer = _form.Items.Item("grdData").Top + _form.Items.Item("grdData").Height + 5
                 For intPos As Integer = 0 To _buttons.Count - 1
                     Dim info As buttonInfoClass = _buttons.Item(intPos)
                     ' String.Format reads "{000}" as argument 0 with no padding, so the uids
                     ' are "btn-0", "btn-1" and so on. listenToItemEvents splits them on "-"
                     ' and uses the number as the key into _buttons.
-                    Dim btn As SAPbouiCOM.Item = Form_Add_Button(_form, String.Format("btn-{000}", intPos), posTop - info.width, posBottom, info.caption)
+                    Dim btn As SAPbouiCOM.Item = Form_Add_Button(_form, String.Format("btn-{000}", intPos), posRight - info.width, posBottom, info.caption)
                     btn.Width = info.width
-                    ' The next button ends posLeft (5) pixels left of the one just placed.
-                    posTop = btn.Left - posLeft
+                    ' The next button ends buttonSpacing (5) pixels left of the one just placed.
+                    posRight = btn.Left - buttonSpacing
 
                 Next
 

@@ -537,8 +537,7 @@ Partial Public Module B1
             ' swapped before the link opens. Every other handler runs after the action.
             If itemEvent.BeforeAction Then
 
-                Dim eventItemUID As String = itemEvent.ItemUID
-                Select Case eventItemUID
+                Select Case itemEvent.ItemUID
 
                     Case "grdData"
 

@@ -196,14 +196,14 @@ Partial Module B1
                     ' Grid rows can be sorted or collapsed, so the selected grid row is mapped to
                     ' its data table row before reading values. Lines are read in the order the
                     ' user selected them.
-                    Dim Fi As Integer = grid.GetDataTableRowIndex(grid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))
-                    cardCode = grid.DataTable.GetValue(My.Resources.ctCardCode, Fi)
-                    priceBeforeDiscount = grid.DataTable.GetValue(My.Resources.ctNewPriceBeforeDiscount, Fi)
-                    discount = grid.DataTable.GetValue(My.Resources.ctNewDiscount, Fi)
-                    quantity = grid.DataTable.GetValue(My.Resources.ctNewQuantity, Fi)
-                    baseType = grid.DataTable.GetValue(My.Resources.ctDocumentType, Fi)
-                    baseEntry = grid.DataTable.GetValue("DocEntry", Fi)
-                    baseLine = grid.DataTable.GetValue("LineNum", Fi)
+                    Dim dataRow As Integer = grid.GetDataTableRowIndex(grid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))
+                    cardCode = grid.DataTable.GetValue(My.Resources.ctCardCode, dataRow)
+                    priceBeforeDiscount = grid.DataTable.GetValue(My.Resources.ctNewPriceBeforeDiscount, dataRow)
+                    discount = grid.DataTable.GetValue(My.Resources.ctNewDiscount, dataRow)
+                    quantity = grid.DataTable.GetValue(My.Resources.ctNewQuantity, dataRow)
+                    baseType = grid.DataTable.GetValue(My.Resources.ctDocumentType, dataRow)
+                    baseEntry = grid.DataTable.GetValue("DocEntry", dataRow)
+                    baseLine = grid.DataTable.GetValue("LineNum", dataRow)
 
                     line = New documentLineClass
                     line.baseEntry = baseEntry
@@ -219,7 +219,7 @@ Partial Module B1
                     If documents.ContainsKey(cardCode) Then
                         doc = documents(cardCode)
                     Else
-                        doc = New IXLAREN.B1.documentLinesChainsClass.documentClass()
+                        doc = New documentClass()
                         doc.cardCode = cardCode
                         documents.Add(cardCode, doc)
                     End If
@@ -336,10 +336,10 @@ Partial Module B1
                         grid.DataTable.SetValue(column1, dataRow, value2)
                         grid.DataTable.SetValue(column2, dataRow, value1)
 
-                        Dim y As SAPbouiCOM.EditTextColumn = grid.Columns.Item(column1)
+                        Dim col As SAPbouiCOM.EditTextColumn = grid.Columns.Item(column1)
                         ' The object type to open is read per row from the column that
                         ' _linkedButtons maps this key to.
-                        y.LinkedObjectType = linkedObject
+                        col.LinkedObjectType = linkedObject
                     Catch ex As Exception
                         form.Freeze(False)
                         bubbleEvent = False

@@ -21,8 +21,8 @@ Public Class reportExporter
                              ByVal objectType As SAPbobsCOM.BoObjectTypes, _
                              ByVal objectKey As String, _
                              Optional ByVal printerName As String = "")
-        Dim pp As New ExportCRHelper(B1.com)
-        Dim fileName As String = pp.ExportReport(layoutCode)
+        Dim helper As New ExportCRHelper(B1.com)
+        Dim fileName As String = helper.ExportReport(layoutCode)
 
         _reportDocument.Load(fileName)
         If _serverTrusted Then
@@ -59,8 +59,8 @@ Public Class reportExporter
                                   ByVal objectType As SAPbobsCOM.BoObjectTypes, _
                                   ByVal objectKey As String, _
                                   ByVal fileName As String)
-        Dim pp As New ExportCRHelper(B1.com)
-        Dim sourceFileName As String = pp.ExportReport(layoutCode)
+        Dim helper As New ExportCRHelper(B1.com)
+        Dim sourceFileName As String = helper.ExportReport(layoutCode)
 
         _reportDocument.Load(sourceFileName)
         If _serverTrusted Then
